@@ -1,0 +1,35 @@
+Imports System.Text.RegularExpressions
+
+''' <summary>An HTTP client with cookies that can post a WebForms page back with its hidden state fields.</summary>
+Public Class WebClientSession
+    Public ReadOnly Client As HttpClient
+    Public LastUrl As String
+    Public LastBody As String
+
+    Public Sub New(BaseUrl As String)
+        Dim h As New HttpClientHandler With {.CookieContainer = New Net.CookieContainer(), .AllowAutoRedirect = False}
+        Client = New HttpClient(h) With {.BaseAddress = New Uri(BaseUrl), .Timeout = TimeSpan.FromSeconds(180)}
+    End Sub
+
+    Public Function [Get](Url As String) As HttpResponseMessage
+        Dim r = Client.GetAsync(Url).Result
+        LastUrl = Url
+        LastBody = r.Content.ReadAsStringAsync().Result
+        Return r
+    End Function
+
+    ''' <summary>Posts the last page back with its hidden fields, the given fields on top.</summary>
+    Public Function PostBack(Fields As Dictionary(Of String, String)) As HttpResponseMessage
+        Dim Form As New Dictionary(Of String, String)
+        For Each m As Match In Regex.Matches(LastBody, "<input[^>]*type=""hidden""[^>]*>", RegexOptions.IgnoreCase)
+            Dim n = Regex.Match(m.Value, "name=""([^""]*)""").Groups(1).Value
+            Form(n) = Net.WebUtility.HtmlDecode(Regex.Match(m.Value, "value=""([^""]*)""").Groups(1).Value)
+        Next
+        For Each kv In Fields
+            Form(kv.Key) = kv.Value
+        Next
+        Dim r = Client.PostAsync(LastUrl, New FormUrlEncodedContent(Form)).Result
+        LastBody = r.Content.ReadAsStringAsync().Result
+        Return r
+    End Function
+End Class
