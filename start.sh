@@ -1,17 +1,38 @@
 #!/usr/bin/env bash
-# Starts the application: builds it, then serves src/ through nginx in front of fastcgi-mono-server4.
-# PORT (default 8080) is the HTTP port on 127.0.0.1. Ctrl-C (or TERM) stops everything it started.
+# Starts the application: builds it, starts the SQL Server stand-in, then serves src/ at /SyveVex/ through nginx in front of
+# fastcgi-mono-server4. PORT (default 8080) is the HTTP port on 127.0.0.1, DBPORT (default 14330) the database's;
+# DB is the database file (default /tmp/SyveVex/SyveVex.db; a new one gets stubs/SqlServer/Seed.sql, or SEED=file, or none with SEED=none).
+# Ctrl-C (or TERM) stops everything it started.
 set -e
 here=$(cd "$(dirname "$0")" && pwd)
 port=${PORT:-8080}
+dbport=${DBPORT:-14330}
+db=${DB:-/tmp/SyveVex/SyveVex.db}
+seed=${SEED:-$here/stubs/SqlServer/Seed.sql}; [ "$seed" = none ] && seed=
 run=$(mktemp -d /tmp/syvevex.XXXXXX)
-dotnet build "$here/src/SyveVex.vbproj" -nologo -v q >"$run/build.log" || { cat "$run/build.log"; exit 1; }
+mkdir -p "$(dirname "$db")"
+for p in src/SyveVex.vbproj stubs/SqlServer/SqlServerStandIn.vbproj; do
+  dotnet build "$here/$p" -nologo -v q >"$run/build.log" 2>&1 || { cat "$run/build.log"; exit 1; }
+done
 
 pids=()
 stop() { trap - INT TERM EXIT; for p in "${pids[@]}"; do kill "$p" 2>/dev/null || true; done; wait; rm -rf "$run"; }
 trap stop INT TERM EXIT
+waitport() { for i in $(seq 1 120); do (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null && return 0; sleep 0.5; done; echo "port $1 did not open" >&2; return 1; }
 
-MONO_IOMAP=all fastcgi-mono-server4 /applications=/:"$here/src" /socket=unix:"$run/fcgi.sock" \
+mono "$here/stubs/SqlServer/bin/Debug/net48/SqlServerStandIn.exe" --port "$dbport" --db "$db" \
+  --schema "$here/src/App_Data/Schema.sql" ${seed:+--seed "$seed"} >"$run/sqlserver.log" 2>&1 &
+pids+=($!)
+waitport "$dbport"
+
+# The application lives under the virtual path /SyveVex (the code builds its links from Request.ApplicationPath).
+# Its folder is src/ itself, but for web.config, which gets this run's database port.
+app="$run/www/SyveVex"
+mkdir -p "$app"
+for f in "$here"/src/*; do [ "$(basename "$f")" = web.config ] || ln -s "$f" "$app/"; done
+sed "s/127\.0\.0\.1,14330/127.0.0.1,$dbport/" "$here/src/web.config" >"$app/web.config"
+
+MONO_IOMAP=all fastcgi-mono-server4 /applications=/SyveVex:"$app" /socket=unix:"$run/fcgi.sock" \
   /logfile="$run/fastcgi.log" /loglevels=Standard >"$run/mono.out" 2>&1 &
 pids+=($!)
 
@@ -28,7 +49,7 @@ http {
   client_max_body_size 50m;
   server {
     listen 127.0.0.1:$port;
-    root $here/src;
+    root $run/www;
     location / {
       include /etc/nginx/fastcgi_params;
       fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
@@ -42,6 +63,6 @@ CONF
 nginx -c "$run/nginx.conf" -g "user $(id -un);" &
 pids+=($!)
 
-echo "SyveVex is at http://127.0.0.1:$port/AnnoucePanel.aspx (Ctrl-C stops it)"
+echo "SyveVex is at http://127.0.0.1:$port/SyveVex/ (database stand-in on 127.0.0.1:$dbport, $db; Ctrl-C stops it)"
 wait -n "${pids[@]}" || true
-echo "a server stopped; see $run" >&2
+echo "a server stopped; logs in $run:" >&2; tail -n 20 "$run"/*.log >&2

@@ -40,6 +40,8 @@ Module modData
     DBDecimal2
     DBDecimal3
     DBFloat
+    DBShortDateTime
+    DBGuid
   End Enum
 
   Friend Function SQLQuotes(ByVal str As String, ByVal dbtyp As DBType) As String
@@ -60,7 +62,7 @@ Module modData
         If InStr(str, "''") <= 0 Then
           str = Replace(CStr(str), "'", "''")
         End If
-        str = "'" & Replace(str, ";", "").ToString & "'"
+        str = "'" & Replace(str, ";", "") & "'"
         If Not dbtyp = DBType.DBStringN Then
           If InStr(str, "N'") > 0 Then
             str = Replace(str, "N'", "'", 1, -1, CompareMethod.Text)

@@ -1,24 +1,37 @@
+Imports System.Data.SqlClient
+
 ''' <summary>
-''' Starts the application the way its users do (start.sh: nginx in front of fastcgi-mono-server4) on a free port,
-''' and stops what it started by PID when the tests are done.
+''' Starts the application the way its users do (start.sh: the SQL Server stand-in, nginx and fastcgi-mono-server4)
+''' on free ports with a fresh database, and stops what it started by PID when the tests are done.
 ''' </summary>
 Public Class AppFixture
     Implements IDisposable
 
     Public ReadOnly BaseUrl As String
+    Public ReadOnly ConnStr As String
+    Public ReadOnly AdminID As Integer
     Private ReadOnly Server As Process
+    Private ReadOnly DataDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "syvevex-test-" & Guid.NewGuid().ToString("N"))
 
     Public Sub New()
         Dim Root As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
-        Dim Port As Integer = FreePort()
-        BaseUrl = "http://127.0.0.1:" & Port & "/"
+        Dim Port As Integer = FreePort(), DBPort As Integer = FreePort()
+        BaseUrl = "http://127.0.0.1:" & Port & "/SyveVex/"
+        ConnStr = "Data Source=127.0.0.1," & DBPort & ";Initial Catalog=SyveVex;User ID=sa;Password=syvevex;Encrypt=false"
+        IO.Directory.CreateDirectory(DataDir)
         Dim psi As New ProcessStartInfo("bash", IO.Path.Combine(Root, "start.sh")) With {.UseShellExecute = False}
         psi.EnvironmentVariables("PORT") = Port.ToString()
+        psi.EnvironmentVariables("DBPORT") = DBPort.ToString()
+        psi.EnvironmentVariables("DB") = IO.Path.Combine(DataDir, "test.db")
+        psi.EnvironmentVariables("SEED") = "none"
         Server = Process.Start(psi)
         Using c As New HttpClient With {.Timeout = TimeSpan.FromSeconds(120)}
             For i As Integer = 1 To 240
                 Try
-                    If c.GetAsync(BaseUrl & "AnnoucePanel.aspx").Result.IsSuccessStatusCode Then Return
+                    If c.GetAsync(BaseUrl & "AnnoucePanel.aspx").Result.IsSuccessStatusCode Then
+                        AdminID = CInt(Scalar("INSERT INTO tblSecLogins (LoginName, DispName, FirstName, LastName) VALUES (N'admin', N'Test Administrator', N'Test', N'Administrator'); SELECT SCOPE_IDENTITY()"))
+                        Return
+                    End If
                 Catch ex As Exception
                 End Try
                 If Server.HasExited Then Exit For
@@ -36,17 +49,40 @@ Public Class AppFixture
         l.Stop()
     End Function
 
+    ''' <summary>Runs SQL on the test database; Args are name/value pairs ("@x", value, …).</summary>
+    Public Function Scalar(SQL As String, ParamArray Args() As Object) As Object
+        Using cn As New SqlConnection(ConnStr), cmd As New SqlCommand(SQL, cn)
+            For i As Integer = 0 To Args.Length - 2 Step 2
+                cmd.Parameters.AddWithValue(CStr(Args(i)), If(Args(i + 1), DBNull.Value))
+            Next
+            cn.Open()
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
     ''' <summary>A client with its own cookies (and so its own ASP.NET session).</summary>
     Public Function NewClient() As WebClientSession
         Return New WebClientSession(BaseUrl)
     End Function
 
+    ''' <summary>A client signed in through the sign-in stand-in as the given login (default: the administrator).</summary>
+    Public Function SignedIn(Optional LoginName As String = "admin") As WebClientSession
+        Dim s = NewClient()
+        Dim r = s.Get("Security/Login.ashx?LoginName=" & Uri.EscapeDataString(LoginName))
+        If Not r.IsSuccessStatusCode Then Throw New Exception("sign-in failed: " & s.LastBody)
+        Return s
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not Server.HasExited Then
-            ' TERM, not KILL: start.sh then stops nginx and the Mono server it started.
+            ' TERM, not KILL: start.sh then stops the servers it started.
             Process.Start("kill", "-TERM " & Server.Id).WaitForExit()
             Server.WaitForExit(30000)
         End If
+        Try
+            IO.Directory.Delete(DataDir, True)
+        Catch ex As Exception
+        End Try
     End Sub
 End Class
 

@@ -1,0 +1,1 @@
+<%@ Application Language="C#" Inherits="SyveVex.Global_asax" %>
