@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Starts the application: builds it, starts the SQL Server stand-in, then serves src/ at /SyveVex/ through nginx in front of
+# Starts the application: builds it, starts the SQL Server and services stand-ins, then serves src/ at /SyveVex/ through nginx in front of
 # fastcgi-mono-server4. PORT (default 8080) is the HTTP port on 127.0.0.1, DBPORT (default 14330) the database's;
 # DB is the database file (default /tmp/SyveVex/SyveVex.db; a new one gets stubs/SqlServer/Seed.sql, or SEED=file, or none with SEED=none).
 # Ctrl-C (or TERM) stops everything it started.
@@ -11,7 +11,7 @@ db=${DB:-/tmp/SyveVex/SyveVex.db}
 seed=${SEED:-$here/stubs/SqlServer/Seed.sql}; [ "$seed" = none ] && seed=
 run=$(mktemp -d /tmp/syvevex.XXXXXX)
 mkdir -p "$(dirname "$db")"
-for p in src/SyveVex.vbproj stubs/SqlServer/SqlServerStandIn.vbproj; do
+for p in src/SyveVex.vbproj stubs/SqlServer/SqlServerStandIn.vbproj stubs/Services/Services.vbproj; do
   dotnet build "$here/$p" -nologo -v q >"$run/build.log" 2>&1 || { cat "$run/build.log"; exit 1; }
 done
 
@@ -24,6 +24,11 @@ mono "$here/stubs/SqlServer/bin/Debug/net48/SqlServerStandIn.exe" --port "$dbpor
   --schema "$here/src/App_Data/Schema.sql" ${seed:+--seed "$seed"} >"$run/sqlserver.log" 2>&1 &
 pids+=($!)
 waitport "$dbport"
+
+# The suite's Windows services (event, print, Crystal): their UDP ports come from the database's settings.
+mono "$here/stubs/Services/bin/Debug/net48/Services.exe" \
+  --connection "Data Source=127.0.0.1,$dbport;Initial Catalog=SyveVex;User ID=sa;Password=syvevex;Encrypt=false" >"$run/services.log" 2>&1 &
+pids+=($!)
 
 # The application lives under the virtual path /SyveVex (the code builds its links from Request.ApplicationPath).
 # Its folder is src/ itself, but for web.config, which gets this run's database port.

@@ -146,7 +146,7 @@ Partial Public Class Desktop
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents DesktopMain As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents DesktopMain As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 
     '''<summary>
     '''divShortcut control.
@@ -245,7 +245,7 @@ Partial Public Class Desktop
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents iFRMContacts As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents iFRMContacts As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 
     '''<summary>
     '''DesktopLeft control.

@@ -9,7 +9,9 @@ Public Class AppFixture
 
     Public ReadOnly BaseUrl As String
     Public ReadOnly ConnStr As String
-    Public ReadOnly AdminID As Integer
+    Public ReadOnly AdminID As Integer = 1
+    Public ReadOnly EventPort As Integer = FreeUdpPort(), PrintPort As Integer = FreeUdpPort(), ExtAppPort As Integer = FreeUdpPort()
+    Public ReadOnly PrintDir As String
     Private ReadOnly Server As Process
     Private ReadOnly DataDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "syvevex-test-" & Guid.NewGuid().ToString("N"))
 
@@ -18,20 +20,28 @@ Public Class AppFixture
         Dim Port As Integer = FreePort(), DBPort As Integer = FreePort()
         BaseUrl = "http://127.0.0.1:" & Port & "/SyveVex/"
         ConnStr = "Data Source=127.0.0.1," & DBPort & ";Initial Catalog=SyveVex;User ID=sa;Password=syvevex;Encrypt=false"
-        IO.Directory.CreateDirectory(DataDir)
+        PrintDir = IO.Path.Combine(DataDir, "Print")
+        IO.Directory.CreateDirectory(PrintDir)
+        ' The test database's seed: the administrator (LoginID 1) and the settings that point the services at free ports.
+        Dim Seed As String = IO.Path.Combine(DataDir, "seed.sql")
+        IO.File.WriteAllText(Seed, String.Join(vbLf & "GO" & vbLf, {
+            "INSERT INTO tblSecLogins (LoginName, DispName, FirstName, LastName) VALUES (N'admin', N'Test Administrator', N'Test', N'Administrator')",
+            "INSERT INTO tblSecGroups (GroupName) VALUES (N'Security Admin')",
+            "INSERT INTO tblSecGroupMembers (GroupID, LoginID) VALUES (1, 1)",
+            Lookup("Services", "EventService.exe", "TestEvent"), Lookup("Services", "TestEventPort", EventPort),
+            Lookup("PrintConfig", "PrintHostIP", "127.0.0.1"), Lookup("PrintConfig", "PrintHostPort", PrintPort),
+            Lookup("ExtAppConfig", "ExtAppHostIP", "127.0.0.1"), Lookup("ExtAppConfig", "ExtAppHostPort", ExtAppPort),
+            Lookup("PrintConfig", "TmpDir", PrintDir)}) & vbLf)
         Dim psi As New ProcessStartInfo("bash", IO.Path.Combine(Root, "start.sh")) With {.UseShellExecute = False}
         psi.EnvironmentVariables("PORT") = Port.ToString()
         psi.EnvironmentVariables("DBPORT") = DBPort.ToString()
         psi.EnvironmentVariables("DB") = IO.Path.Combine(DataDir, "test.db")
-        psi.EnvironmentVariables("SEED") = "none"
+        psi.EnvironmentVariables("SEED") = Seed
         Server = Process.Start(psi)
         Using c As New HttpClient With {.Timeout = TimeSpan.FromSeconds(120)}
             For i As Integer = 1 To 240
                 Try
-                    If c.GetAsync(BaseUrl & "AnnoucePanel.aspx").Result.IsSuccessStatusCode Then
-                        AdminID = CInt(Scalar("INSERT INTO tblSecLogins (LoginName, DispName, FirstName, LastName) VALUES (N'admin', N'Test Administrator', N'Test', N'Administrator'); SELECT SCOPE_IDENTITY()"))
-                        Return
-                    End If
+                    If c.GetAsync(BaseUrl & "AnnoucePanel.aspx").Result.IsSuccessStatusCode Then Return
                 Catch ex As Exception
                 End Try
                 If Server.HasExited Then Exit For
@@ -47,6 +57,16 @@ Public Class AppFixture
         l.Start()
         FreePort = CType(l.LocalEndpoint, Net.IPEndPoint).Port
         l.Stop()
+    End Function
+
+    Private Shared Function FreeUdpPort() As Integer
+        Using u As New Net.Sockets.UdpClient(New Net.IPEndPoint(Net.IPAddress.Loopback, 0))
+            Return CType(u.Client.LocalEndPoint, Net.IPEndPoint).Port
+        End Using
+    End Function
+
+    Private Shared Function Lookup(Cat As String, Key As String, Value As Object) As String
+        Return "INSERT INTO tblMainLookup (LookupCat, LookupKey, Description) VALUES (N'" & Cat & "', N'" & Key & "', N'" & CStr(Value) & "')"
     End Function
 
     ''' <summary>Runs SQL on the test database; Args are name/value pairs ("@x", value, …).</summary>

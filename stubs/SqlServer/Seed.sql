@@ -6,12 +6,13 @@ GO
 INSERT INTO tblSecGroupMembers (GroupID, LoginID) SELECT G.GroupID, L.LoginID FROM tblSecGroups G, tblSecLogins L WHERE G.GroupName=N'Security Admin' AND L.LoginName=N'admin';
 GO
 INSERT INTO tblMainLookup (LookupCat, LookupKey, Description) VALUES (N'PrintConfig', N'TmpDir', N'/tmp/SyveVex/Print');
-INSERT INTO tblMainLookup (LookupCat, LookupKey, Description) VALUES (N'CRConfig', N'RootDir', N'/tmp/SyveVex/CrystalReports');
 INSERT INTO tblMainLookup (LookupCat, LookupKey, Description) VALUES (N'PrintConfig', N'PrintHostIP', N'127.0.0.1');
 INSERT INTO tblMainLookup (LookupCat, LookupKey, Description) VALUES (N'PrintConfig', N'PrintHostPort', N'10241');
 INSERT INTO tblMainLookup (LookupCat, LookupKey, Description) VALUES (N'ExtAppConfig', N'ExtAppHostIP', N'127.0.0.1');
 INSERT INTO tblMainLookup (LookupCat, LookupKey, Description) VALUES (N'ExtAppConfig', N'ExtAppHostPort', N'10239');
 INSERT INTO tblMainLookup (LookupCat, LookupKey, Description) VALUES (N'BCMain', N'DebugLvl', N'0');
+INSERT INTO tblMainLookup (LookupCat, LookupKey, Description) VALUES (N'Services', N'EventService.exe', N'SyveVexEvent');
+INSERT INTO tblMainLookup (LookupCat, LookupKey, Description) VALUES (N'Services', N'SyveVexEventPort', N'10240');
 GO
 INSERT INTO tblMainRedirect (RGUID, RedirectURL) VALUES (N'D3E0C2A4-5B1F-4C8E-9A7D-2F6B8E1C0A11', N'AnnoucePanel.aspx');
 GO
