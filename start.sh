@@ -10,13 +10,14 @@ dbport=${DBPORT:-14330}
 db=${DB:-/tmp/SyveVex/SyveVex.db}
 seed=${SEED:-$here/stubs/SqlServer/Seed.sql}; [ "$seed" = none ] && seed=
 run=$(mktemp -d /tmp/syvevex.XXXXXX)
-mkdir -p "$(dirname "$db")"
+mkdir -p "$(dirname "$db")" /tmp/SyveVex/Log  # the second: web.config's LogPath (uploads are saved there)
 for p in src/SyveVex.vbproj stubs/SqlServer/SqlServerStandIn.vbproj stubs/Services/Services.vbproj; do
   dotnet build "$here/$p" -nologo -v q >"$run/build.log" 2>&1 || { cat "$run/build.log"; exit 1; }
 done
+dotnet build "$here/examples/LibraryCalls/LibraryCalls.vbproj" -nologo -v q >"$run/build.log" 2>&1 || { cat "$run/build.log"; exit 1; }  # the example, into src/bin
 
 pids=()
-stop() { trap - INT TERM EXIT; for p in "${pids[@]}"; do kill "$p" 2>/dev/null || true; done; wait; rm -rf "$run"; }
+stop() { trap - INT TERM EXIT; for p in "${pids[@]}"; do kill "$p" 2>/dev/null || true; done; [ -z "${cupsd:-}" ] || ! flock -n -x 8 || kill "$cupsd"; wait; rm -rf "$run"; }
 trap stop INT TERM EXIT
 waitport() { for i in $(seq 1 120); do (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null && return 0; sleep 0.5; done; echo "port $1 did not open" >&2; return 1; }
 
@@ -30,14 +31,34 @@ mono "$here/stubs/Services/bin/Debug/net48/Services.exe" \
   --connection "Data Source=127.0.0.1,$dbport;Initial Catalog=SyveVex;User ID=sa;Password=syvevex;Encrypt=false" >"$run/services.log" 2>&1 &
 pids+=($!)
 
+# The label printer (clsPrintLbl): CUPS queue SyveVexLabel; cups-pdf writes each job as a PDF to /tmp/SyveVex/Labels. cupsd is started
+# if none runs, and stopped at the end unless another run still holds the lock. The labels' font "3 of 9 Barcode" is Libre Barcode 39.
+exec 8>/tmp/SyveVex/cups.lock; flock -x 8
+lpstat -r | grep -q "is running" || { cupsd 8>&- </dev/null >/dev/null 2>&1 && cupsd=$(cat /run/cups/cupsd.pid); } || echo "cupsd did not start" >&2
+mkdir -p /tmp/SyveVex/Labels; printf 'Out /tmp/SyveVex/Labels\nLabel 2\nGSCall %%s -q -dCompatibilityLevel=%%s -dNOPAUSE -dBATCH -dSAFER -sDEVICE=pdfwrite -sOutputFile="%%s" -dAutoRotatePages=/None -c -f %%s\n' \
+  >/etc/cups/cups-pdf-SyveVexLabel.conf
+lpadmin -p SyveVexLabel -E -v cups-pdf:/SyveVexLabel -P /usr/share/ppd/cups-pdf/CUPS-PDF_noopt.ppd 2>/dev/null || echo "no label printer" >&2
+fonts=/tmp/SyveVex/fonts; mkdir -p $fonts
+[ -s $fonts/3of9.ttf ] || { npm pack -s --pack-destination "$run" @fontsource/libre-barcode-39@5.3.0 >/dev/null && tar xzf "$run"/*.tgz -C "$run" &&
+  woff2sfnt "$run"/package/files/*-400-normal.woff >$fonts/3of9.ttf 2>/dev/null; } || { rm -f $fonts/3of9.ttf; echo "no barcode font" >&2; }
+printf '<fontconfig><include>/etc/fonts/fonts.conf</include><dir>%s</dir><match target="scan"><test name="family"><string>Libre Barcode 39</string></test><edit name="family" mode="assign"><string>3 of 9 Barcode</string></edit></match></fontconfig>\n' $fonts >$fonts/fonts.conf
+export FONTCONFIG_FILE=$fonts/fonts.conf
+flock -s 8
+
 # The application lives under the virtual path /SyveVex (the code builds its links from Request.ApplicationPath).
 # Its folder is src/ itself, but for web.config, which gets this run's database port.
 app="$run/www/SyveVex"
 mkdir -p "$app"
 for f in "$here"/src/*; do [ "$(basename "$f")" = web.config ] || ln -s "$f" "$app/"; done
+ln -s "$here/examples/LibraryCalls" "$app/Examples"  # the example: /SyveVex/Examples/LibraryCalls.ashx
 sed "s/127\.0\.0\.1,14330/127.0.0.1,$dbport/" "$here/src/web.config" >"$app/web.config"
 
-MONO_IOMAP=all fastcgi-mono-server4 /applications=/SyveVex:"$app" /socket=unix:"$run/fcgi.sock" \
+# The Mono FastCGI server runs from a copy with a config that keeps it alive when a finalizer throws (Mono's
+# OleDbConnection, which the Excel import path creates, does: Mono has no OLE DB).
+cp /usr/lib/mono/4.5/fastcgi-mono-server4.exe "$run/"
+printf '<configuration><dllmap dll="fpm_helper" target="libfpm_helper.so"/><runtime><legacyUnhandledExceptionPolicy enabled="1"/></runtime></configuration>\n' \
+  >"$run/fastcgi-mono-server4.exe.config"
+MONO_IOMAP=all mono "$run/fastcgi-mono-server4.exe" /applications=/SyveVex:"$app" /socket=unix:"$run/fcgi.sock" \
   /logfile="$run/fastcgi.log" /loglevels=Standard >"$run/mono.out" 2>&1 &
 pids+=($!)
 

@@ -193,6 +193,7 @@ Public Class ExportXLSX
         Exit Sub
 
 ProcessRequestError:
+        If TypeOf Err.GetException() Is System.Threading.ThreadAbortException Then Exit Sub
         modMain.ModuleLog("Error in BCMain.ExportXLSX.ashx.ProcessRequest() : " & Err.Number & ", Description: " & Err.Description & ", Error: " & Err.ToString, modLogging.SeverityLvl.ErrorNotify)
         SendText("Error-Please retry. If this happens again, please inform support.")
         Exit Sub

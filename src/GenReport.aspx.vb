@@ -42,10 +42,10 @@ Public Class GenReport
                     varGenTemp = Split(PrintMain.GetDataValue(strPKey), "|")
                 End If
                 If InStr(strPKey, IGWebAppSecure.Main.GetCurrentLoginID() & "-") <> 1 Then
-                    WriteTextAndEnd("", "Report not requested by current login context")
+                    WriteTextAndEnd("", "Report not requested by current login context") : Exit Sub
                 End If
             Else
-                WriteTextAndEnd("", "SyveVex.GenReport.aspx Error - Cache Object " & strPKey & " not found!")
+                WriteTextAndEnd("", "SyveVex.GenReport.aspx Error - Cache Object " & strPKey & " not found!") : Exit Sub
             End If
             If Len(CType(Session("RecipientString"), String)) = 0 Then
                 Unset = True

@@ -42,7 +42,7 @@ Public Class GenericImport
                 sOriginalName = System.IO.Path.GetFileName(ruItems.UploadedFiles(0).FileName)
                 sFileName = LogDir & "\" & ImportMods & "•" & sOriginalName & "•" & Format(Today, "yyyyMMdd") & sExtension
                 Dim sBaseDir As String = System.IO.Path.GetFullPath(LogDir & "\")
-                If Not sBaseDir.EndsWith("\") Then sBaseDir &= "\"
+                If Not sBaseDir.EndsWith(IO.Path.DirectorySeparatorChar) Then sBaseDir &= IO.Path.DirectorySeparatorChar
                 If Not System.IO.Path.GetFullPath(sFileName).StartsWith(sBaseDir, StringComparison.OrdinalIgnoreCase) Then
                     Throw New System.IO.IOException("Invalid import file name.")
                 End If

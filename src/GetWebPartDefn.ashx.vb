@@ -49,7 +49,7 @@ Public Class GetWebPartDefn
         Else
             context.Response.Write(WebPartID & " not found.")
         End If
-        context.Response.End()
+        Exit Sub
 L0:
         ModuleLog("Err " & Err.Number & " in GetWebPartDefn.ashx ProcessRequest:" & Err.Description, SeverityLvl.ErrorNotify, False, False)
         context.Response.Write("Error - " & WebPartID & " not found. Errors have been logged.")

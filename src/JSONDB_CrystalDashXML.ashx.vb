@@ -116,6 +116,7 @@ Public Class JSONDB_CrystalDashXML
 
         Exit Sub
 L0:
+        If TypeOf Err.GetException() Is System.Threading.ThreadAbortException Then Exit Sub
         ModuleLog("Error in BCMain.JSONDB_CrystalDashXML.ashx.ProcessRequest() : " & Err.Number & ", Description: " & Err.Description & ", Error: " & Err.ToString, SeverityLvl.ErrorNotify, False, False)
         EndErr("Error-Please retry. If this happens again, please inform support.")
     End Sub

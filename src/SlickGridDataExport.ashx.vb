@@ -162,6 +162,7 @@ Public Class SlickGridDataExport
         End If
         Exit Sub
 Err_Handler:
+        If TypeOf Err.GetException() Is System.Threading.ThreadAbortException Then Exit Sub
         modMain.ModuleLog("Error in BCMain.SlickGridDataExport.ashx.ProcessRequest() : " & CStr(Err.Number) & ", Description: " & Err.Description & ", Error: " & Err.ToString, SeverityLvl.ErrorNotify, False, False)
         EndErr("Error-Please retry. If this happens again, please inform support.")
     End Sub

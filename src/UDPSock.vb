@@ -15,7 +15,7 @@ Public Class UDPSock
     Public Sub New(Optional ByVal Listen As Boolean = False, Optional ByVal ListenPort As Integer = Nothing)
         PData = New PerIOData
         PData.Sock = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.IP)
-        PData.Sock.SetSocketOption(SocketOptionLevel.Udp, SocketOptionName.Debug, 1)
+        Try : PData.Sock.SetSocketOption(SocketOptionLevel.Udp, SocketOptionName.Debug, 1) : Catch ex As SocketException : End Try ' Mono: no such option at the UDP level
 
         If Listen Then
             ' Bind the ServerSock to Endpoint

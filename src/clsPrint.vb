@@ -34,10 +34,10 @@ Friend Class clsPrint
     ''' Returns the new queue row's JobID, or 0 when no row was written. Messages are appended to
     ''' ErrMsg, never replacing what the caller put there.
     ''' </summary>
-    Friend Function RequestPrint(ByVal InputURL As String, ByRef InputHTMLText As String, ByVal OutputFile As String, _
-                    ByVal PaperID As Integer, ByVal Landscape As Boolean, ByVal PrintScale As Single, _
-                    ByVal PrintTemplateID As String, ByRef IncludePageHTML As String, ByRef IncludeCSS As String, _
-                    ByVal Impersonate As Boolean, Optional ByRef ErrMsg As String = "") As Integer
+    Friend Function RequestPrint(Optional ByVal InputURL As String = "", Optional ByRef InputHTMLText As String = "", Optional ByVal OutputFile As String = "", _
+                    Optional ByVal PaperID As Integer = 7, Optional ByVal Landscape As Boolean = False, Optional ByVal PrintScale As Single = 100, _
+                    Optional ByVal PrintTemplateID As String = "", Optional ByRef IncludePageHTML As String = "", Optional ByRef IncludeCSS As String = "", _
+                    Optional ByVal Impersonate As Boolean = False, Optional ByRef ErrMsg As String = "") As Integer
         Dim JobID As Integer
 
         ' Either a URL or HTML text is required. When HTML text is given, the URL is stored

@@ -74,7 +74,11 @@ Public Module modExport
 
   Private Function _DS(ByVal DT As DataTable) As DataSet
     Dim DS As New DataSet
-    If DT IsNot Nothing Then DS.Tables.Add(If(DT.DataSet Is Nothing, DT, DT.Copy()))
+    If DT IsNot Nothing Then
+      Dim T As DataTable = If(DT.DataSet Is Nothing, DT, DT.Copy())
+      If T.TableName = "" Then T.TableName = "Sheet1"
+      DS.Tables.Add(T)
+    End If
     Return DS
   End Function
 
@@ -108,7 +112,7 @@ Public Module modExport
       Next
       sb.Append("</variable>")
     Next
-    _SendText(sb.Append("</data>").ToString(), If(DS IsNot Nothing AndAlso Len(DS.DataSetName) > 0, DS.DataSetName, "data") & ".xml", "text/xml")
+    _SendText(sb.Append("</data>").ToString(), "data.xml", "text/xml")
   End Sub
 
 #Region " XLSX "

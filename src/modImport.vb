@@ -108,12 +108,12 @@ Module modImport
 	''' checked.
 	''' </summary>
 	Friend Function WakeImportService() As Boolean
-		Dim svcnm As String = clsGenericCydeVioSvc.GetServiceName("EventService.exe")
+		Dim svcnm As String = clsGenericBizSenseSvc.GetServiceName("EventService.exe")
 		If Len(svcnm) <= 0 Then
-			svcnm = clsGenericCydeVioSvc.GetServiceName("EventModule.exe")
+			svcnm = clsGenericBizSenseSvc.GetServiceName("EventModule.exe")
 		End If
 		If Len(svcnm) > 0 Then
-			Dim objService As New clsGenericCydeVioSvc(svcnm, "127.0.0.1")
+			Dim objService As New clsGenericBizSenseSvc(svcnm, "127.0.0.1")
 			objService.WakeService()
 			objService = Nothing
 			Return True
@@ -735,7 +735,7 @@ ErrHndl:
 	''' written at any debug setting of zero or more. There is one file per day under LogDir, opened
 	''' for append and closed on each call.
 	''' </summary>
-	Friend Function ImportLog(strData As String, LogIfUnderOrEqualDebugLvl As Integer) As Boolean
+	Friend Function ImportLog(strData As String, Optional LogIfUnderOrEqualDebugLvl As Integer = 0) As Boolean
 		If LogIfUnderOrEqualDebugLvl <= modLogging._DebugLvl Then
 			Dim tLogFileLocation As String = LogDir & "\SyveVex_modImport_" & Format(Today, "yyyyMMdd") & ".txt"
 			Dim oWrite As System.IO.TextWriter = System.IO.File.AppendText(tLogFileLocation)

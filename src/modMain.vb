@@ -15,7 +15,7 @@ Public Module modMain
   ' Module to contain objects in ZenmeRia Main Dept.
 
   Friend FetchPrintURL As String = GetLookupValue("PrintConfig", "FetchPrintURL", "", False)
-  Friend FetchExtAppURL As String = GetLookupValue("PrintConfig", "FetchAppPDFURL", "", False)
+  Friend FetchExtAppURL As String = GetLookupValue("PrintConfig", "FetchExtPDFURL", "", False)
   Friend ServerAppPathURL As String = GetLookupValue("PrintConfig", "ServerAppPathURL", "", False)
   Friend DontChkSession As Boolean = GetFetchDontChkSession()
 
@@ -162,7 +162,7 @@ ErrorHandler:
     IndexPos = PosMatchBack
 
     Do Until (IndexPos <= 0)
-      PosMatchFrnt = InStrRev(Text, MatchFront, IndexPos, CompareMethod.Text)
+      PosMatchFrnt = InStrRev(Text, MatchFront, IndexPos - 1, CompareMethod.Text)
       iTmp = InStrRev(Text, MatchBack, IndexPos - 1, CompareMethod.Text)
       If PosMatchFrnt < iTmp Then
         MatchIndx = MatchIndx + 1
@@ -232,7 +232,7 @@ ErrorHandler:
           Else
             ret = ret & OnesWord(NZInt(Mid(ValStr, i, 1), 0)) & " "
           End If
-          If (DPpos - i) > 0 Then ret = ret & PowerWord((DPpos - i - 1) / 3) & " "
+          If (DPpos - i) > 0 And NZInt(Right(Left(ValStr, i), 3), 0) > 0 Then ret = ret & PowerWord((DPpos - i - 1) / 3) & " "
         ElseIf (DPpos - i) Mod 3 = 0 Then
           If NZInt(Mid(ValStr, i, 1), 0) > 0 Then _
               ret = ret & OnesWord(NZInt(Mid(ValStr, i, 1), 0)) & " HUNDRED "

@@ -429,3 +429,15 @@ CREATE TABLE tblPJTProjectSecurity (
 GO
 CREATE VIEW vwPJTSales_Projects AS SELECT ProjectID, ProjectName, Sts FROM tblPJTProjects
 GO
+-- An import's temp table in the layout of ImportSample's admin template (tblMainImportSetup.ImportToTmpTable names it).
+CREATE TABLE tblMainImportDemoTmp (
+  RowNo int IDENTITY(1,1) PRIMARY KEY,
+  ImportID int NULL,
+  SheetName nvarchar(200) NULL,
+  ProcessDate datetime NULL,
+  ImportRemarks nvarchar(max) DEFAULT N'',
+  ItemCode nvarchar(max) NULL,
+  ItemName nvarchar(max) NULL,
+  Qty nvarchar(max) NULL
+)
+GO

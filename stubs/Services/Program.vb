@@ -6,6 +6,9 @@ Module Program
 
     Sub Main(ByVal args As String())
         ConnStr = args(Array.IndexOf(args, "--connection") + 1)
+        EventService.Start()
+        PrintService.Start()
+        CrystalService.Start()
         Console.WriteLine("services started")
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
     End Sub

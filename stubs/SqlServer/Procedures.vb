@@ -26,7 +26,10 @@ Public Module Procedures
                 Results.Add(Tbl(Db, "ColKey:i,DBColName,UIColName,UIColWidth:f,UIColMinWidth:i,UIColMaxWidth:i,UIFormatter,UIEditor,ReadOnly:b,UIOthParams,Disabled:b",
                     "SELECT ColKey, DBColName, IFNULL(UIColName,''), UIColWidth, UIColMinWidth, UIColMaxWidth, IFNULL(UIFormatter,''), IFNULL(UIEditor,''), ReadOnly, IFNULL(UIOthParams,''), Disabled" &
                     " FROM tblMainSlickGridCols C WHERE Module=@p0 AND (@p2<>0 OR Disabled=0) AND " & Acc("tblMainSlickGridCols", "C.ColKey", "@p1") & " ORDER BY DispOrder, ColKey", S(a, 0), N(a, 1), N(a, 2)))
-                Results.Add(Tbl(Db, "TableName", "SELECT 1 WHERE 0"))
+                ' Then the names of the grid's lookup lists (tblMainLookup categories "<ModuleKey>|<name>") and a table per list.
+                Dim Lists As DataTable = Tbl(Db, "TableName", "SELECT DISTINCT SUBSTR(LookupCat, LENGTH(@p0)+2) FROM tblMainLookup WHERE SUBSTR(LookupCat, 1, LENGTH(@p0)+1)=@p0||'|' ORDER BY 1", S(a, 0))
+                Results.Add(Lists)
+                For Each r As DataRow In Lists.Rows : Results.Add(Tbl(Db, "LookupKey,Description", "SELECT LookupKey, Description FROM tblMainLookup WHERE LookupCat=@p0 ORDER BY LookupKey", S(a, 0) & "|" & Str(r(0)))) : Next
             Case "spmain_getwidgets" : Results.Add(Tbl(Db, "WidgetID,Module,Category,WidgetType,WidgetHTML,DispOrder:i",
                 "SELECT WidgetID, Module, Category, WidgetType, WidgetHTML, DispOrder FROM tblMainWidgets W WHERE (@p1='' OR Module=@p1) AND (@p2='' OR Category=@p2)" &
                 " AND (@p3='' OR ','||REPLACE(@p3,' ','')||',' LIKE '%,'||WidgetID||',%') AND " & Acc("tblMainWidgets", "W.WidgetID", "@p0") & " ORDER BY DispOrder, WidgetID", N(a, 0), S(a, 1), S(a, 2), S(a, 3)))
@@ -124,6 +127,8 @@ Public Module Procedures
                 " SELECT ImportID, ImportDescription, ImportToTmpTable, PostImportEXEC_SP, @p2, @p3, @p4, @p5, @p6, 'PENDING', @p7, '', @p0 FROM tblMainImportSetup WHERE ImportID=@p1",
                 N(a, 0), S(a, 1), S(a, 2), S(a, 3), S(a, 4), S(a, 5), S(a, 6), NowS()) > 0 Then
             SetOut(a, 7, V(Db, "SELECT last_insert_rowid()")) : SetOut(a, 8, "")
+            ' The setup row shows the run in progress (the page's check, the upload's PENDING -> PENDING SVC step that wakes the service).
+            X(Db, "UPDATE tblMainImportSetup SET ImportStatus='PENDING', StartTime=@p1, EndTime=NULL, LoginID=@p2 WHERE ImportID=@p0", S(a, 1), NowS(), N(a, 0))
         Else
             SetOut(a, 7, 0L) : SetOut(a, 8, "Import " & S(a, 1) & " not found.")
         End If
@@ -132,7 +137,7 @@ Public Module Procedures
     ' Runs the imports waiting for the service (PENDING SVC): the PostImportEXEC_SP, then marks the imported rows of the temp
     ' table (ImportRemarks IMPORTED unless set, ProcessDate) and ends with COMPLETED or ERROR and ResultMsg "…|(temp ids)".
     Private Sub ExecuteImports(Db As SqliteConnection)
-        For Each r In Rows(Db, "SELECT 'tblMainImportSetup', ImportID, ImportToTmpTable, PostImportEXEC_SP, TmpTblImportID FROM tblMainImportSetup WHERE ImportStatus='PENDING SVC'" &
+        For Each r In Rows(Db, "SELECT 'tblMainImportSetup', ImportID, ImportToTmpTable, PostImportEXEC_SP, TmpTblImportID FROM tblMainImportSetup WHERE ImportStatus='PENDING SVC' AND IFNULL(MultiUpload,0)=0" &
                 " UNION ALL SELECT 'tblMainImportHistory', ImportRunID, ImportToTmpTable, PostImportEXEC_SP, TmpTblImportID FROM tblMainImportHistory WHERE ImportStatus='PENDING SVC'")
             Dim Where As String = " WHERE " & If(CStr(r(0)) = "tblMainImportSetup", "ImportID", "ImportRunID") & "=@p0"
             X(Db, "UPDATE " & r(0) & " SET ImportStatus='PROCESSING', StartTime=@p1, EndTime=NULL" & Where, r(1), NowS())
@@ -151,6 +156,9 @@ Public Module Procedures
             X(Db, "UPDATE " & r(0) & " SET ImportStatus=@p1, EndTime=@p2, ResultMsg=@p3" & If(CStr(r(0)) = "tblMainImportSetup", ", TmpTblImportID=''", "") & Where,
               r(1), Sts, NowS(), Msg & If(Ids.Length > 0, "|(" & String.Join(", ", Ids) & ")", ""))
         Next
+        ' A multi-upload setup row takes its latest run's status once none of its runs is waiting.
+        X(Db, "UPDATE tblMainImportSetup SET ImportStatus=IFNULL((SELECT ImportStatus FROM tblMainImportHistory H WHERE H.ImportID=tblMainImportSetup.ImportID ORDER BY ImportRunID DESC LIMIT 1),''), EndTime=@p0" &
+            " WHERE MultiUpload<>0 AND ImportStatus IN ('PENDING','PENDING SVC','PROCESSING') AND NOT EXISTS (SELECT 1 FROM tblMainImportHistory H WHERE H.ImportID=tblMainImportSetup.ImportID AND H.ImportStatus IN ('PENDING','PENDING SVC','PROCESSING'))", NowS())
     End Sub
 
     Private Sub QueueAsync(Db As SqliteConnection, a As Object())

@@ -20,3 +20,12 @@ INSERT INTO tblFM2EXTModule (RootID, ID, URLPath) VALUES (N'DEMO', N'1', N'Annou
 GO
 INSERT INTO tblMainRandomShard (RandomShard) VALUES (N'Well begun is half done.');
 GO
+INSERT INTO tblMainImportSetup (ImportID, Module, ImportDescription, TableColDescription, ImportToTmpTable, SheetIdentifier, MultiUpload) VALUES (N'DemoItems', N'Demo', N'Demo items (tab-delimited ItemCode, ItemName, Qty; file name with "Items")', N'ItemCode|ItemName|Qty', N'tblMainImportDemoTmp', N'%Items%', 1);
+GO
+INSERT INTO tblPrintPapers (PaperID, PaperName) VALUES (1, N'Letter');
+INSERT INTO tblPrintPapers (PaperID, PaperName) VALUES (9, N'A4');
+INSERT INTO tblPrintTemplates (TemplateID, TemplateName, TemplateCode) VALUES (N'Plain', N'Plain page', N'');
+INSERT INTO tblMainReportCategories (Category, CategoryName, CategoryOrder) VALUES (N'Demo', N'Demo reports', 1);
+INSERT INTO tblMainReports (ReportID, ReportName, Description, DisplayCategory, DispOrder, ReportType, ReportSrc) VALUES (N'LoginList', N'Login list', N'Logins from an ID on (Crystal: Reports/ReportCrystal.aspx?RID=LoginList&FromID=1&AsOf=getdate&AsOf_DT=dt)', N'Demo', 1, N'Crystal', N'LoginList.rpt');
+INSERT INTO tblMainReports (ReportID, ReportName, Description, DisplayCategory, DispOrder, PrintTemplateID, ReportType, ReportSrc) VALUES (N'Logins', N'Logins', N'Every login (a template for Reports/TestReport.aspx)', N'Demo', 2, N'Plain', N'', N'<h2>Logins</h2><!--<Init><Query|L>SELECT LoginID, LoginName FROM tblSecLogins ORDER BY LoginID</Query></Init>--><table><!--<Repeater|{{L}}>--><tr><td>{{L.LoginID}}</td><td>{{L.LoginName}}</td></tr><!--</Repeater>--></table>');
+GO
