@@ -17,7 +17,7 @@ done
 dotnet build "$here/examples/LibraryCalls/LibraryCalls.vbproj" -nologo -v q >"$run/build.log" 2>&1 || { cat "$run/build.log"; exit 1; }  # the example, into src/bin
 
 pids=()
-stop() { trap - INT TERM EXIT; for p in "${pids[@]}"; do kill "$p" 2>/dev/null || true; done; [ -z "${cupsd:-}" ] || ! flock -n -x 8 || kill "$cupsd"; wait; rm -rf "$run"; }
+stop() { rc=$?; trap - INT TERM EXIT; for p in "${pids[@]}"; do kill "$p" 2>/dev/null || true; done; [ -z "${cupsd:-}" ] || ! flock -n -x 8 || kill "$cupsd"; wait; rm -rf "$run"; exit $rc; }
 trap stop INT TERM EXIT
 waitport() { for i in $(seq 1 120); do (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null && return 0; sleep 0.5; done; echo "port $1 did not open" >&2; return 1; }
 
@@ -91,4 +91,4 @@ pids+=($!)
 
 echo "SyveVex is at http://127.0.0.1:$port/SyveVex/ (database stand-in on 127.0.0.1:$dbport, $db; Ctrl-C stops it)"
 wait -n "${pids[@]}" || true
-echo "a server stopped; logs in $run:" >&2; tail -n 20 "$run"/*.log >&2
+echo "a server stopped; its log:" >&2; tail -n 20 "$run"/*.log >&2
