@@ -8,6 +8,12 @@ Public Class Global_asax
     Routing.RouteTable.Routes.Add(New Routing.Route("Print/FetchExtCrystalRpt/{JobID}/{file}", New JobRoute("~/Print/Download.aspx")))
   End Sub
 
+  ' Mono: a Response.End whose thread abort the code's On Error handler caught stays pending on the pooled thread and
+  ' would break a later request there; clear it when the request ends.
+  Public Sub Application_EndRequest(ByVal sender As Object, ByVal e As EventArgs)
+    If (Threading.Thread.CurrentThread.ThreadState And Threading.ThreadState.AbortRequested) <> 0 Then Threading.Thread.ResetAbort()
+  End Sub
+
   ' /Print/<kind>/{JobID}/{file} (the links PrintMain builds): the page that reads the job from its query string (Job=).
   Private Class JobRoute
     Implements Routing.IRouteHandler
