@@ -10,14 +10,14 @@ dbport=${DBPORT:-14330}
 db=${DB:-/tmp/SyveVex/SyveVex.db}
 seed=${SEED:-$here/stubs/SqlServer/Seed.sql}; [ "$seed" = none ] && seed=
 run=$(mktemp -d /tmp/syvevex.XXXXXX)
-mkdir -p "$(dirname "$db")" /tmp/SyveVex/Log  # the second: web.config's LogPath (uploads are saved there)
+mkdir -p "$(dirname "$db")" /tmp/SyveVex/Log /tmp/SyveVex/Print  # web.config's LogPath (uploads are saved there), the seed's PrintConfig/TmpDir
 for p in src/SyveVex.vbproj stubs/SqlServer/SqlServerStandIn.vbproj stubs/Services/Services.vbproj; do
   dotnet build "$here/$p" -nologo -v q >"$run/build.log" 2>&1 || { cat "$run/build.log"; exit 1; }
 done
 dotnet build "$here/examples/LibraryCalls/LibraryCalls.vbproj" -nologo -v q >"$run/build.log" 2>&1 || { cat "$run/build.log"; exit 1; }  # the example, into src/bin
 
 pids=()
-stop() { rc=$?; trap - INT TERM EXIT; for p in "${pids[@]}"; do kill "$p" 2>/dev/null || true; done; [ -z "${cupsd:-}" ] || ! flock -n -x 8 || kill "$cupsd"; wait; rm -rf "$run"; exit $rc; }
+stop() { rc=$?; trap - INT TERM EXIT; for p in "${pids[@]}"; do kill "$p" 2>/dev/null || true; done; wait; [ -z "${cupsd:-}" ] || ! flock -n -x 8 || kill "$cupsd"; rm -rf "$run"; exit $rc; }
 trap stop INT TERM EXIT
 waitport() { for i in $(seq 1 120); do (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null && return 0; sleep 0.5; done; echo "port $1 did not open" >&2; return 1; }
 
@@ -33,8 +33,9 @@ pids+=($!)
 
 # The label printer (clsPrintLbl): CUPS queue SyveVexLabel; cups-pdf writes each job as a PDF to /tmp/SyveVex/Labels. cupsd is started
 # if none runs, and stopped at the end unless another run still holds the lock. The labels' font "3 of 9 Barcode" is Libre Barcode 39.
-exec 8>/tmp/SyveVex/cups.lock; flock -x 8
-lpstat -r | grep -q "is running" || { cupsd 8>&- </dev/null >/dev/null 2>&1 && cupsd=$(cat /run/cups/cupsd.pid); } || echo "cupsd did not start" >&2
+# The set-up takes a lock of its own; each run holds cups.lock shared (fd 8, which no server inherits) until it stops.
+exec 8>/tmp/SyveVex/cups.lock 9>/tmp/SyveVex/setup.lock; flock -s 8; flock -x 9
+lpstat -r | grep -q "is running" || { cupsd 8>&- 9>&- </dev/null >/dev/null 2>&1 && cupsd=$(cat /run/cups/cupsd.pid); } || echo "cupsd did not start" >&2
 mkdir -p /tmp/SyveVex/Labels; printf 'Out /tmp/SyveVex/Labels\nLabel 2\nGSCall %%s -q -dCompatibilityLevel=%%s -dNOPAUSE -dBATCH -dSAFER -sDEVICE=pdfwrite -sOutputFile="%%s" -dAutoRotatePages=/None -c -f %%s\n' \
   >/etc/cups/cups-pdf-SyveVexLabel.conf
 lpadmin -p SyveVexLabel -E -v cups-pdf:/SyveVexLabel -P /usr/share/ppd/cups-pdf/CUPS-PDF_noopt.ppd 2>/dev/null || echo "no label printer" >&2
@@ -43,7 +44,7 @@ fonts=/tmp/SyveVex/fonts; mkdir -p $fonts
   woff2sfnt "$run"/package/files/*-400-normal.woff >$fonts/3of9.ttf 2>/dev/null; } || { rm -f $fonts/3of9.ttf; echo "no barcode font" >&2; }
 printf '<fontconfig><include>/etc/fonts/fonts.conf</include><dir>%s</dir><match target="scan"><test name="family"><string>Libre Barcode 39</string></test><edit name="family" mode="assign"><string>3 of 9 Barcode</string></edit></match></fontconfig>\n' $fonts >$fonts/fonts.conf
 export FONTCONFIG_FILE=$fonts/fonts.conf
-flock -s 8
+exec 9>&-
 
 # The application lives under the virtual path /SyveVex (the code builds its links from Request.ApplicationPath).
 # Its folder is src/ itself, but for web.config, which gets this run's database port.
@@ -59,7 +60,7 @@ cp /usr/lib/mono/4.5/fastcgi-mono-server4.exe "$run/"
 printf '<configuration><dllmap dll="fpm_helper" target="libfpm_helper.so"/><runtime><legacyUnhandledExceptionPolicy enabled="1"/></runtime></configuration>\n' \
   >"$run/fastcgi-mono-server4.exe.config"
 MONO_IOMAP=all mono "$run/fastcgi-mono-server4.exe" /applications=/SyveVex:"$app" /socket=unix:"$run/fcgi.sock" \
-  /logfile="$run/fastcgi.log" /loglevels=Standard >"$run/mono.out" 2>&1 &
+  /logfile="$run/fastcgi.log" /loglevels=Standard >"$run/mono.out" 2>&1 8>&- &
 pids+=($!)
 
 cat >"$run/nginx.conf" <<CONF
@@ -86,9 +87,10 @@ http {
   }
 }
 CONF
-nginx -c "$run/nginx.conf" -g "user $(id -un);" &
+nginx -c "$run/nginx.conf" -g "user $(id -un);" 8>&- &
 pids+=($!)
 
+for i in $(seq 1 240); do case $(curl -s -m 120 -o /dev/null -w '%{http_code}' "http://127.0.0.1:$port/SyveVex/") in 000|502) sleep 0.5;; *) break;; esac; done
 echo "SyveVex is at http://127.0.0.1:$port/SyveVex/ (database stand-in on 127.0.0.1:$dbport, $db; Ctrl-C stops it)"
 wait -n "${pids[@]}" || true
 echo "a server stopped; its log:" >&2; tail -n 20 "$run"/*.log >&2

@@ -39,17 +39,19 @@ Public Class GenericExport
             Next
         End If
 
-        With GridView1
-            Dim strSQL As String = ""
-            strSQL = "SELECT ExportID,ExportDescription,ExportFormat,ExportedOn,SL.DispName AS [Exported By] FROM tblMainExportSetup ME " &
-            "LEFT OUTER JOIN tblSecLogins SL ON ME.LoginID=SL.LoginID" &
-            IIf(Len(ExportModules_IN) > 0, " WHERE Module IN (" & ExportModules_IN & ")", "") &
-            " ORDER BY ExportedOn DESC"
-            Dim dtExports As DataTable = Nothing
-            ExecSQLDR(strSQL, dtExports)
-            .DataSource = dtExports
-            .DataBind()
-        End With
+        If Not IsPostBack Then
+            With GridView1
+                Dim strSQL As String = ""
+                strSQL = "SELECT ExportID,ExportDescription,ExportFormat,ExportedOn,SL.DispName AS [Exported By] FROM tblMainExportSetup ME " &
+                "LEFT OUTER JOIN tblSecLogins SL ON ME.LoginID=SL.LoginID" &
+                IIf(Len(ExportModules_IN) > 0, " WHERE Module IN (" & ExportModules_IN & ")", "") &
+                " ORDER BY ExportedOn DESC"
+                Dim dtExports As DataTable = Nothing
+                ExecSQLDR(strSQL, dtExports)
+                .DataSource = dtExports
+                .DataBind()
+            End With
+        End If
 
     End Sub
 

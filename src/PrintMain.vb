@@ -180,7 +180,7 @@ Public Module PrintMain
             Select Case ParamDataType
                 Case CrystalURLParamDataType.dbl : RequestURL &= "&" & HttpUtility.UrlEncode(ParamName) & "_DT=dbl"
                 Case CrystalURLParamDataType.datetime : RequestURL &= "&" & HttpUtility.UrlEncode(ParamName) & "_DT=dt"
-                Case CrystalURLParamDataType.int : RequestURL &= "&" & HttpUtility.UrlEncode(ParamName) & "_DT=dbl"
+                Case CrystalURLParamDataType.int : RequestURL &= "&" & HttpUtility.UrlEncode(ParamName) & "_DT=int"
             End Select
             Return RequestURL
         End If

@@ -87,7 +87,7 @@ Public Module Shortcut
                     If Not IsDBNull(row("EndDate")) Then
                         ' This counts calendar-day boundaries, not 24-hour spans. A task due at
                         ' 23:00 tomorrow gives 1, and past dates give negative values.
-                        DayDiff = DateDiff(DateInterval.Day, Today, row("EndDate"))
+                        DayDiff = DateDiff(DateInterval.Day, Today, CDate(row("EndDate")).Date)
                         ' A new heading and list start whenever the day difference changes from
                         ' the previous row. Rows must arrive grouped by date, or the same heading
                         ' repeats.

@@ -131,6 +131,7 @@ L0:
         Dim sSize As SizeF = e.Graphics.MeasureString(Text, F)
         Dim printableArea As SizeF
         printableArea = e.Graphics.VisibleClipBounds.Size
+        If printableArea.IsEmpty Then printableArea = e.PageBounds.Size ' Mono's printer Graphics has no clip
         e.Graphics.TranslateTransform(printableArea.Width, 0)
         e.Graphics.RotateTransform(90)
         ' Width and height are swapped to match the rotated page.

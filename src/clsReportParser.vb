@@ -534,6 +534,7 @@ ExitPoint:
 				End If
 				If PostProcessing Then
 					If DataFlag < 0 Then
+						DataFlag = 0
 						If bBlankAddSpc Then DataFlag = DataFlag Or clsReportParser.DataFlag.BlankAddSpc
 						If bHtmlEncode Then DataFlag = DataFlag Or clsReportParser.DataFlag.HtmlEncode
 						If bReplaceCRLF Then DataFlag = DataFlag Or clsReportParser.DataFlag.ReplaceCRLF

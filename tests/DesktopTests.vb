@@ -47,11 +47,13 @@ Public Class DesktopTests
 
         App.Scalar("INSERT INTO tblCtcContact (RoleID, ContactType, Subject, TargetDate, EndDate) VALUES (@r, N'E', N'Site visit', @d, @d)", "@r", Role, "@d", Today.AddDays(3))
         App.Scalar("INSERT INTO tblCtcContact (RoleID, ContactType, Subject, EndDate) VALUES (@r, N'T', N'File taxes', @d)", "@r", Role, "@d", Today)
+        ' Headed by calendar days: due yesterday at 17:00 is one day overdue.
+        App.Scalar("INSERT INTO tblCtcContact (RoleID, ContactType, Subject, EndDate) VALUES (@r, N'T', N'Pay rent', @d), (@r, N'T', N'Call bank', @e)", "@r", Role, "@d", Today.AddDays(-2).AddHours(17), "@e", Today.AddDays(-1).AddHours(17))
         s.PostBack(New Dictionary(Of String, String) From {{"__EVENTTARGET", "ReloadSchd"}, {"__EVENTARGUMENT", ""}})
         Assert.Contains("Site visit", s.LastBody)
         Assert.DoesNotContain("File taxes", s.LastBody)
         s.PostBack(New Dictionary(Of String, String) From {{"__EVENTTARGET", "ReloadTasks"}, {"__EVENTARGUMENT", ""}})
-        Assert.Contains("File taxes", s.LastBody)
+        Assert.Matches("(?s)>2 days overdue<.*Pay rent.*>1 day overdue<.*Call bank.*>Due today<.*File taxes", s.LastBody)
 
         ' Choosing a date sends the browser to the calendar of the product type.
         s.PostBack(New Dictionary(Of String, String) From {{"__EVENTTARGET", "MyCalendar"}, {"__EVENTARGUMENT", "D" & Today.AddDays(2).ToString("yyyyMMdd")}})

@@ -213,20 +213,22 @@ Public Class ExportTests
         Assert.Contains("Export Manager (Stock)", s.LastBody)
         Assert.Contains("<td>Rows as tab</td>", s.LastBody)
         Assert.DoesNotContain("Other module", s.LastBody)
+        ' Each click posts this page back as it was loaded, though each export moves its row to the top of the list.
+        Dim Page = s.LastBody, Url = s.LastUrl
         Dim Run = Function(ID As String)
-                      s.Get("ImportExport/GenericExport.aspx?Mods=ExpM|ExpM2")
+                      s.LastUrl = Url : s.LastBody = Page
                       Dim Target = Regex.Match(s.LastBody, "__doPostBack\((?:'|&#39;)([^'&]+)(?:'|&#39;)[^<]*</a></td><td>" & ID & "</td>").Groups(1).Value
                       Return s.PostBack(New Dictionary(Of String, String) From {{"__EVENTTARGET", Target}, {"__EVENTARGUMENT", ""}})
                   End Function
-        Dim r = Run("ExpCSV")
+        Dim r = Run("ExpTab")
+        Assert.Equal("ExpTab", FileOf(r))
+        Assert.Equal("a" & vbTab & "1" & vbCrLf & "b" & vbTab & "2" & vbCrLf, Body(r))
+        r = Run("ExpCSV")
         Assert.Matches("^Rows " & Today.ToString("yyyyMMdd") & " \d\d:\d\d:\d\d\.csv$", FileOf(r))
         Assert.Equal("Code,Qty" & vbCrLf & "b,2" & vbCrLf & "a,1" & vbCrLf, Body(r))
         Assert.Equal(1, CInt(App.Scalar("SELECT LoginID FROM tblMainExportSetup WHERE ExportID=N'ExpCSV' AND ExportedOn IS NOT NULL")))
         s.Get("ImportExport/GenericExport.aspx?Mods=ExpM")
         Assert.Contains("<td>Test Administrator</td>", s.LastBody)
-        r = Run("ExpTab")
-        Assert.Equal("ExpTab", FileOf(r))
-        Assert.Equal("a" & vbTab & "1" & vbCrLf & "b" & vbTab & "2" & vbCrLf, Body(r))
         Assert.StartsWith("Export_TblViewFn missing", Body(Run("ExpNoFn")))
         Assert.StartsWith("No export records found for ExportID ExpEmpty", Body(Run("ExpEmpty")))
         Assert.StartsWith("ExportID not found in tblMainExportSetup", Body(Run("Exp;Semi")))

@@ -72,9 +72,8 @@ Public Class LabelTests
     Public Sub ALabelPrintsItsLinesAndACode39BarcodeUprightOrRotated()
         Dim Since = Now.AddSeconds(-1), Tag = NewTag(), RTag = NewTag()
         Assert.Contains("""RetVal"":0", Print("SyveVexLabel", Tag, False, 1, 50, 20))
-        ' Mono's printer graphics have an empty VisibleClipBounds, so the rotated frame turns about the page's left edge: a
-        ' negative Y puts the label on the page. X runs down the page, Y is the distance in from that edge.
-        Assert.Contains("""RetVal"":0", Print("SyveVexLabel", RTag, True, 1, 50, -300))
+        ' Rotated, X runs down the page and Y is the distance in from its right edge.
+        Assert.Contains("""RetVal"":0", Print("SyveVexLabel", RTag, True, 1, 60, 20))
         Dim Pdf = Jobs(Tag, Since).Single(), RPdf = Jobs(RTag, Since).Single()
         Dim Txt = Run("pdftotext", Pdf & " -")
         For i = 1 To 4
@@ -89,7 +88,8 @@ Public Class LabelTests
         Assert.Equal(Tag, Barcode(Pdf))
         b = Box(RPdf, "L1" & RTag)
         Assert.True(b(3) - b(1) > b(2) - b(0))
-        Assert.InRange(b(1), 49, 52) : Assert.InRange(b(2), 299, 301)
+        Dim Width = Val(Regex.Match(Run("pdftotext", "-bbox " & RPdf & " -"), "<page width=""([\d.]+)""").Groups(1).Value)
+        Assert.InRange(b(1), 59, 62) : Assert.InRange(b(2), Width - 21, Width - 19)
         Assert.Equal(RTag, Barcode(RPdf))
     End Sub
 

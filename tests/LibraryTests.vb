@@ -20,7 +20,7 @@ Public Class LibraryTests
         Return Fetch(Query).Content.ReadAsStringAsync().Result
     End Function
 
-    Private Shared Function Poppler(Tool As String, Pdf As Byte(), Optional Args As String = "") As String
+    Friend Shared Function Poppler(Tool As String, Pdf As Byte(), Optional Args As String = "") As String
         Dim f As String = IO.Path.GetTempFileName()
         IO.File.WriteAllBytes(f, Pdf)
         Dim psi As New ProcessStartInfo(Tool, Args & " " & f & If(Tool = "pdftotext", " -", "")) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True, .StandardOutputEncoding = Text.Encoding.UTF8}
@@ -237,7 +237,9 @@ Public Class LibraryTests
 
     <Fact>
     Public Sub AnExternalFileRequestBecomesAPdfOfItsUrlThroughTheCrystalService()
-        Dim s = App.SignedIn(), Url = App.BaseUrl & "Examples/LibraryCalls.ashx?Call=NumberToText&Number=1234.56"
+        ' The service fetches the URL within the requesting session.
+        App.Scalar("INSERT INTO tblMainReports (ReportID, ReportName, Description, Target, ReportSrc, ReportType, DispOrder) VALUES (N'CX9', N'CX9', N'', N'', N'LoginList.rpt', N'Crystal', 0)")
+        Dim s = App.SignedIn(), Url = App.BaseUrl & "Reports/ReportCrystal.aspx?RID=CX9&FromID=1&AsOf=2024-02-29&AsOf_DT=dt&OutputFormat=html"
         Dim r = s.Get("Examples/LibraryCalls.ashx?Call=ExtFile&Popup=0&URL=" & Uri.EscapeDataString(Url))
         Assert.Equal(302, CInt(r.StatusCode))
         Dim Loc = r.Headers.Location.ToString(), m = Regex.Match(Loc, "^" & Regex.Escape(App.BaseUrl) & "Print/FetchExtCrystalRpt/(\d+)/\1$")
@@ -249,7 +251,7 @@ Public Class LibraryTests
             Threading.Thread.Sleep(500)
         Next
         Assert.Equal("application/pdf", r.Content.Headers.ContentType.MediaType)
-        Assert.Equal("ONE THOUSAND TWO HUNDRED THIRTY FOUR AND CENTS FIFTY SIX", Regex.Replace(Poppler("pdftotext", r.Content.ReadAsByteArrayAsync().Result), "\s+", " ").Trim())
+        Assert.Contains("@MyLoginID: 1", Poppler("pdftotext", r.Content.ReadAsByteArrayAsync().Result))
         Assert.Matches("^<SCRIPT>var Job(\d+)=window.open\('" & Regex.Escape(App.BaseUrl) & "Print/FetchExtCrystalRpt/\1/words\.pdf','Job\1','width=400,height=300,", Ask(s, "Call=ExtFile&Filename=words.pdf&URL=" & Uri.EscapeDataString(Url)))
         Assert.Equal(App.BaseUrl & "Print/FetchExtCrystalRpt/12/12" & vbLf & "Err=", Ask(s, "Call=ExtFile&JobID=12&HTML=1&Popup=0"))
         Assert.Equal("Err=Please specify URL to get external file from!Invalid JobID specified.", Ask(s, "Call=ExtFile&URL="))
@@ -260,16 +262,22 @@ Public Class LibraryTests
     Public Sub CrystalRequestUrlsCarryTheControlsParametersAndTheLastReportsFirst()
         Dim s = App.SignedIn(), Rpt = "/SyveVex/Reports/ReportCrystal.aspx?RID="
         Assert.Equal(Rpt & "R+1&OutputFormat=pdf&OutputFilename=My+Out.pdf" & vbLf & "ReqRID=|R 1|", Ask(s, "Call=Crystal&RID=R%201&Format=pdf&File=My%20Out.pdf"))
-        ' Controls without cr_param or a value add nothing; a check box always has one; int goes as dbl.
-        Assert.Equal(Rpt & "R2&From=2024-01-31&From_DT=dt&Paid=False&Qty=5&Qty_DT=dbl&Amt=1.5&Amt_DT=dbl" & vbLf & "ReqRID=|R2||R 1|",
+        ' Controls without cr_param or a value add nothing; a check box always has one.
+        Assert.Equal(Rpt & "R2&From=2024-01-31&From_DT=dt&Paid=False&Qty=5&Qty_DT=int&Amt=1.5&Amt_DT=dbl" & vbLf & "ReqRID=|R2||R 1|",
                      Ask(s, "Call=Crystal&RID=R2&Format=CRViewer&Ctl=txt|From|dt|2024-01-31&Ctl=chk|Paid||&Ctl=ddl|Qty|int|5&Ctl=txt||dbl|9&Ctl=txt|Empty|str|&Ctl=txt|Amt|dbl|1.5"))
         Assert.Equal(Rpt & "R+1&OutputFormat=xls_r" & vbLf & "ReqRID=|R 1||R2|", Ask(s, "Call=Crystal&RID=R%201&Format=xls_r"))
         Assert.Equal(vbLf & "ReqRID=|R 1||R2|", Ask(s, "Call=Crystal&RID="))
         Assert.EndsWith("ReqRID=|" & New String("x"c, 99), Ask(s, "Call=Crystal&RID=" & New String("x"c, 120)))
-        Assert.Equal("A+B=x%26y&A+B_DT=dbl", Ask(s, "Call=URLParam&Name=A%20B&Value=x%26y&Type=int"))
+        Assert.Equal("A+B=x%26y&A+B_DT=int", Ask(s, "Call=URLParam&Name=A%20B&Value=x%26y&Type=int"))
         Assert.Equal("D=2024-01-31&D_DT=dt", Ask(s, "Call=URLParam&Name=D&Value=2024-01-31&Type=datetime"))
         Assert.Equal("S=v", Ask(s, "Call=URLParam&Name=S&Value=v"))
         Assert.Equal("", Ask(s, "Call=URLParam&Name=D&Value=&Type=dbl"))
+        ' An int @@LoginID is the signed-in login's ID: the report lists the logins from it on.
+        App.Scalar("INSERT INTO tblMainReports (ReportID, ReportName, Description, Target, ReportSrc, ReportType, DispOrder) VALUES (N'CR9', N'CR9', N'', N'', N'LoginList.rpt', N'Crystal', 0)")
+        Dim ID = CInt(App.Scalar("INSERT INTO tblSecLogins (LoginName, DispName) VALUES (N'cr9', N'C9'); SELECT SCOPE_IDENTITY()"))
+        Dim c = App.SignedIn("cr9")
+        c.Get(Split(Ask(c, "Call=Crystal&RID=CR9&Format=csv&Ctl=txt|FromID|int|@@LoginID&Ctl=txt|AsOf|dt|2024-01-31"), vbLf)(0))
+        Assert.Equal("LoginID,LoginName,DispName,Me" & vbCrLf & ID & ",cr9,C9,*" & vbCrLf, c.LastBody)
     End Sub
 
     <Fact>

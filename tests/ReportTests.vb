@@ -75,7 +75,7 @@ Public Class ReportTests
                "|{{global.p7|dte|yyyy-MM-dd}}|{{global.p8||||enc_an|K8|IV8}}|{{global.p9|int|Num2Text}}|{{global.loginid}}")
         App.Scalar("INSERT INTO tblMainTempStore (KeyValue, DataValue) VALUES (N'1-g8', @v); INSERT INTO tblMainTempStore (KeyValue, DataValue) VALUES (N'2-g8', @v)", "@v", "2|O'Hara|x||0|0|2024-02-29 10:00|secret|12")
         Dim s = App.SignedIn()
-        Dim Expected = "[G1]1:a=1234.50;2:&quot;b,c&quot;=2.00;[G2]3:d=0.00;|3|&#39;O&#39;&#39;Hara&#39;|VNVZ|2024-02-29|" & New SyveVex.cTripleDES("K8", "IV8").EncryptToAlphaNum("secret") & "|TWELVE   |1"
+        Dim Expected = "[G1]1:a=1234.50;2:""b,c""=2.00;[G2]3:d=0.00;|3|'O''Hara'|VNVZ|2024-02-29|" & New SyveVex.cTripleDES("K8", "IV8").EncryptToAlphaNum("secret") & "|TWELVE   |1"
         s.Get("Reports/GenReport.aspx?RID=G8&PKey=1-g8")
         Assert.Equal(Expected, s.LastBody)
         Dim r = s.Get("Reports/GenReport.aspx?RID=G8&PKey=1-g8&Output=xls")
@@ -91,12 +91,13 @@ Public Class ReportTests
     <Fact>
     Public Sub TestReportShowsTheReportAsHtmlAndPrintsItThroughThePrintService()
         App.Scalar("INSERT INTO tblPrintTemplates (TemplateID, TemplateName, TemplateCode) VALUES (N'T8', N'Test eight', N'')")
-        Report("TR8", "", "<!--<Init><Query|L>SELECT LoginName FROM tblSecLogins WHERE LoginID={{global.p1|sql|num}}</Query></Init>--><b>{{L.LoginName}}</b>", , , , "T8")
+        Report("TR8", "", "<!--<Init><Query|L>SELECT LoginName FROM tblSecLogins WHERE LoginID={{global.p1|sql|num}}</Query></Init>--><b>{{L.LoginName}}</b>{{global.p2}}[{{global.p3}}]", , , , "T8")
         Dim s = App.SignedIn()
         s.Get("Reports/TestReport.aspx")
         Dim Cnn = Net.WebUtility.HtmlDecode(Regex.Match(s.LastBody, "<input[^>]*value=""([^""]*)""[^>]*name=""txtCnn""").Groups(1).Value)
-        Post(s, "iddlReports", "TR8", "txtCnn", Cnn, "txtP1", "1", "btnHTML", "HTML")
-        Assert.StartsWith("<b>admin</b><!DOCTYPE", s.LastBody)
+        ' As it stands: no HTML encoding, no blank filler.
+        Post(s, "iddlReports", "TR8", "txtCnn", Cnn, "txtP1", "1", "txtP2", "Red gadget & co", "btnHTML", "HTML")
+        Assert.StartsWith("<b>admin</b>Red gadget & co[]<!DOCTYPE", s.LastBody)
         s.Get("Reports/TestReport.aspx")
         Post(s, "iddlReports", "TR8", "txtCnn", Cnn, "txtP1", "1", "btnPDF", "PDF")
         Dim m = Regex.Match(s.LastBody, "^<SCRIPT>var Job(\d+)=window.open\('(http://[^']*/SyveVex/Print/FetchJob/\1/\1\.pdf)'")
@@ -105,6 +106,11 @@ Public Class ReportTests
         Dim r = Fetch(s, m.Groups(2).Value)
         Assert.Equal("application/pdf", r.Content.Headers.ContentType.MediaType)
         Assert.StartsWith("%PDF", s.LastBody)
+        ' Without a print template.
+        App.Scalar("INSERT INTO tblMainReports (ReportID, ReportName, ReportSrc) VALUES (N'TN8', N'TN8', N'<p>x</p>')")
+        s.Get("Reports/TestReport.aspx")
+        Post(s, "iddlReports", "TN8", "txtCnn", Cnn, "btnPDF", "PDF")
+        Assert.Equal("Current overloaded function requires a valid TemplateID", Msg(s))
     End Sub
 
     <Fact>
@@ -172,22 +178,26 @@ Public Class ReportTests
     <Fact>
     Public Sub PrintRequestQueuesAUrlAndHtmlTextWithAndWithoutATemplate()
         App.Scalar("INSERT INTO tblPrintTemplates (TemplateID, TemplateName, TemplateCode) VALUES (N'Q8', N'Request eight', N'')")
-        Dim s = App.SignedIn()
+        Report("PQ8", "Crystal", "LoginList.rpt")
+        Dim s = App.SignedIn(), Url = "Reports/ReportCrystal.aspx?RID=PQ8&FromID=1&AsOf=2024-02-29&AsOf_DT=dt&OutputFormat=html"
         Dim Jobs As New List(Of String)
-        For Each f In {({"txtURL", "AnnoucePanel.aspx", "Button1", "Print URL"}), ({"txtURL", "/AnnoucePanel.aspx", "iddlTemplates", "Q8", "txtIncCSS", "b{}", "Button1", "Print URL"}),
+        For Each f In {({"txtURL", Url, "chkImp", "on", "Button1", "Print URL"}), ({"txtURL", "/AnnoucePanel.aspx", "iddlTemplates", "Q8", "txtIncCSS", "b{}", "Button1", "Print URL"}),
                        ({"txtHTML", "<p>Plain</p>", "Button2", "Print HTML"}), ({"txtHTML", "<p>Framed</p>", "iddlTemplates", "Q8", "txtIncHTML", "<h1>Top</h1>", "chkLand", "on", "chkImp", "on", "Button2", "Print HTML"})}
             s.Get("Print/PrintRequest.aspx")
             Post(s, f)
             Jobs.Add(Regex.Match(s.LastBody, "^<SCRIPT>var Job(\d+)=").Groups(1).Value)
         Next
         Dim Q = "SELECT InputURL, InputHTMLText, TemplateID, IncludePageHTML, IncludeCSS, Landscape, LEN(ImpKey) FROM tblPrintQueue WHERE PrintJobID=@j"
-        Assert.Equal(App.BaseUrl & "AnnoucePanel.aspx|||||False|0", Row(Q, "@j", CInt(Jobs(0))))
+        Assert.Equal(App.BaseUrl & Url & "|||||False|32", Row(Q, "@j", CInt(Jobs(0))))
         Assert.Equal(App.BaseUrl & "AnnoucePanel.aspx||Q8||b{}|False|0", Row(Q, "@j", CInt(Jobs(1))))
         Assert.Equal("|<p>Plain</p>||||False|0", Row(Q, "@j", CInt(Jobs(2))))
         Assert.Equal("|<p>Framed</p>|Q8|<h1>Top</h1>||True|32", Row(Q, "@j", CInt(Jobs(3))))
-        For Each j In Jobs
-            Assert.StartsWith("%PDF", Fetch(s, "Print/FetchJob/" & j & "/" & j & ".pdf").Content.ReadAsStringAsync().Result)
+        Dim Pdfs = Jobs.Select(Function(j) Fetch(s, "Print/FetchJob/" & j & "/" & j & ".pdf").Content.ReadAsByteArrayAsync().Result).ToList()
+        For Each p In Pdfs
+            Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(p, 0, 4))
         Next
+        ' The impersonated job's page was fetched signed in as the requesting login.
+        Assert.Contains("@MyLoginID: 1", LibraryTests.Poppler("pdftotext", Pdfs(0)))
         s.Get("Print/PrintRequest.aspx")
         Post(s, "Button2", "Print HTML")
         Assert.Equal("Please specify URL/HTMLText to print!", Msg(s))

@@ -43,7 +43,7 @@ CREATE TABLE tblMainReports (
   Target nvarchar(400) DEFAULT N'',
   DisplayCategory nvarchar(100) NULL,
   ReportSrc nvarchar(max) NULL,
-  PrintTemplateID nvarchar(100) NULL,
+  PrintTemplateID nvarchar(100) DEFAULT N'',
   PrintPaperID int DEFAULT 7,
   PrintLandscape bit DEFAULT 0,
   PrintScale float DEFAULT 100,

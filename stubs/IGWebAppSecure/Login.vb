@@ -1,5 +1,6 @@
 ' Stand-in for IGWebAppSecure's sign-in page (Security/Login.ashx, mapped in web.config): ?LoginName=… (GET or POST)
-' signs that login of tblSecLogins in for this ASP.NET session and records the session in tblSecSessions.
+' signs that login of tblSecLogins in for this ASP.NET session and records the session in tblSecSessions. As
+' Security/Impersonate.aspx, ?ImpKey=… signs in the login of that tblSecImpersonationKeys key while it is valid.
 Imports System.Web.SessionState
 Imports IGWebAppSecure.User
 
@@ -9,10 +10,10 @@ Namespace IGWebAppSecure.Secure
     Implements IHttpHandler, IRequiresSessionState
 
     Public Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
-      Dim Name As String = If(context.Request("LoginName"), "")
-      Dim dt As DataTable = Main.Qry("SELECT LoginID, LoginName, DispName, FirstName, LastName FROM tblSecLogins WHERE LoginName=@p0 AND ISNULL(Disabled,0)=0", Name)
+      Dim Name As String = If(context.Request("LoginName"), ""), Key As String = If(context.Request("ImpKey"), "")
+      Dim dt As DataTable = Main.Qry("SELECT LoginID, LoginName, DispName, FirstName, LastName FROM tblSecLogins WHERE (LoginName=@p0 OR LoginID IN (SELECT LoginID FROM tblSecImpersonationKeys WHERE ImpKey=@p1 AND ExpiresOn>@p2)) AND ISNULL(Disabled,0)=0", Name, Key, Now)
       context.Response.ContentType = "text/plain"
-      If Name = "" OrElse dt.Rows.Count = 0 Then
+      If Name & Key = "" OrElse dt.Rows.Count = 0 Then
         context.Response.StatusCode = 403
         context.Response.Write("Unknown login")
         Return

@@ -1,15 +1,16 @@
 ' Stand-in for the suite's print service. On the UDP port of PrintConfig/PrintHostPort it answers "PING" (UTF-16, as clsPrint
 ' sends it) with "PONG", and on "WAKE" turns each unprocessed tblPrintQueue row (its IncludePageHTML and InputHTMLText, or
-' its InputURL fetched over HTTP) into a small PDF in the PrintConfig/TmpDir folder, setting OutputFile and ProcessedDate.
+' its InputURL fetched over HTTP, signed in through its ImpReqPage with its ImpKey where it has one) into a small PDF in the
+' PrintConfig/TmpDir folder, setting OutputFile and ProcessedDate.
 Module PrintService
     Public Sub Start()
         Listen(Setting("PrintConfig", "PrintHostPort", "10241"), Function(m) If(m = "PING", "PONG", Nothing), Function(m) m = "WAKE", AddressOf RunQueue)
     End Sub
 
     Private Sub RunQueue()
-        For Each r As DataRow In Rows("SELECT PrintJobID, InputURL, InputHTMLText, IncludePageHTML, Landscape FROM tblPrintQueue WHERE ProcessedDate IS NULL").Rows
+        For Each r As DataRow In Rows("SELECT PrintJobID, InputURL, InputHTMLText, IncludePageHTML, Landscape, ImpKey, ImpReqPage FROM tblPrintQueue WHERE ProcessedDate IS NULL").Rows
             Dim Html As String = r("InputHTMLText") & ""
-            Dim Content() As Byte = If(Html = "", Fetch(r("InputURL") & ""), Encoding.UTF8.GetBytes(r("IncludePageHTML") & Html))
+            Dim Content() As Byte = If(Html = "", Fetch(r("InputURL") & "", , If(r("ImpKey") & "" = "", "", r("ImpReqPage") & "?ImpKey=" & r("ImpKey"))), Encoding.UTF8.GetBytes(r("IncludePageHTML") & Html))
             Done("tblPrintQueue", "PrintJobID", r(0), WritePdf("Print" & r(0), Content, Not IsDBNull(r("Landscape")) AndAlso CBool(r("Landscape"))))
         Next
     End Sub
@@ -50,9 +51,12 @@ Module PrintService
         End Using
     End Function
 
-    Friend Function Fetch(ByVal Url As String) As Byte()
+    ' Within the session of Cookie, or of the session cookie that SignInUrl answers with.
+    Friend Function Fetch(ByVal Url As String, Optional ByVal Cookie As String = "", Optional ByVal SignInUrl As String = "") As Byte()
         Try
             Using w As New WebClient
+                If SignInUrl <> "" Then w.DownloadData(SignInUrl) : Cookie = Split(w.ResponseHeaders(HttpResponseHeader.SetCookie) & "", ";")(0)
+                If Cookie <> "" Then w.Headers(HttpRequestHeader.Cookie) = Cookie
                 Return w.DownloadData(Url)
             End Using
         Catch ex As Exception
