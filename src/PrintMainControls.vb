@@ -1,4 +1,4 @@
-' PrintMain's missing helper (GAPS §1.10): a web control's current value, as PG_GetCrystalParamsValue turns it into a report parameter.
+' PrintMain's helper: a web control's current value, as PG_GetCrystalParamsValue turns it into a report parameter.
 Partial Module PrintMain
   Private Function _GetControlData(ByVal Ctl As WebControl) As String
     If TypeOf Ctl Is CheckBox Then Return CStr(CType(Ctl, CheckBox).Checked)

@@ -55,7 +55,7 @@ Module modData
             Return "NULL"
           End If
         End If
-      Case DBType.DBString, DBType.DBStringN
+      Case DBType.DBString, DBType.DBStringN, DBType.DBGuid
         If Trim(str) = "NULL" Then
           str = ""
         End If
@@ -72,10 +72,6 @@ Module modData
             str = "N" & str
           End If
         End If
-      Case DBType.DBBit, DBType.DBBoolean
-        Return If(IsNumeric(str) OrElse LCase(Trim(str)) = "true" OrElse LCase(Trim(str)) = "false", If(CBool(str), "1", "0"), "NULL")
-      Case DBType.DBGuid
-        Return If(Guid.TryParse(str, Nothing), "'" & New Guid(str).ToString() & "'", "NULL")
       Case DBType.DBDateTime, DBType.DBDateTime2, DBType.DBDate, DBType.DBSmallDateTime, DBType.DBShortDateTime
           If IsDate(str) Then
               str = "CONVERT(datetime,'" & GetStandardDateFmtForSQL(CDate(str)) & "')"

@@ -8,10 +8,9 @@ Partial Module modData
     Return SQLQuotes(str, DBType.DBStringN)
   End Function
 
+  ' For modPageHelper's wrappers, which take Object under Option Strict On.
   Friend Function SQLQuotes(ByVal Data As Object, ByVal dbtyp As DBType) As String
-    If Data Is Nothing OrElse IsDBNull(Data) Then Return SQLQuotes(CStr(Nothing), dbtyp)
-    If TypeOf Data Is Date Then Return SQLQuotes(GetStandardDateFmtForSQL(CDate(Data)), dbtyp)
-    Return SQLQuotes(Convert.ToString(Data, CultureInfo.InvariantCulture), dbtyp)
+    Return SQLQuotes(CStr(Data), dbtyp)
   End Function
 
   Friend Function GetStandardDateFmtForSQL(ByVal D As Date) As String
@@ -50,17 +49,12 @@ Partial Module modData
     Return n
   End Function
 
+  ' The first result set, unnamed and in no DataSet, given to DT only when it has rows.
   Private Function _FillDT(ByVal CnnStr As String, ByVal SQL As String, ByRef DT As DataTable, ByVal TimeoutSecs As Integer, _
       ByVal NoErrLog As Boolean, ByRef ErrMsg As String, ByVal FnName As String) As Integer
-    Dim res As DataTable = If(DT, New DataTable)
-    Dim n As Integer = _Run(CnnStr, SQL, TimeoutSecs, NoErrLog, ErrMsg, FnName, _
-      Function(cmd)
-        Using da As New SqlDataAdapter(cmd)
-          da.Fill(res)
-        End Using
-        Return res.Rows.Count
-      End Function, -1)
-    If n > 0 Then DT = res
+    Dim DS As DataSet = Nothing
+    Dim n As Integer = _Fill(CnnStr, SQL, DS, TimeoutSecs, NoErrLog, ErrMsg, FnName)
+    If n > 0 Then DT = DS.Tables(0) : DS.Tables.Remove(DT) : DT.TableName = ""
     Return n
   End Function
 

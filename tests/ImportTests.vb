@@ -8,13 +8,18 @@ Public Class ImportTests
     Private ReadOnly App As AppFixture
     Private Const Page As String = "ImportExport/GenericImport.aspx?Mods="
 
+    Private Shared Made As Boolean
+
     Public Sub New(App As AppFixture)
         Me.App = App
+        ' The imports' temp table, in the layout of ImportSample's admin template.
+        If Not Made Then App.Scalar("CREATE TABLE tblImpTmp (RowNo int IDENTITY(1,1) PRIMARY KEY, ImportID int NULL, SheetName nvarchar(200) NULL, ProcessDate datetime NULL, " &
+            "ImportRemarks nvarchar(max) DEFAULT N'', ItemCode nvarchar(max) NULL, ItemName nvarchar(max) NULL, Qty nvarchar(max) NULL)") : Made = True
     End Sub
 
     Private Sub Setup(ID As String, Module_ As String, Cols As String, Ident As String, Multi As Integer, Optional Status As String = "", Optional TmpIDs As String = "")
         App.Scalar("INSERT INTO tblMainImportSetup (ImportID, Module, ImportDescription, TableColDescription, ImportToTmpTable, SheetIdentifier, MultiUpload, ImportStatus, TmpTblImportID)" &
-            " VALUES (@i, @m, @d, @c, N'tblMainImportDemoTmp', @s, @u, @st, @t)", "@i", ID, "@m", Module_, "@d", "Import " & ID, "@c", Cols, "@s", Ident, "@u", Multi, "@st", Status, "@t", TmpIDs)
+            " VALUES (@i, @m, @d, @c, N'tblImpTmp', @s, @u, @st, @t)", "@i", ID, "@m", Module_, "@d", "Import " & ID, "@c", Cols, "@s", Ident, "@u", Multi, "@st", Status, "@t", TmpIDs)
     End Sub
 
     ' Opens the page, then posts its form back as the browser does: multipart, the file in the RadUpload's input, __doPostBack('btnUpload').
@@ -52,7 +57,7 @@ Public Class ImportTests
     End Function
 
     Private Function NextTmpID() As Integer
-        Return CInt(App.Scalar("SELECT ISNULL(MAX(ImportID),0)+1 FROM tblMainImportDemoTmp"))
+        Return CInt(App.Scalar("SELECT ISNULL(MAX(ImportID),0)+1 FROM tblImpTmp"))
     End Function
 
     <Fact>
@@ -86,7 +91,7 @@ Public Class ImportTests
     <Fact>
     Public Sub AnImportInProgressIsShownAndTheWokenServiceFinishesIt()
         Dim T = NextTmpID()
-        App.Scalar("INSERT INTO tblMainImportDemoTmp (ImportID, SheetName, ItemCode) VALUES (@t, N'Waiting', N'W1')", "@t", T)
+        App.Scalar("INSERT INTO tblImpTmp (ImportID, SheetName, ItemCode) VALUES (@t, N'Waiting', N'W1')", "@t", T)
         Setup("Prog1", "ProgMod", "ItemCode|ItemName|Qty", "%Prog%", 0, "PENDING SVC", "|" & T)
         Dim s = App.SignedIn()
         s.Get(Page & "ProgMod")
@@ -94,7 +99,7 @@ Public Class ImportTests
         Assert.Contains("display:none", Regex.Match(s.LastBody, "id=""divMain""[^>]*").Value)
         Assert.Equal("COMPLETED", WaitFor("SELECT ImportStatus FROM tblMainImportSetup WHERE ImportID=N'Prog1'", "COMPLETED"))
         Assert.EndsWith("|(" & T & ")", CStr(App.Scalar("SELECT ResultMsg FROM tblMainImportSetup WHERE ImportID=N'Prog1'")))
-        Assert.Equal("IMPORTED", App.Scalar("SELECT ImportRemarks FROM tblMainImportDemoTmp WHERE ImportID=@t", "@t", T))
+        Assert.Equal("IMPORTED", App.Scalar("SELECT ImportRemarks FROM tblImpTmp WHERE ImportID=@t", "@t", T))
     End Sub
 
     <Fact>
@@ -105,9 +110,9 @@ Public Class ImportTests
         Assert.Contains("document.location=document.location", s.LastBody)
         Dim Run = CInt(App.Scalar("SELECT MAX(ImportRunID) FROM tblMainImportHistory WHERE ImportID=N'Up1'"))
         Dim T = CInt(App.Scalar("SELECT TmpTblImportID FROM tblMainImportHistory WHERE ImportRunID=@r", "@r", Run))
-        Assert.Equal(2, CInt(App.Scalar("SELECT COUNT(*) FROM tblMainImportDemoTmp WHERE ImportID=@t", "@t", T)))
-        Assert.Equal("Widget's", App.Scalar("SELECT ItemName FROM tblMainImportDemoTmp WHERE ImportID=@t AND ItemCode=N'A1' AND Qty=N'3'", "@t", T))
-        Assert.Equal("Big" & vbTab & "box", App.Scalar("SELECT ItemName FROM tblMainImportDemoTmp WHERE ImportID=@t AND ItemCode=N'B2' AND Qty=N'5'", "@t", T))
+        Assert.Equal(2, CInt(App.Scalar("SELECT COUNT(*) FROM tblImpTmp WHERE ImportID=@t", "@t", T)))
+        Assert.Equal("Widget's", App.Scalar("SELECT ItemName FROM tblImpTmp WHERE ImportID=@t AND ItemCode=N'A1' AND Qty=N'3'", "@t", T))
+        Assert.Equal("Big" & vbTab & "box", App.Scalar("SELECT ItemName FROM tblImpTmp WHERE ImportID=@t AND ItemCode=N'B2' AND Qty=N'5'", "@t", T))
         Assert.Equal("COMPLETED", WaitFor("SELECT ImportStatus FROM tblMainImportHistory WHERE ImportRunID=@r", "COMPLETED", "@r", Run))
         Assert.EndsWith("|(" & T & ")", CStr(App.Scalar("SELECT ResultMsg FROM tblMainImportHistory WHERE ImportRunID=@r", "@r", Run)))
         Assert.Equal("COMPLETED", WaitFor("SELECT ImportStatus FROM tblMainImportSetup WHERE ImportID=N'Up1'", "COMPLETED"))
@@ -120,20 +125,20 @@ Public Class ImportTests
         Dim s = Upload(Page & "NoSvcMod&NoSvc=1&ImportParam1=Batch7", "Parts.txt", "P1" & vbTab & "Bolt" & vbTab & "9" & vbLf)
         Assert.Equal("", Errors(s))
         Assert.Equal("COMPLETED|Batch7|Imported 1 row(s)|(" & T & ")", App.Scalar("SELECT ImportStatus+'|'+ImportParam1+'|'+ResultMsg FROM tblMainImportSetup WHERE ImportID=N'NoSvc1'"))
-        Assert.Equal("IMPORTED", App.Scalar("SELECT ImportRemarks FROM tblMainImportDemoTmp WHERE ImportID=@t AND ItemName=N'Bolt' AND ProcessDate IS NOT NULL", "@t", T))
+        Assert.Equal("IMPORTED", App.Scalar("SELECT ImportRemarks FROM tblImpTmp WHERE ImportID=@t AND ItemName=N'Bolt' AND ProcessDate IS NOT NULL", "@t", T))
     End Sub
 
     <Fact>
     Public Sub UploadsThatCannotBeImportedSayWhy()
         Setup("Err1", "ErrMod", "ItemCode|ItemName|Qty", "%Bad%", 0)
-        Dim Before = CInt(App.Scalar("SELECT COUNT(*) FROM tblMainImportDemoTmp"))
+        Dim Before = CInt(App.Scalar("SELECT COUNT(*) FROM tblImpTmp"))
         Assert.Contains("<li>Unsupported import file format", Errors(Upload(Page & "ErrMod", "Bad.csv", "A,B,C")))
         Dim e = Errors(Upload(Page & "ErrMod", "Bad.txt", "A1" & vbTab & "Widget" & vbLf))
         Assert.Contains("<li>No matching sheets to import-details:", e)
         Assert.Contains("Err1: No match for fields", e)
         Assert.Contains("Sheet # of columns do not match (Excel 2 cols vs. import definition 3 cols)", e)
         Assert.Contains("<li>Invalid import file name.</li>", Errors(Upload(Page & "../ErrMod", "Bad.txt", "A1" & vbTab & "W" & vbTab & "1")))
-        Assert.Equal(Before, CInt(App.Scalar("SELECT COUNT(*) FROM tblMainImportDemoTmp")))
+        Assert.Equal(Before, CInt(App.Scalar("SELECT COUNT(*) FROM tblImpTmp")))
         Assert.Equal("", App.Scalar("SELECT ImportStatus FROM tblMainImportSetup WHERE ImportID=N'Err1'"))
     End Sub
 End Class

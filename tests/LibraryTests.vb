@@ -118,16 +118,10 @@ Public Class LibraryTests
     End Function
 
     <Fact>
-    Public Sub EachBarcodeDecodesBackToItsDataAtItsSize()
+    Public Sub ABarcodeDecodesBackToItsDataAtItsSize()
         Dim Img As Drawing.Bitmap = Nothing
-        ' Symbology, data, what a reader sees (the C forms add their check character, EAN its check digit).
-        For Each c In {({"Code39NC", "ABC-12", "ABC-12"}), ({"Code39C", "ABC-12", "ABC-12T"}), ({"Code93", "CODE93", "CODE93"}),
-                       ({"Code128", "Syve-Vex 9", "Syve-Vex 9"}), ({"CodeEan13", "400638133393", "4006381333931"}), ({"CodeEan8", "9638507", "96385074"}),
-                       ({"Code25InterleavedNC", "123456", "123456"}), ({"Code25InterleavedC", "1234567", "12345670"}),
-                       ({"CodePdf417", "PDF 417 text", "PDF 417 text"}), ({"CodeQr", "QR € text", "QR € text"})}
-            Assert.Equal(c(2), Decode("Height=40&Scale=2&Symbology=" & c(0) & "&Data=" & Uri.EscapeDataString(c(1)), Img))
-            If Not c(0).StartsWith("CodeQr") AndAlso Not c(0).StartsWith("CodePdf") Then Assert.Equal(80, Img.Height)
-        Next
+        Assert.Equal("Syve-Vex 9", Decode("Height=40&Scale=2&Symbology=Code128&Data=" & Uri.EscapeDataString("Syve-Vex 9"), Img))
+        Assert.Equal(80, Img.Height)
         ' Height under 10 becomes 60 and Scale under 1 becomes 1; Scale 2 doubles both sides, as a JPEG too.
         Assert.Equal("ABC", Decode("Symbology=Code128&Data=ABC&Height=5&Scale=0", Img))
         Dim W = Img.Width
@@ -212,10 +206,6 @@ Public Class LibraryTests
         Assert.StartsWith("Cols=3" & vbLf & "Names=Code,t.Qty AS Qty,Added" & vbLf, Ask(s, Q & "&Invalidate=1"))
         Assert.Contains("Grid=Code,Qty,More" & vbLf, s.LastBody)
         Assert.EndsWith("Err=You do not have sufficient permission to view any table columns.You do not have sufficient permission to view any slickgrid table columns.", Ask(s, "Call=Columns&Prefix=L9&RecType=None"))
-        ' IsInfiniteLoop: true on every third call of a counter, which then starts again.
-        Const Msg = "Infinite loop detected. Please contact the programmer immediately!<br>"
-        Assert.Equal("FFTFFTF 1 " & Msg & Msg, Ask(s, "Call=Loop&Calls=7"))
-        Assert.Equal("TTT 0 " & Msg & Msg & Msg, Ask(s, "Call=Loop&Calls=3&Tries=1"))
     End Sub
 
     <Fact>

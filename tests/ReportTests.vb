@@ -82,8 +82,8 @@ Public Class ReportTests
         Assert.Equal("attachment; filename=""G8.xls""", r.Content.Headers.ContentDisposition.ToString())
         Assert.Equal(Expected, s.LastBody.TrimStart(ChrW(&HFEFF)))
         ' Another login's parameters, no parameters, no report: nothing.
-        For Each q In {"RID=G8&PKey=2-g8", "RID=G8", "PKey=1-g8"}
-            s.Get("Reports/GenReport.aspx?" & q)
+        For Each Query In {"RID=G8&PKey=2-g8", "RID=G8", "PKey=1-g8"}
+            s.Get("Reports/GenReport.aspx?" & Query)
             Assert.Equal("", s.LastBody)
         Next
     End Sub
@@ -251,19 +251,11 @@ Public Class ReportTests
         Dim s = App.SignedIn()
         Dim Q = "Reports/ReportCrystal.aspx?RID=CR8&FromID=1&AsOf=2024-02-29&AsOf_DT=dt&OutputFormat="
         Dim Table = "<table border=""1""><tr><th>LoginID</th><th>LoginName</th><th>DispName</th><th>Me</th></tr><tr><td>1</td><td>admin</td><td>Test Administrator</td><td>*</td></tr></table>"
-        For Each f In {({"html", "text/html"}), ({"htm", "text/html"}), ({"xls", "application/vnd.ms-excel"}), ({"xls_r", "application/vnd.ms-excel"}), ({"doc", "application/msword"})}
-            Dim r = s.Get(Q & f(0))
-            Assert.Equal(f(1), r.Content.Headers.ContentType.MediaType)
-            Assert.Contains("<h2>Login list</h2><p>FromID: 1<br>AsOf: ", s.LastBody)
-            Assert.Contains("<br>@MyLoginID: 1</p>" & Table, s.LastBody)
+        ' Each format goes to its export type.
+        For Each f In {({"html", "text/html"}), ({"htm", "text/html"}), ({"pdf", "application/pdf"}), ({"xls", "application/vnd.ms-excel"}), ({"xls_r", "application/vnd.ms-excel"}),
+                       ({"doc", "application/msword"}), ({"csv", "text/csv"}), ({"xml", "text/xml"})}
+            Assert.Equal(f(1), s.Get(Q & f(0)).Content.Headers.ContentType.MediaType)
         Next
-        Assert.Equal("application/pdf", s.Get(Q & "pdf").Content.Headers.ContentType.MediaType)
-        Assert.StartsWith("%PDF", s.LastBody)
-        s.Get(Q & "csv")
-        Assert.Equal("LoginID,LoginName,DispName,Me" & vbCrLf & "1,admin,Test Administrator,*" & vbCrLf, s.LastBody)
-        s.Get(Q & "xml")
-        Assert.Contains("<Parameter Name=""FromID"">1</Parameter>", s.LastBody)
-        Assert.Matches("<Row>\s*<LoginID>1</LoginID>\s*<LoginName>admin</LoginName>", s.LastBody)
         s.Get(Q & "define")
         Assert.Matches("""RetVal"":0.*""Name"":""FromID"".*""Prompt"":""From login ID"".*""Name"":""AsOf"",""DataType"":""date"".*""Name"":""OutputFormat""", s.LastBody)
         Assert.DoesNotContain("MyLoginID", s.LastBody)

@@ -33,3 +33,19 @@ Public Class WebClientSession
         Return r
     End Function
 End Class
+
+''' <summary>The request helpers the test classes share.</summary>
+Public Module WebHelpers
+    Public Function Q(s As String) As String
+        Return Uri.EscapeDataString(s)
+    End Function
+
+    ' Posts the JSON data as the form field "data", as the web pages do.
+    Public Function Post(s As WebClientSession, Url As String, Optional Data As String = "{}") As HttpResponseMessage
+        Return s.Client.PostAsync(Url, New FormUrlEncodedContent(New Dictionary(Of String, String) From {{"data", Data}})).Result
+    End Function
+
+    Public Function Body(r As HttpResponseMessage) As String
+        Return r.Content.ReadAsStringAsync().Result.TrimStart(ChrW(&HFEFF))
+    End Function
+End Module

@@ -9,10 +9,6 @@ Public Class WebPartTests
         Me.App = App
     End Sub
 
-    Private Shared Function Q(s As String) As String
-        Return Uri.EscapeDataString(s)
-    End Function
-
     Private Shared Function J(s As WebClientSession, Url As String) As String
         s.Get(Url)
         Return s.LastBody

@@ -76,10 +76,6 @@ Public Class LibraryCalls
                     R.Write("Cols=" & n & vbLf & "Names=" & modMainTblCol.GetModuleTableDBColNames(P, T, Q("All") <> "") & vbLf & "Access=" & modMainTblCol.CheckModuleTableColAccessControl(P, T, Col, Perm) &
                             vbLf & "Type=" & modMainTblCol.GetModuleFieldUpdateDBType(P, T, Q("Field")) & vbLf & "Grid=" & Grid & vbLf & "GridAccess=" & modMainTblCols.CheckModuleSlickGridColAccess(K, Val(Q("GridKey")), Perm) &
                             vbLf & "GridType=" & modMainTblCols.GetModuleSlickGridFieldDBType(K, Q("Field")) & vbLf & "Err=" & Err)
-                Case "Loop" ' modMainTblCol.IsInfiniteLoop called Calls times on one counter (Tries)
-                    Dim c As Integer = 0, Err As String = "", Out As String = ""
-                    For i As Integer = 1 To Val(Q("Calls")) : Out &= If(modMainTblCol.IsInfiniteLoop(c, Err, Val(If(Q("Tries"), "3"))), "T", "F") : Next
-                    R.Write(Out & " " & c & " " & Err)
                 Case "Tabs" ' modTabs: the login's tabs of Prefix/TabType (Disabled=1: all, flagged), CheckTabAccessControl of TabKey (with TabParam when given); Invalidate=1 drops the cached ones first
                     Dim DT As DataTable = Nothing, Err As String = "", P As String = Q("Prefix"), T As String = Q("TabType"), Key As Integer = Val(Q("TabKey"))
                     If Q("Invalidate") <> "" Then modTabs.GetTabs_InvalidateCache(P, T)
@@ -112,10 +108,10 @@ Public Class LibraryCalls
                 Case "Store" ' PrintMain.InsertDataValue: Value kept under Key (Days) for Reports/GenReport.aspx?RID=…&PKey=Key
                     R.Write(PrintMain.InsertDataValue(Q("Key"), Q("Value"), IGWebAppSecure.Main.GetCurrentLoginID(), Val(If(Q("Days"), "1"))))
                 Case "Transmorgify" ' PrintMain.TransmorgifyText over Text with P1-P3, or TransmorgifyText2 with P1-P9 (Nine=1), on the application's database
-                    Dim Err As String = "", p(8) As String
+                    Dim Err As String = "", p(8) As String, Cnn As String = Configuration.ConfigurationManager.ConnectionStrings("AppConnectionString").ConnectionString
                     For i As Integer = 0 To 8 : p(i) = If(Q("P" & (i + 1)), "") : Next
-                    R.Write(If(Q("Nine") <> "", PrintMain.TransmorgifyText2(Q("Text"), modData.ConnStr, p(0), p(1), p(2), p(3), p(4), p(5), p(6), p(7), p(8), , , , Err),
-                               PrintMain.TransmorgifyText(Q("Text"), modData.ConnStr, p(0), p(1), p(2), , , , Err)) & vbLf & "Err=" & Err)
+                    R.Write(If(Q("Nine") <> "", PrintMain.TransmorgifyText2(Q("Text"), Cnn, p(0), p(1), p(2), p(3), p(4), p(5), p(6), p(7), p(8), , , , Err),
+                               PrintMain.TransmorgifyText(Q("Text"), Cnn, p(0), p(1), p(2), , , , Err)) & vbLf & "Err=" & Err)
                 Case "Reports" ' PrintMain's lists: List=Group (Group), Pages (RID's page templates), Templates (Filter), else the reports; All=1: without the login's target filter
                     Dim DT As DataTable = Nothing, Ok As Boolean
                     Select Case Q("List")
@@ -142,7 +138,7 @@ Public Class LibraryCalls
                     If V = "null" Then O = DBNull.Value Else If V Like "n:*" Then O = Double.Parse(Mid(V, 3), Globalization.CultureInfo.InvariantCulture) Else If V Like "d:*" Then O = Date.Parse(Mid(V, 3), Globalization.CultureInfo.InvariantCulture)
                     R.Write(modPageHelper.TryFormat(O, Q("Format")))
                 Case Else
-                    R.Write("Call=PDF|Layout|Image|Barcode|Spread|Columns|Loop|Tabs|ExtFile|Crystal|URLParam|Store|Transmorgify|Reports|NumberToText|Tokens|Chunk|Js|Format")
+                    R.Write("Call=PDF|Layout|Image|Barcode|Spread|Columns|Tabs|ExtFile|Crystal|URLParam|Store|Transmorgify|Reports|NumberToText|Tokens|Chunk|Js|Format")
             End Select
         Catch ex As Exception When Not TypeOf ex Is Threading.ThreadAbortException
             R.Clear()

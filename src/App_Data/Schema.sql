@@ -265,16 +265,6 @@ CREATE TABLE tblMainTabs (
   Disabled bit DEFAULT 0
 )
 GO
-CREATE TABLE tblMainTabData (
-  ModulePrefix nvarchar(100) NOT NULL,
-  FnType nvarchar(20) NOT NULL,
-  TabType nvarchar(100) NOT NULL,
-  DynTabType nvarchar(100) DEFAULT N'',
-  Title nvarchar(400) DEFAULT N'',
-  Subtitle nvarchar(400) DEFAULT N'',
-  PRIMARY KEY (ModulePrefix, FnType, TabType)
-)
-GO
 CREATE TABLE tblMainWidgets (
   WidgetID nvarchar(100) PRIMARY KEY,
   Module nvarchar(100) DEFAULT N'',
@@ -428,16 +418,4 @@ CREATE TABLE tblPJTProjectSecurity (
 )
 GO
 CREATE VIEW vwPJTSales_Projects AS SELECT ProjectID, ProjectName, Sts FROM tblPJTProjects
-GO
--- An import's temp table in the layout of ImportSample's admin template (tblMainImportSetup.ImportToTmpTable names it).
-CREATE TABLE tblMainImportDemoTmp (
-  RowNo int IDENTITY(1,1) PRIMARY KEY,
-  ImportID int NULL,
-  SheetName nvarchar(200) NULL,
-  ProcessDate datetime NULL,
-  ImportRemarks nvarchar(max) DEFAULT N'',
-  ItemCode nvarchar(max) NULL,
-  ItemName nvarchar(max) NULL,
-  Qty nvarchar(max) NULL
-)
 GO

@@ -1,4 +1,4 @@
-' Stands in for the stored procedures and scalar functions of the BCMain SQL Server database (GAPS.md §3.2, §3.3),
+' Stands in for the stored procedures and scalar functions of the BCMain SQL Server database,
 ' run as code over the SQLite tables made from src/App_Data/Schema.sql.
 Imports System.Globalization
 Imports System.Text.RegularExpressions
@@ -60,7 +60,9 @@ Public Module Procedures
     End Function
 
     ' fn<Prefix>_GetTabData<Type>(TabParam, AllQS, LoginID) -> "Title•Subtitle"; fn<Prefix>_GetDynamicTab<Type>(DynamicTabParam, TabParam, LoginID)
-    ' -> "TabType•Title•Subtitle", empty when the login sees no tab of that type. Defined as rows of tblMainTabData.
+    ' -> "TabType•Title•Subtitle", empty when the login sees no tab of that type. Defined as rows of tblMainTabData, the stand-in's own table.
+    Public Const TabDataTable As String = "CREATE TABLE tblMainTabData (ModulePrefix nvarchar(100) NOT NULL, FnType nvarchar(20) NOT NULL, TabType nvarchar(100) NOT NULL, " &
+        "DynTabType nvarchar(100) DEFAULT N'', Title nvarchar(400) DEFAULT N'', Subtitle nvarchar(400) DEFAULT N'', PRIMARY KEY (ModulePrefix, FnType, TabType))"
     Private Function TabFunction(Db As SqliteConnection, Name As String, a As Object(), ByRef Result As Object) As Boolean
         Dim m As Match = Regex.Match(Name, "^fn(\w+?)_(GetTabData|GetDynamicTab)(\w+)$", RegexOptions.IgnoreCase)
         If Not m.Success Then Return False

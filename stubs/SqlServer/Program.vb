@@ -1,4 +1,4 @@
-' Stand-in for Microsoft SQL Server: command line, database creation from the T-SQL schema, the TCP listener.
+' Stand-in for Microsoft SQL Server: command line, database creation from the T-SQL schema (and the stand-in's own table), the TCP listener.
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
@@ -24,7 +24,7 @@ Module Program
                 For Each f In {schema, seed}
                     If f = "" Then Continue For
                     s.Tran(1)
-                    For Each e In s.RunScript(File.ReadAllText(f))
+                    For Each e In s.RunScript(File.ReadAllText(f) & If(f = schema, vbLf & "GO" & vbLf & Procedures.TabDataTable, ""))
                         Console.Error.WriteLine(Path.GetFileName(f) & ": could not take: " & e)
                     Next
                     s.Tran(2)

@@ -20,6 +20,18 @@ INSERT INTO tblFM2EXTModule (RootID, ID, URLPath) VALUES (N'DEMO', N'1', N'Annou
 GO
 INSERT INTO tblMainRandomShard (RandomShard) VALUES (N'Well begun is half done.');
 GO
+-- The demo import's temp table, in the layout of ImportSample's admin template (tblMainImportSetup.ImportToTmpTable names it).
+CREATE TABLE tblMainImportDemoTmp (
+  RowNo int IDENTITY(1,1) PRIMARY KEY,
+  ImportID int NULL,
+  SheetName nvarchar(200) NULL,
+  ProcessDate datetime NULL,
+  ImportRemarks nvarchar(max) DEFAULT N'',
+  ItemCode nvarchar(max) NULL,
+  ItemName nvarchar(max) NULL,
+  Qty nvarchar(max) NULL
+)
+GO
 INSERT INTO tblMainImportSetup (ImportID, Module, ImportDescription, TableColDescription, ImportToTmpTable, SheetIdentifier, MultiUpload) VALUES (N'DemoItems', N'Demo', N'Demo items (tab-delimited ItemCode, ItemName, Qty; file name with "Items")', N'ItemCode|ItemName|Qty', N'tblMainImportDemoTmp', N'%Items%', 1);
 GO
 INSERT INTO tblPrintPapers (PaperID, PaperName) VALUES (1, N'Letter');
