@@ -575,13 +575,13 @@ Public Class Session
         Q("CREATE TEMP TABLE sqlsrv_is_tables(TABLE_CATALOG nvarchar(128), TABLE_SCHEMA nvarchar(128) COLLATE NOCASE, TABLE_NAME nvarchar(128) COLLATE NOCASE, TABLE_TYPE varchar(10))")
         Q("CREATE TEMP TABLE sqlsrv_is_columns(TABLE_CATALOG nvarchar(128), TABLE_SCHEMA nvarchar(128) COLLATE NOCASE, TABLE_NAME nvarchar(128) COLLATE NOCASE, COLUMN_NAME nvarchar(128) COLLATE NOCASE, ORDINAL_POSITION int, COLUMN_DEFAULT nvarchar(4000), IS_NULLABLE varchar(3), DATA_TYPE nvarchar(128) COLLATE NOCASE, CHARACTER_MAXIMUM_LENGTH int, NUMERIC_PRECISION tinyint, NUMERIC_SCALE int)")
         Dim tabs As New List(Of String())
-        Using r = New SqliteCommand("SELECT name, type FROM main.sqlite_master WHERE type IN ('table','view') AND name NOT LIKE 'sqlite%'", Db).ExecuteReader()
+        Using c As New SqliteCommand("SELECT name, type FROM main.sqlite_master WHERE type IN ('table','view') AND name NOT LIKE 'sqlite%'", Db), r = c.ExecuteReader()
             While r.Read : tabs.Add({r.GetString(0), r.GetString(1)}) : End While
         End Using
         For Each t In tabs
             Q("INSERT INTO sqlsrv_is_tables VALUES('SyveVex','dbo',@p0,@p1)", t(0), If(t(1) = "table", "BASE TABLE", "VIEW"))
             Dim cols As New List(Of Object())
-            Using r = New SqliteCommand("PRAGMA table_info([" & t(0) & "])", Db).ExecuteReader()
+            Using c As New SqliteCommand("PRAGMA table_info([" & t(0) & "])", Db), r = c.ExecuteReader()
                 While r.Read : cols.Add({r.GetValue(1), ToStr(r.GetValue(2)), r.GetValue(3), r.GetValue(4)}) : End While
             End Using
             For c = 0 To cols.Count - 1
