@@ -34,9 +34,9 @@ Public Class ExportXLSX
 
         Dim strRetVal As String
         Dim strRetMsg As String
-        Dim strSQLBase As String = NZStr(context.Request.QueryString("PartSQL"), "")
+        Dim strSQLBase As String = WebPartParam(context, "PartSQL")
         If Len(strSQLBase) = 0 Then
-            strSQLBase = NZStr(context.Request.QueryString("Action"), "")
+            strSQLBase = WebPartParam(context, "Action")
         End If
 
 
@@ -339,7 +339,7 @@ ProcessRequestError:
 
             'prepare the SQL Output
             If Len(strColList) > 0 Then
-                SQL = "SELECT TOP " & dtop & " " & strColList & " FROM " & SQLBase
+                SQL = "SELECT " & IIf(dtop > 0, "TOP " & dtop & " ", "") & strColList & " FROM " & SQLBase
                 If Len(strWhereCriteria) > 0 Then
                     SQL = SQL & " WHERE " & strWhereCriteria
                 End If

@@ -13,7 +13,7 @@ Public Class HTMLPart
         If Not PreprocessWebPart(context, SecEnv, True, False, False) Then Return
         context.Response.ContentType = "text/html"
         context.Response.AppendHeader("charset", "UTF-8")
-        context.Response.Write(context.Request.QueryString("HTMLPart"))
+        context.Response.Write(WebPartParam(context, "HTMLPart"))
         Return
 L0:
         modMain.ModuleLog("Error in BCMain.HTMLPart.ashx.ProcessRequest() : " & Err.Number & ", Description: " & Err.Description & ", Error: " & Err.ToString, SeverityLvl.ErrorNotify, False, False)

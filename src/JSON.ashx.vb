@@ -96,7 +96,7 @@ Public Class JSON
                         colDefDic.Add("name", CStr(DR("UIColName")))
                         colDefDic.Add("field", ParseDBColName(DR("DBColName")))
 
-                        Dim UIFormatter As String = DR("UIFormatter")
+                        Dim UIFormatter As String = NZStr(DR("UIFormatter"), "")
                         If Len(UIFormatter) > 0 Then colDefDic.Add("formatter", UIFormatter)
 
                         colDefDic.Add("width", UIColWidth)
@@ -107,10 +107,10 @@ Public Class JSON
                         Dim UIColMaxWidth As Integer = NZInt(DR("UIColMaxWidth"), 0)
                         If UIColMaxWidth > 0 Then colDefDic.Add("maxWidth", UIColMaxWidth)
 
-                        Dim UIEditor As String = DR("UIEditor")
+                        Dim UIEditor As String = NZStr(DR("UIEditor"), "")
                         If NZInt(DR("ReadOnly"), 0) = 0 AndAlso Len(UIEditor) > 0 Then colDefDic.Add("editor", UIEditor)
 
-                        Dim UIOthParams As String = DR("UIOthParams")
+                        Dim UIOthParams As String = NZStr(DR("UIOthParams"), "")
                         If Len(UIOthParams) > 0 Then
                             Dim UIOthParamAry() As String = Split(UIOthParams, "•")
                             For i = 0 To UBound(UIOthParamAry)
@@ -273,7 +273,7 @@ ErrorHandler:
 
         Dim DT As DataTable = Nothing
         'Get table
-        Dim strSQL As String = "SELECT TOP 1000 * FROM " & modData.SanitizeField(NZStr(Data.TblName, ""), 30, True)
+        Dim strSQL As String = "SELECT TOP 1000 * FROM " & modData.SanitizeField(WebPartParam(HttpContext.Current, "TblName"), 30, True)
 
         'Do WHERE clause
         If modJSON.HasProperty(Data, "LookupCat") And modJSON.HasProperty(Data, "LookupKey") Then

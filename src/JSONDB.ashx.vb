@@ -114,10 +114,10 @@ L0:
 
         ModuleLog("ProcessAsyncSQL New Request", SeverityLvl.DebugInfo, True, False)
 
-        Dim PartSQL As String = context.Request.QueryString("PartSQL")
+        Dim PartSQL As String = WebPartParam(context, "PartSQL")
         If Len(PartSQL) = 0 Then
             'Backward Compatibility: look for legacy parameter Action 
-            PartSQL = NZStr(context.Request.QueryString("Action"), "")
+            PartSQL = WebPartParam(context, "Action")
         End If
 
         'Process tokens in PartSQL as TEXT
@@ -198,10 +198,10 @@ L0:
         End If
 
         'Check for Query Definition
-        Dim PartSQL As String = context.Request.QueryString("PartSQL")
+        Dim PartSQL As String = WebPartParam(context, "PartSQL")
         If Len(PartSQL) = 0 Then
             'Backward Compatibility: look for legacy parameter Action 
-            PartSQL = NZStr(context.Request.QueryString("Action"), "")
+            PartSQL = WebPartParam(context, "Action")
         End If
 
         'Replace tokens in the Query Definition

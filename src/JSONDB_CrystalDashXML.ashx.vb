@@ -22,10 +22,10 @@ Public Class JSONDB_CrystalDashXML
         End If
 
         'Check for Query Definition
-        Dim PartSQL As String = NZStr(context.Request.QueryString("PartSQL"), "")
+        Dim PartSQL As String = WebPartParam(context, "PartSQL")
         If Len(PartSQL) = 0 Then
             'Backward Compatibility: look for legacy parameter Action 
-            PartSQL = NZStr(context.Request.QueryString("Action"), "")
+            PartSQL = WebPartParam(context, "Action")
         End If
 
         Dim i As Integer

@@ -40,7 +40,7 @@ Public Class JSON_SlickGridDataProvider
         End If
 
         Dim Action As String = context.Request.QueryString("Action")
-        Dim PartSQL As String = context.Request.QueryString("PartSQL")
+        Dim PartSQL As String = WebPartParam(context, "PartSQL")
 
         Dim SQL As String = ProcessStrTokensSlickGrid(PartSQL, ModData, ModKey, DbColNames)
 

@@ -11,8 +11,8 @@ Public Class Proxy
             Exit Sub
         End If
 
-        ' Retrieve the resource Url from the request. 
-        Dim resourceUrl As String = context.Request.QueryString("ResourceURL")
+        ' Retrieve the resource Url from the web part. 
+        Dim resourceUrl As String = WebPartParam(context, "ResourceURL")
         If Len(resourceUrl) = 0 Then
             context.Response.StatusCode = 403
             context.Response.End()
@@ -53,10 +53,16 @@ Public Class Proxy
             Dim s As System.IO.Stream = resourceRequest.GetRequestStream()
             s.Write(b, 0, intLen)
             s.Flush()
+            s.Close()
         End If
 
         ' Retrieve the response from the remote resource. 
-        Dim resourceResponse As HttpWebResponse = resourceRequest.GetResponse()
+        Dim resourceResponse As HttpWebResponse
+        Try
+            resourceResponse = resourceRequest.GetResponse()
+        Catch ex As WebException When ex.Response IsNot Nothing
+            resourceResponse = ex.Response
+        End Try
 
         ' Copy the remote resource's response 
         ' properties to the current response object. 

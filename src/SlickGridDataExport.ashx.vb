@@ -38,9 +38,9 @@ Public Class SlickGridDataExport
             Exit Sub
         End If
 
-        Dim rawSQL As String = modData.NZStr(context.Request.QueryString("PartSQL"), "")
+        Dim rawSQL As String = WebPartParam(context, "PartSQL")
         If Len(rawSQL) <= 0 Then    'Untill these are fixed, alternate is to __Action
-            rawSQL = modData.NZStr(context.Request.QueryString("Action"), "")
+            rawSQL = WebPartParam(context, "Action")
         End If
         If bDefine = True Then
             Dim dtParamDefns As New DataTable

@@ -49,26 +49,22 @@ Module modData
     Select Case dbtyp
       Case DBType.DBInt, DBType.DBShort, DBType.DBNumeric, DBType.DBBigInt, _
             DBType.DBDecimal, DBType.DBDecimal2, DBType.DBDecimal3, DBType.DBFloat
-        If InStr(str, "''") <= 0 Then
-          If Not IsNumeric(str) Then
-            Call ModuleLog("modDatabase.SQLQuotes(" & str & ", " & CStr(dbtyp) & ") Possible sqlinject", modLogging.SeverityLvl.ErrorNotify)
-            Return "NULL"
-          End If
+        If Not IsNumeric(str) Then
+          Call ModuleLog("modDatabase.SQLQuotes(" & str & ", " & CStr(dbtyp) & ") Possible sqlinject", modLogging.SeverityLvl.ErrorNotify)
+          Return "NULL"
         End If
       Case DBType.DBString, DBType.DBStringN, DBType.DBGuid
         If Trim(str) = "NULL" Then
           str = ""
         End If
-        If InStr(str, "''") <= 0 Then
-          str = Replace(CStr(str), "'", "''")
-        End If
+        str = Replace(CStr(str), "'", "''")
         str = "'" & Replace(str, ";", "") & "'"
         If Not dbtyp = DBType.DBStringN Then
-          If InStr(str, "N'") > 0 Then
-            str = Replace(str, "N'", "'", 1, -1, CompareMethod.Text)
+          If InStr(str, "N'") = 1 Then
+            str = Mid(str, 2)
           End If
         Else
-          If Not InStr(str, "N'") > 0 Then
+          If Not InStr(str, "N'") = 1 Then
             str = "N" & str
           End If
         End If
@@ -123,7 +119,7 @@ Module modData
 
     Select Case ReturnType
       Case 3
-        ConnectToDBAndExec = ExecSQLGetMaxID()
+        DT = ExecSQLGetMaxID()
       Case 2
         ErrNum = ExecSQLScalar(SQLStr, ErrMsg)
         If ErrNum Then

@@ -208,6 +208,7 @@ Public Module modJSON
       Client.Remove("WebPartID") : Client.Remove("SecretKey")
       If Client.Count > 0 Then context.Items("WebPartQS") = "?" & Client.ToString()
       For Each k As String In Part.AllKeys : Client(k) = Part(k) : d(k) = Part(k) : Next
+      context.Items("WebPartParams") = Part
       context.RewritePath(Req.FilePath, Req.PathInfo, Client.ToString())
       LogRequest = LogRequest OrElse (Len(NZStr(WP("LogType"))) > 0 AndAlso NZStr(WP("LogType")) <> "0")
 
@@ -224,6 +225,12 @@ Public Module modJSON
     If LogRequest Then modLogging.Log("WebPart", WebPartID & ": " & Req.HttpMethod & " " & Req.RawUrl, modLogging.SeverityLvl.InfoOnly)
     Data = d
     Return True
+  End Function
+
+  ''' <summary>A parameter of the web part that PreprocessWebPart applied, "" without one: the query a handler runs, the table it
+  ''' reads, the address it fetches or the HTML it sends is the web part's (tblSecWebParts), never the client's.</summary>
+  Public Function WebPartParam(ByVal context As HttpContext, ByVal Name As String) As String
+    Return NZStr(TryCast(context.Items("WebPartParams"), NameValueCollection)?(Name), "")
   End Function
 
 End Module

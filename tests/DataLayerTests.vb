@@ -55,5 +55,10 @@ Public Class DataLayerTests
         Assert.Equal("''", SyveVex.modData.SQLQuotes("", SyveVex.modData.DBType.DBString))
         Assert.Equal("42", SyveVex.modData.SQLQuotes("42", SyveVex.modData.DBType.DBInt))
         Assert.Equal("NULL", SyveVex.modData.SQLQuotes("1; DROP TABLE tblMainLogs", SyveVex.modData.DBType.DBInt))
+        Assert.Equal("NULL", SyveVex.modData.SQLQuotes("1''5", SyveVex.modData.DBType.DBInt))
+        ' Text that holds a doubled quote is quoted all the same; an n before a quote stays, and N text keeps its prefix.
+        Assert.Equal("N'it''''s Ann''s'", SyveVex.modData.SQLQuotes("it''s Ann's", SyveVex.modData.DBType.DBStringN))
+        Assert.Equal("'don''t'", SyveVex.modData.SQLQuotes("don't", SyveVex.modData.DBType.DBString))
+        Assert.Equal("N'DON''T'", SyveVex.modData.SQLQuotes("DON'T", SyveVex.modData.DBType.DBStringN))
     End Sub
 End Class

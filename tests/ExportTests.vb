@@ -48,7 +48,7 @@ Public Class ExportTests
                        "@a", 10D * i, "@m", New Date(2024, i, i + 1, 10, 0, 0), "@d", New Date(2024, i, i + 1), "@g", New Guid("b2a5c3e1-0000-4000-8000-00000000000" & i), "@f", i <> 2, "@t", "n" & i)
         Next
         Dim s = App.SignedIn()
-        Dim Ids = Function(Col As String, Comp As String, Val As String) Sheet1(s, XLSX & "PartSQL=tblExpTypes",
+        Dim Ids = Function(Col As String, Comp As String, Val As String) Sheet1(s, Part(App, XLSX & "PartSQL=tblExpTypes"),
             "{""SelectCols"":[""ID""],""FilterCriteria"":[{""ColName"":""" & Col & """,""Comp"":""" & Comp & """,""Val"":""" & Val & """}],""SortOrder"":[{""ColName"":""ID"",""Dirn"":""ASC""}],""__TOPXNoOfRows"":10}")
         Assert.Equal("ID;2", Ids("Name", "EQ", "Beta"))
         Assert.Equal("ID;1", Ids("Code", "LIKE", "A%"))
@@ -66,9 +66,10 @@ Public Class ExportTests
         Assert.Equal(Retry, Ids("ID", "XX", "1"))
 
         Dim All = "{""SelectCols"":[""ID"",""Name""],""FilterCriteria"":[{""ColName"":""Amt"",""Comp"":""GT"",""Val"":""5""},{""ColName"":""Flag"",""Comp"":""EQ"",""Val"":""1""}],""SortOrder"":[{""ColName"":""Name"",""Dirn"":""DESC""}]"
-        Assert.Equal("ID,Name;3,Gamma", Sheet1(s, XLSX & "PartSQL=dbo.tblExpTypes", All & ",""__TOPXNoOfRows"":1}"))
-        Assert.Equal("ID,Name;3,Gamma;1,Alpha", Sheet1(s, XLSX & "PartSQL=tblExpTypes", All & ",""__TOPXNoOfRows"":5}"))
-        Assert.Equal(Retry, Sheet1(s, XLSX & "PartSQL=tblExpTypes", "{""SelectCols"":[""Secret""],""FilterCriteria"":[],""SortOrder"":[],""__TOPXNoOfRows"":5}"))
+        Assert.Equal("ID,Name;3,Gamma", Sheet1(s, Part(App, XLSX & "PartSQL=dbo.tblExpTypes"), All & ",""__TOPXNoOfRows"":1}"))
+        Assert.Equal("ID,Name;3,Gamma;1,Alpha", Sheet1(s, Part(App, XLSX & "PartSQL=tblExpTypes"), All & ",""__TOPXNoOfRows"":5}"))
+        Assert.Equal("ID,Name;3,Gamma;1,Alpha", Sheet1(s, Part(App, XLSX & "PartSQL=tblExpTypes"), All & "}"))
+        Assert.Equal(Retry, Sheet1(s, Part(App, XLSX & "PartSQL=tblExpTypes"), "{""SelectCols"":[""Secret""],""FilterCriteria"":[],""SortOrder"":[],""__TOPXNoOfRows"":5}"))
 
         ' Define: the table's columns, through a web part.
         App.Scalar("INSERT INTO tblSecWebParts (WebPartID, HandlerURL) VALUES (N'ExpTbl', N'/ImportExport/ExportXLSX.ashx?PartSQL=tblExpTypes')")
@@ -96,17 +97,17 @@ Public Class ExportTests
         r = Post(s, XLSX & "WebPartID=ExpTok&Filename=" & Q("t_{{@@LoginID}}_{{@@Username}}.txt"), "{""n"":5}")
         Assert.Equal("t_1_admin.txt", FileOf(r))
         Assert.Equal("N" & vbTab & "L" & vbCrLf & "5" & vbTab & "1" & vbCrLf, Body(r))
-        r = Post(s, XLSX & "SN2=Second&Filename=plain&PartSQL=" & Q("SELECT 1 AS A; SELECT N'b' AS B"))
+        r = Post(s, Part(App, XLSX & "SN2=Second&Filename=plain&PartSQL=" & Q("SELECT 1 AS A; SELECT N'b' AS B")))
         Assert.Equal("plain.xlsx", FileOf(r))
         Assert.Equal("Sheet1=A;1|Second=B;b", Book(r))
         ' A first result set with ExportFilename and SN1…: the file's name and the next sets' sheet names.
-        r = Post(s, XLSX & "SN2=FromQS&PartSQL=" & Q("SELECT Description AS ExportFilename, N'First' AS SN1 FROM tblMainLookup WHERE LookupCat=N'ExpTest'; SELECT 1 AS A, N'x,y' AS B; SELECT 2 AS C"))
+        r = Post(s, Part(App, XLSX & "SN2=FromQS&PartSQL=" & Q("SELECT Description AS ExportFilename, N'First' AS SN1 FROM tblMainLookup WHERE LookupCat=N'ExpTest'; SELECT 1 AS A, N'x,y' AS B; SELECT 2 AS C")))
         Assert.Equal("Rep_" & Today.ToString("ddMMyyyy") & "_1.xlsx", FileOf(r))
         Assert.Equal("First=A,B;1,x,y|FromQS=C;2", Book(r))
-        r = Post(s, XLSX & "PartSQL=" & Q("SELECT N'n.csv' AS ExportFilename, N'No_Column_Names' AS SN1; SELECT 1 AS A, N'x,y' AS B"))
+        r = Post(s, Part(App, XLSX & "PartSQL=" & Q("SELECT N'n.csv' AS ExportFilename, N'No_Column_Names' AS SN1; SELECT 1 AS A, N'x,y' AS B")))
         Assert.Equal("1,""x,y""" & vbCrLf, Body(r))
 
-        Dim Reply = Function(Sql As String) Body(Post(s, XLSX & "PartSQL=" & Q(Sql)))
+        Dim Reply = Function(Sql As String) Body(Post(s, Part(App, XLSX & "PartSQL=" & Q(Sql))))
         Assert.Equal("Run completed successfully. You may now close this window.", Reply("SELECT 1 AS Success, N'' AS RetMsg"))
         Assert.Equal("failed here", Reply("SELECT 0 AS Success, N'failed here' AS RetMsg"))
         Assert.Equal("An error occurred but no details were provided. Please check with your administrator.", Reply("SELECT 0 AS Success, N'' AS RetMsg"))
@@ -116,6 +117,7 @@ Public Class ExportTests
         Assert.Equal("Invalid query format....", Reply("SELECT {{missing}}"))
         Assert.Equal("Invalid query format...", Reply("SELEC 1"))
         Assert.Equal("Invalid query format..", Reply("UPDATE tblMainLookup SET Description=N'' WHERE 1=0"))
+        Assert.Equal("Invalid query format....", Body(Post(s, XLSX & "PartSQL=" & Q("SELECT 1 AS A"))))
         Assert.Contains("""RetMsg"":""Please sign in.""", Body(Post(App.NewClient(), XLSX & "PartSQL=SELECT%201")))
     End Sub
 
@@ -128,16 +130,16 @@ Public Class ExportTests
         Dim s = App.SignedIn()
         Const SG As String = "BCMain/SlickGridDataExport.ashx?"
         Dim Sql = Q("SELECT {{#Col}} FROM tblExpGridRows WHERE {{@@ModKey}}=N'ExpGrid' ORDER BY K")
-        Dim r = Post(s, SG & "Filename=" & Q("g_{{@@LoginID}}.csv") & "&PartSQL=" & Sql, "{""ModKey"":""ExpGrid"",""Col"":""D""}")
+        Dim r = Post(s, Part(App, SG & "Filename=" & Q("g_{{@@LoginID}}.csv") & "&PartSQL=" & Sql), "{""ModKey"":""ExpGrid"",""Col"":""D""}")
         Assert.Equal("g_1.csv", FileOf(r))
         Assert.Equal("D" & vbCrLf & "one" & vbCrLf & "two" & vbCrLf, Body(r))
-        Assert.Equal("Invalid query format....", Body(Post(s, SG & "PartSQL=" & Sql, "{""ModKey"":""ExpGrid"",""Col"":""Secret""}")))
-        r = Post(s, SG & "PartSQL=" & Q("SELECT N'Grid' AS ExportFilename, N'Keys' AS SN1; SELECT K FROM tblExpGridRows ORDER BY 1"), "{""ModKey"":""ExpGrid""}")
+        Assert.Equal("Invalid query format....", Body(Post(s, Part(App, SG & "PartSQL=" & Sql), "{""ModKey"":""ExpGrid"",""Col"":""Secret""}")))
+        r = Post(s, Part(App, SG & "PartSQL=" & Q("SELECT N'Grid' AS ExportFilename, N'Keys' AS SN1; SELECT K FROM tblExpGridRows ORDER BY 1")), "{""ModKey"":""ExpGrid""}")
         Assert.Equal("Grid.xlsx", FileOf(r))
         Assert.Equal("Keys=K;K1;K2", Book(r))
-        Assert.Equal("m<br/>" & vbCrLf & "Data: d", Body(Post(s, SG & "PartSQL=" & Q("SELECT 1 AS RetVal, N'm' AS RetMsg, N'd' AS RetData"), "{""ModKey"":""ExpGrid""}")))
-        Assert.Equal("grid says no", Body(Post(s, SG & "PartSQL=" & Q("SELECT 0 AS Success, N'grid says no' AS RetMsg"), "{""ModKey"":""ExpGrid""}")))
-        Assert.Equal("Invalid query format...", Body(Post(s, SG & "PartSQL=SELEC%201", "{""ModKey"":""ExpGrid""}")))
+        Assert.Equal("m<br/>" & vbCrLf & "Data: d", Body(Post(s, Part(App, SG & "PartSQL=" & Q("SELECT 1 AS RetVal, N'm' AS RetMsg, N'd' AS RetData")), "{""ModKey"":""ExpGrid""}")))
+        Assert.Equal("grid says no", Body(Post(s, Part(App, SG & "PartSQL=" & Q("SELECT 0 AS Success, N'grid says no' AS RetMsg")), "{""ModKey"":""ExpGrid""}")))
+        Assert.Equal("Invalid query format...", Body(Post(s, Part(App, SG & "PartSQL=SELEC%201"), "{""ModKey"":""ExpGrid""}")))
         Assert.Equal("No access to grid columns.", Body(Post(s, SG & "PartSQL=SELECT%201", "{""ModKey"":""ExpNone""}")))
         s.Get(SG & "WebPartID=ExpSG&Define=1&ModKey=ExpGrid")
         Assert.Matches("""ParamList"":.*""Rows"":\[\{""Name"":""Key"",""DataType"":""varchar"",", s.LastBody)
@@ -149,11 +151,11 @@ Public Class ExportTests
     <Fact>
     Public Sub CrystalDashXMLSendsEachResultSetAsANamedVariable()
         Dim s = App.SignedIn()
-        Dim Dash = Function(Url As String, Data As String) Body(Post(s, "BCMain/JSONDB_CrystalDashXML.ashx?" & Url, Data))
+        Dim Dash = Function(Url As String, Data As String) Body(Post(s, Part(App, "BCMain/JSONDB_CrystalDashXML.ashx?" & Url), Data))
         Assert.Equal("<?xml version=""1.0"" encoding=""utf-8""?><data><variable name=""Items""><row><column>1</column><column>a&amp;b</column></row><row><column>2</column><column>x</column></row></variable>" &
                      "<variable name=""Sheet2""><row><column>1</column><column>admin</column></row></variable></data>",
                      Dash("SN1=Items&PartSQL=" & Q("SELECT 1 AS N, {{t}} AS T UNION SELECT 2, N'x' ORDER BY 1; SELECT {{@@LoginID}} AS L, {{@@Username}} AS U"), "{""t"":""a&b""}"))
-        Assert.Equal("data.xml", FileOf(Post(s, "BCMain/JSONDB_CrystalDashXML.ashx?PartSQL=SELECT%201")))
+        Assert.Equal("data.xml", FileOf(Post(s, Part(App, "BCMain/JSONDB_CrystalDashXML.ashx?PartSQL=SELECT%201"))))
         Assert.Equal("Invalid query format", Dash("PartSQL=" & Q("SELECT {{nope}}"), "{}"))
         Assert.Equal("Invalid query format.", Dash("PartSQL=" & Q("SELECT {{}}"), "{}"))
         Assert.Equal("Invalid query format..", Dash("PartSQL=" & Q("UPDATE tblMainLookup SET Description=N'' WHERE 1=0"), "{}"))

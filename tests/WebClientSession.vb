@@ -45,6 +45,13 @@ Public Module WebHelpers
         Return s.Client.PostAsync(Url, New FormUrlEncodedContent(New Dictionary(Of String, String) From {{"data", Data}})).Result
     End Function
 
+    ' Registers Url (a handler and its query) as a web part, and returns the handler's URL that names it.
+    Public Function Part(App As AppFixture, Url As String) As String
+        Dim ID = Guid.NewGuid().ToString("N")
+        App.Scalar("INSERT INTO tblSecWebParts (WebPartID, HandlerURL) VALUES (@i, @u)", "@i", ID, "@u", "/" & Url)
+        Return Split(Url, "?")(0) & "?WebPartID=" & ID
+    End Function
+
     Public Function Body(r As HttpResponseMessage) As String
         Return r.Content.ReadAsStringAsync().Result.TrimStart(ChrW(&HFEFF))
     End Function

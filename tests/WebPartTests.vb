@@ -18,8 +18,8 @@ Public Class WebPartTests
         Return Regex.Match(Json, """" & Name & """:""?([^"",}]*)").Groups(1).Value
     End Function
 
-    Private Shared Function Db(s As WebClientSession, Sql As String, Optional More As String = "") As String
-        Return J(s, "BCMain/JSONDB.ashx?PartSQL=" & Q(Sql) & More)
+    Private Function Db(s As WebClientSession, Sql As String, Optional More As String = "") As String
+        Return J(s, Part(App, "BCMain/JSONDB.ashx?PartSQL=" & Q(Sql)) & More)
     End Function
 
     <Fact>
@@ -38,12 +38,14 @@ Public Class WebPartTests
         Assert.Equal("{""RetVal"":10004,""RetMsg"":""Invalid query format."",""RetData"":""""}", Db(s, "SELECT {{missing}}"))
         Assert.Equal("{""RetVal"":10003,""RetMsg"":""Invalid query format."",""RetData"":""""}", Db(s, "SELEC 1"))
         Assert.Contains("""RetMsg"":""Please sign in.""", J(App.NewClient(), "BCMain/JSONDB.ashx?PartSQL=SELECT%201"))
+        ' The query is a web part's, never the client's own.
+        Assert.Equal("{""RetVal"":10004,""RetMsg"":""Invalid query format."",""RetData"":""""}", J(s, "BCMain/JSONDB.ashx?PartSQL=SELECT%201"))
     End Sub
 
     <Fact>
     Public Sub JSONDBRunsAsyncSQLThroughTheEventService()
         Dim s = App.SignedIn()
-        Dim Url = "BCMain/JSONDB.ashx?AsyncKey=" & Q("AK{{@@LoginID}}") & "&PartSQL=" & Q("SELECT 7 AS RetVal, N'ran ' + {{@@RequestID}} AS RetMsg")
+        Dim Url = Part(App, "BCMain/JSONDB.ashx?PartSQL=" & Q("SELECT 7 AS RetVal, N'ran ' + {{@@RequestID}} AS RetMsg")) & "&AsyncKey=" & Q("AK{{@@LoginID}}")
         Dim First = J(s, Url)
         Dim ID = Grab(First, "RequestID")
         Assert.Matches("""RetMsg"":""(Queued|Running|Completed)""", First)
@@ -62,10 +64,11 @@ Public Class WebPartTests
         App.Scalar("INSERT INTO tblSvcEventsOnDemand2 (RequestID, RequestorLoginID, RunKey, RunSQL, RunStatus) VALUES (@g, 1, N'JoinKey', N'SELECT 1', N'Running')", "@g", Waiting)
         Assert.Contains("""RetMsg"":""Running"",""RetData"":{""RequestID"":""" & Waiting.ToString(), J(s, "BCMain/JSONDB.ashx?AsyncKey=JoinKey&PartSQL=SELECT%202"))
         Dim Mine = Guid.NewGuid()
-        Assert.Contains("""RequestID"":""" & Mine.ToString(), J(s, "BCMain/JSONDB.ashx?AsyncKey=Other&RequestID=" & Mine.ToString() & "&PartSQL=SELECT%203"))
+        Assert.Contains("""RequestID"":""" & Mine.ToString(), J(s, Part(App, "BCMain/JSONDB.ashx?PartSQL=SELECT%203") & "&AsyncKey=Other&RequestID=" & Mine.ToString()))
         Assert.Contains("""RetVal"":10112", J(s, "BCMain/JSONDB.ashx?AsyncKey=K&RequestID=nope&PartSQL=SELECT%201"))
         Assert.Contains("""RetVal"":10111", J(s, "BCMain/JSONDB.ashx?AsyncKey=" & Q("{{nope}}") & "&PartSQL=SELECT%201"))
-        Assert.Contains("""RetVal"":10113", J(s, "BCMain/JSONDB.ashx?AsyncKey=K2&PartSQL=" & Q("SELECT {{nope}}")))
+        Assert.Contains("""RetVal"":10113", J(s, Part(App, "BCMain/JSONDB.ashx?PartSQL=" & Q("SELECT {{nope}}")) & "&AsyncKey=K2"))
+        Assert.Contains("""RetVal"":10113", J(s, "BCMain/JSONDB.ashx?AsyncKey=K3&PartSQL=SELECT%201"))
     End Sub
 
     <Fact>
@@ -103,12 +106,15 @@ Public Class WebPartTests
         Assert.Contains("""OthDS"":{""Status"":{""Name"":""Status"",""Cols"":[""LookupKey"",""Description""],""Rows"":[{""LookupKey"":""A"",""Description"":""Active""},{""LookupKey"":""I""", Cfg)
         Assert.Contains("""OthSettings"":{""RowHeight"":""25"",""AddSelColumn"":""1"",""ReqTimeoutMS"":""3000"",""GetDataURL"":""get.ashx""}", Cfg)
         Assert.Contains("""RetVal"":10014", J(s, "BCMain/JSON.ashx?Action=GetSlickGridConfig&ModKey=None"))
+        App.Scalar("INSERT INTO tblMainSlickGridCols (Module, DispOrder, DBColName, UIColName, UIColWidth, UIFormatter, UIEditor, UIOthParams) VALUES (N'WPTNull', 1, N'N', N'N', 50, NULL, NULL, NULL)")
+        Assert.Contains("""columns"":[{""id"":""WPTNull|", J(s, "BCMain/JSON.ashx?Action=GetSlickGridConfig&ModKey=WPTNull"))
         Assert.Matches("""WidgetID"":""WW1"".*""WidgetID"":""WW2""", J(s, "BCMain/JSON.ashx?Action=GetSearchWidgets&Module=WPT&Category=Search"))
         Assert.DoesNotContain("WW3", s.LastBody)
         Assert.Contains("""WidgetID"":""WW2""", J(s, "BCMain/JSON.ashx?Action=GetSearchWidgets&Module=WPT&ID=WW2"))
         Assert.DoesNotContain("WW1", s.LastBody)
-        Dim Lk = J(s, "BCMain/JSON.ashx?Action=GetLookup&TblName=tblMainLookup&LookupCat=" & Q("WPTGrid|Status, Nope") & "&LookupKey=I")
+        Dim Lk = J(s, Part(App, "BCMain/JSON.ashx?Action=GetLookup&TblName=tblMainLookup") & "&LookupCat=" & Q("WPTGrid|Status, Nope") & "&LookupKey=I")
         Assert.Contains("""Rows"":[{""LookupCat"":""WPTGrid|Status"",""LookupKey"":""I"",""Description"":""Inactive""}]", Lk)
+        Assert.DoesNotContain("Inactive", J(s, "BCMain/JSON.ashx?Action=GetLookup&TblName=tblMainLookup&LookupKey=I"))
         Assert.Equal("{""RetVal"":0,""RetMsg"":"""",""RetData"":""""}", J(s, "BCMain/JSON.ashx?Action=WakeEventService"))
         Assert.Contains("AJAX Error-Please retry.", J(s, "BCMain/JSON.ashx?Action=NoSuchAction"))
         App.Scalar("UPDATE tblMainLookup SET Description=N'NoSuchService' WHERE LookupCat=N'Services' AND LookupKey=N'EventService.exe'")
@@ -129,14 +135,14 @@ Public Class WebPartTests
         App.Scalar("INSERT INTO tblWPTItems (ItemID, ItemName, Secret) VALUES (1, N'a<b', N's1'), (2, N'c', N's2')")
         MakeGrid("WPTSG")
         Dim s = App.SignedIn()
-        Dim Go = Function(Action As String, Sql As String, More As String) J(s, "BCMain/JSON_SlickGridDataProvider.ashx?ModKey=WPTSG&Action=" & Action & "&PartSQL=" & Q(Sql) & More)
+        Dim Go = Function(Action As String, Sql As String, More As String) J(s, Part(App, "BCMain/JSON_SlickGridDataProvider.ashx?Action=" & Action & "&PartSQL=" & Q(Sql)) & "&ModKey=WPTSG" & More)
         Assert.Contains("""Rows"":[{""ItemID"":1,""ItemName"":""a&lt;b""},{""ItemID"":2,""ItemName"":""c""}]", Go("GetData", "SELECT ItemID, ItemName FROM tblWPTItems ORDER BY ItemID", "&SafeCharCheck=1"))
         Assert.Contains("""ItemName"":""a\u003cb""", Go("GetData", "SELECT {{#Col}} FROM tblWPTItems WHERE ItemID={{ID|int}}", "&Col=ItemName&ID=1"))
         Assert.Contains("""RetVal"":10004", Go("GetData", "SELECT {{#Col}} FROM tblWPTItems", "&Col=Secret"))
         Const Ok As String = "; SELECT N'ok' AS RetMsg, 1 AS Success, N'' AS DelIDs"
         Assert.Equal("{""RetVal"":0,""RetMsg"":""ok"",""RetData"":{""UpdIns"":{""Name"":""Table1"",""Cols"":[""ItemID"",""ItemName""],""Rows"":[{""ItemID"":3,""ItemName"":""new""}]}}}",
                      Go("AddRow", "INSERT INTO tblWPTItems (ItemID, ItemName) VALUES (3, {{Name}})" & Ok & "; SELECT ItemID, ItemName FROM tblWPTItems WHERE ItemID=3", "&Name=new"))
-        Dim Del = s.Client.PostAsync("BCMain/JSON_SlickGridDataProvider.ashx?Action=DelRow&PartSQL=" & Q("DELETE FROM tblWPTItems WHERE ItemID IN ({{IDs|int}}); SELECT N'gone' AS RetMsg, 1 AS Success, N'1•3' AS DelIDs"),
+        Dim Del = s.Client.PostAsync(Part(App, "BCMain/JSON_SlickGridDataProvider.ashx?Action=DelRow&PartSQL=" & Q("DELETE FROM tblWPTItems WHERE ItemID IN ({{IDs|int}}); SELECT N'gone' AS RetMsg, 1 AS Success, N'1•3' AS DelIDs")),
             New StringContent("{""ModKey"":""WPTSG"",""IDs"":[1,3]}", Text.Encoding.UTF8, "application/json")).Result
         Assert.Equal("{""RetVal"":0,""RetMsg"":""gone"",""RetData"":{""Del"":[""1"",""3""]}}", Del.Content.ReadAsStringAsync().Result)
         Assert.Equal("2", CStr(App.Scalar("SELECT MIN(ItemID) FROM tblWPTItems")))
@@ -151,7 +157,7 @@ Public Class WebPartTests
         Assert.Contains("""RetMsg"":""ok""", Go("UpdRowFld", Upd, "&ColID=WPTSG|" & ColKey("ItemName") & "&FldName=[ItemName]&Val=v2"))
         Assert.Contains("""RetVal"":10006", Go("UpdRowFld", Upd, "&ColID=WPTSG|" & ColKey("ItemID") & "&FldName=ItemID&Val=9"))
         Assert.Contains("""RetVal"":10006", Go("UpdRowFld", Upd, "&ColID=WPTSG|" & ColKey("ItemName") & "&FldName=ItemID&Val=9"))
-        s.Client.PostAsync("BCMain/JSON_SlickGridDataProvider.ashx?Action=UpdRowFld&PartSQL=" & Q("UPDATE tblWPTItems SET {{#FNData.FldName}}={{FNData.Val}} WHERE ItemID=2" & Ok),
+        s.Client.PostAsync(Part(App, "BCMain/JSON_SlickGridDataProvider.ashx?Action=UpdRowFld&PartSQL=" & Q("UPDATE tblWPTItems SET {{#FNData.FldName}}={{FNData.Val}} WHERE ItemID=2" & Ok)),
             New StringContent("{""ModKey"":""WPTSG"",""FNData"":{""ColID"":""WPTSG|" & ColKey("ItemName") & """,""FldName"":""ItemName"",""Val"":""v3""}}", Text.Encoding.UTF8, "application/json")).Wait()
         Assert.Equal("v3", App.Scalar("SELECT ItemName FROM tblWPTItems WHERE ItemID=2"))
 
@@ -166,7 +172,7 @@ Public Class WebPartTests
         Dim Cfg = Function(M As String) J(s, "BCMain/JSON.ashx?Action=GetSlickGridConfig&ModKey=" & M)
         Dim Rename = Sub(M As String) App.Scalar("UPDATE tblMainSlickGridCols SET UIColName=N'Renamed' WHERE Module=@m AND DBColName=N'ItemName'", "@m", M)
         For Each M In {"WPTCfgA", "WPTCfgB", "WPTCfgC"} : Cfg(M) : Rename(M) : Assert.DoesNotContain("Renamed", Cfg(M)) : Next
-        Dim Go = Function(Action As String, More As String) J(s, "BCMain/JSON_SlickGridDataProvider.ashx?ModKey=WPTCfgA&Action=" & Action & "&PartSQL=" & Q("SELECT N'' AS RetMsg, 1 AS Success, N'' AS DelIDs") & More)
+        Dim Go = Function(Action As String, More As String) J(s, Part(App, "BCMain/JSON_SlickGridDataProvider.ashx?Action=" & Action & "&PartSQL=" & Q("SELECT N'' AS RetMsg, 1 AS Success, N'' AS DelIDs")) & "&ModKey=WPTCfgA" & More)
         Go("AddRow_SGCfg", "&SGModule=WPTCfgA")
         Assert.Contains("Renamed", Cfg("WPTCfgA"))
         Go("DelRow_SGCfg", "&RowIDs=" & Q("WPTCfgB|1 WPTCfgB|2"))
@@ -236,9 +242,11 @@ Public Class WebPartTests
 
     <Fact>
     Public Sub HTMLPartAnswersItsParameterAsHTML()
-        Dim r = App.SignedIn().Client.GetAsync("BCMain/HTMLPart.ashx?HTMLPart=" & Q("<b>Hi & bye</b>")).Result
+        Dim s = App.SignedIn()
+        Dim r = s.Client.GetAsync(Part(App, "BCMain/HTMLPart.ashx?HTMLPart=" & Q("<b>Hi & bye</b>"))).Result
         Assert.Equal("text/html", r.Content.Headers.ContentType.MediaType)
         Assert.Equal("<b>Hi & bye</b>", r.Content.ReadAsStringAsync().Result)
+        Assert.Equal("", s.Client.GetStringAsync("BCMain/HTMLPart.ashx?HTMLPart=" & Q("<b>Hi</b>")).Result)
         Assert.Contains("Please sign in.", App.NewClient().Client.GetStringAsync("BCMain/HTMLPart.ashx?HTMLPart=x").Result)
     End Sub
 
@@ -252,27 +260,29 @@ Public Class WebPartTests
         Srv.Prefixes.Add("http://127.0.0.1:" & Port & "/")
         Srv.Start()
         Dim Serve = Task.Run(Sub()
-                                 For i = 1 To 2
+                                 For i = 1 To 3
                                      Dim c = Srv.GetContext()
                                      Dim Body = New IO.StreamReader(c.Request.InputStream).ReadToEnd()
                                      Dim b = Text.Encoding.UTF8.GetBytes(c.Request.HttpMethod & " " & c.Request.Url.PathAndQuery & " " & c.Request.ContentType & " " & Body)
-                                     c.Response.StatusCode = 202
+                                     c.Response.StatusCode = If(c.Request.Url.AbsolutePath = "/gone", 404, 202)
                                      c.Response.ContentType = "text/x-echo"
                                      c.Response.OutputStream.Write(b, 0, b.Length)
                                      c.Response.Close()
                                  Next
                              End Sub)
         Try
-            App.Scalar("INSERT INTO tblSecWebParts (WebPartID, HandlerURL) VALUES (N'WPTP', @u)", "@u", "/BCMain/Proxy.ashx?ResourceURL=" & Q("http://127.0.0.1:" & Port & "/res?a=1"))
             Dim s = App.SignedIn()
-            Dim r = s.Get("BCMain/Proxy.ashx?WebPartID=WPTP&q=2")
+            Dim r = s.Get(Part(App, "BCMain/Proxy.ashx?ResourceURL=" & Q("http://127.0.0.1:" & Port & "/res?a=1")) & "&q=2")
             Assert.Equal(CType(202, Net.HttpStatusCode), r.StatusCode)
             Assert.Equal("text/x-echo", r.Content.Headers.ContentType.MediaType)
             Assert.Equal("GET /res?a=1&q=2  ", s.LastBody)
-            r = s.Client.PostAsync("BCMain/Proxy.ashx?ResourceURL=" & Q("http://127.0.0.1:" & Port & "/post"), New StringContent("{""k"":1}", Text.Encoding.UTF8, "application/json")).Result
+            r = s.Client.PostAsync(Part(App, "BCMain/Proxy.ashx?ResourceURL=" & Q("http://127.0.0.1:" & Port & "/post")), New StringContent("{""k"":1}", Text.Encoding.UTF8, "application/json")).Result
             Assert.Equal("POST /post application/json; charset=utf-8 {""k"":1}", r.Content.ReadAsStringAsync().Result)
+            ' An error status comes back with its body; an address of the client's own is refused.
+            Assert.Equal(Net.HttpStatusCode.NotFound, s.Get(Part(App, "BCMain/Proxy.ashx?ResourceURL=" & Q("http://127.0.0.1:" & Port & "/gone"))).StatusCode)
+            Assert.Equal("GET /gone  ", s.LastBody)
             Assert.True(Serve.Wait(10000))
-            Assert.Equal(Net.HttpStatusCode.Forbidden, s.Get("BCMain/Proxy.ashx").StatusCode)
+            Assert.Equal(Net.HttpStatusCode.Forbidden, s.Get("BCMain/Proxy.ashx?ResourceURL=" & Q("http://127.0.0.1:" & Port & "/res")).StatusCode)
         Finally
             Srv.Stop()
         End Try
