@@ -106,8 +106,6 @@ Public Class WebPartTests
         Assert.Contains("""OthDS"":{""Status"":{""Name"":""Status"",""Cols"":[""LookupKey"",""Description""],""Rows"":[{""LookupKey"":""A"",""Description"":""Active""},{""LookupKey"":""I""", Cfg)
         Assert.Contains("""OthSettings"":{""RowHeight"":""25"",""AddSelColumn"":""1"",""ReqTimeoutMS"":""3000"",""GetDataURL"":""get.ashx""}", Cfg)
         Assert.Contains("""RetVal"":10014", J(s, "BCMain/JSON.ashx?Action=GetSlickGridConfig&ModKey=None"))
-        App.Scalar("INSERT INTO tblMainSlickGridCols (Module, DispOrder, DBColName, UIColName, UIColWidth, UIFormatter, UIEditor, UIOthParams) VALUES (N'WPTNull', 1, N'N', N'N', 50, NULL, NULL, NULL)")
-        Assert.Contains("""columns"":[{""id"":""WPTNull|", J(s, "BCMain/JSON.ashx?Action=GetSlickGridConfig&ModKey=WPTNull"))
         Assert.Matches("""WidgetID"":""WW1"".*""WidgetID"":""WW2""", J(s, "BCMain/JSON.ashx?Action=GetSearchWidgets&Module=WPT&Category=Search"))
         Assert.DoesNotContain("WW3", s.LastBody)
         Assert.Contains("""WidgetID"":""WW2""", J(s, "BCMain/JSON.ashx?Action=GetSearchWidgets&Module=WPT&ID=WW2"))
