@@ -29,7 +29,7 @@ Module modImport
 		Dim ImportOK As Boolean
 		Dim ConnString As String = String.Empty
 		Dim MainImpDT As DataTable = Nothing
-		Dim ImportExt As String = IO.Path.GetExtension(UploadedFilePath)
+		Dim ImportExt As String = LCase(IO.Path.GetExtension(UploadedFilePath))
 		strError = ""
 		ImportLog("DoImport v3 - started", 2)
 		Dim ImptModsListQuery() As String = Split(ImptMods, "|")
@@ -64,8 +64,7 @@ Module modImport
 			Return False
 		End If
 
-		' The extension comparison is case-sensitive, so ".XLSX" falls through to the
-		' unsupported-format message.
+		' The extension is compared in lower case, so ".XLSX" is read as ".xlsx".
 		If ImportExt = ".xls" Or ImportExt = ".xlsx" Or ImportExt = ".xlsm" Then
 			'using jet(xls) or ACE. (xlsx,xlsm)
 			ImportOK = _DoImportExcel(MainImpDT, UploadedFilePath, ImportExt, ImptMods, True, strError, SheetMatchCnt, SheetMatchDetails, ImportParam1, ImportParam2, ImportParam3)
@@ -123,13 +122,14 @@ Module modImport
 	End Function
 
 	''' <summary>
-	''' All tests ignore case. An empty expression matches anything, "%abc%" matches names
+	''' All tests ignore case. An empty expression or a lone "%" matches anything, "%abc%" matches names
 	''' containing abc, and "abc" must equal the whole name. For example "Sales%" matches "SalesQ1$"
 	''' but "%Sales" does not.
 	''' </summary>
 	Friend Function _CheckMatchingName(ByVal DataToMatch As String, ByVal MatchExpression As String, Optional ByVal CheckAlternate As Boolean = False) As Boolean
 		Dim bMatched As Boolean = False
-		If Len(MatchExpression) = 0 Then
+		Dim MatchExpressionAsGiven As String = MatchExpression
+		If Len(MatchExpression) = 0 Or MatchExpression = "%" Then
 			bMatched = True
 		ElseIf Left(MatchExpression, 1) = "%" And Right(MatchExpression, 1) = "%" Then
 			'do a smart search
@@ -153,7 +153,7 @@ Module modImport
 			If CheckAlternate Then
 				'we allow for dot notation to be replaced by hash (#) to accomodate some excel sheet naming, for e.g. "16.xls" can become "16#xls""
 				'note this is only changed for the expression not the datatomatch. We can do the reverse too maybe, but later.
-				MatchExpression = Replace(MatchExpression, ".", "#")
+				MatchExpression = Replace(MatchExpressionAsGiven, ".", "#")
 				If Len(MatchExpression) = 0 Then
 					bMatched = True
 				ElseIf Left(MatchExpression, 1) = "%" And Right(MatchExpression, 1) = "%" Then
@@ -279,7 +279,7 @@ Module modImport
 		If dtExcelSheetInfo Is Nothing Or dtExcelSheetInfo.Rows.Count = 0 Then
 			ImportLog("No excel sheets found in import file, please double check.", 2)
 			strError &= "<li>No excel sheets found in import file, please double check.</li>"
-			Return False
+			GoTo CleanUp
 		End If
 
 
@@ -518,6 +518,7 @@ ErrHndl:
 		gp.TextQualifier = """"c
 
 		tDT = gp.GetDataTable
+		gp.Dispose()
 		Dim tmpImpSetupQ As String
 		For Each drIS In dtIS.Rows
 			'loop thru the import setup information to match this table.
@@ -629,6 +630,7 @@ ErrHndl:
 		strError &= "<li>Error " & Err.Number & " in _DoImportTxtTab: " & System.Web.HttpUtility.HtmlEncode(Err.Description) & "</li>"
 		ImportLog("modImport->_DoImportTxtTab:" & vbCrLf & strError, 0)
 		ImportLog("modImport->_DoImportTxtTab SheetMatchDetails:" & vbCrLf & SheetMatchDetails, 0)
+		If gp IsNot Nothing Then gp.Dispose()
 	End Function
 
 	''' <summary>

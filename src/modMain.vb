@@ -161,7 +161,7 @@ ErrorHandler:
     PosMatchBack = InStrRev(Text, MatchBack, StartPosBack, CompareMethod.Text)
     IndexPos = PosMatchBack
 
-    Do Until (IndexPos <= 0)
+    Do Until (IndexPos <= 1)
       PosMatchFrnt = InStrRev(Text, MatchFront, IndexPos - 1, CompareMethod.Text)
       iTmp = InStrRev(Text, MatchBack, IndexPos - 1, CompareMethod.Text)
       If PosMatchFrnt < iTmp Then

@@ -100,8 +100,8 @@ Public Module modMainTblCol
         End With
         ' Strips the leading ", " added by the first append. Text already in ColNames or Keys on
         ' entry is kept in front.
-        ColNames = Mid(ColNames, 3)
-        Keys = Mid(Keys, 3)
+        ColNames = Mid(ColNames, IIf(Left(ColNames, 2) = ", ", 3, 1))
+        Keys = Mid(Keys, IIf(Left(Keys, 2) = ", ", 3, 1))
         DefaultSkins.Classic.Apply(FPS)
     End Sub
     Private Function GetCellType(FPS As FpSpread, CssClass As String, UIEditControl As String, Optional UIEditControlData As String = Nothing, Optional UIEditControlData2 As String = Nothing, Optional UIEditControlData3 As String = Nothing, Optional UIEditControlData4 As String = Nothing) As BaseCellType

@@ -24,8 +24,9 @@ Public Module modMainTblCols
         Dim CreatedBy As Integer = IGWebAppSecure.Main.GetCurrentLoginID()
         Dim strCacheKey As String = ModuleKey & IIf(IncludeDisabledDBColNames, "-A", "-D") & CreatedBy
         Dim strCacheKey2 As String = "Col-" & ModuleKey & IIf(IncludeDisabledDBColNames, "-A", "-D") & CreatedBy
+        Dim CachedDS As Object = HttpContext.Current.Cache(strCacheKey), CachedNames As Object = HttpContext.Current.Cache(strCacheKey2)
 
-        If HttpContext.Current.Cache(strCacheKey) Is Nothing Or HttpContext.Current.Cache(strCacheKey2) Is Nothing Then
+        If CachedDS Is Nothing Or CachedNames Is Nothing Then
             Dim sSQL As String = "EXEC dbo.spMain_GetModuleTableCols " & SQLQuotes(ModuleKey) & "," & CreatedBy & "," & IIf(IncludeDisabledDBColNames, "1", "0") & ";"
 
             res = ExecSQLDR(sSQL, DT)
@@ -50,8 +51,8 @@ Public Module modMainTblCols
                 HttpContext.Current.Cache.Insert(strCacheKey2, DbColNames, GetCacheFileDependency("TBL", ModuleKey), Cache.NoAbsoluteExpiration, TimeSpan.FromMinutes(CacheMins))
             End If
         Else
-            Dim DS As DataSet = TryCast(HttpContext.Current.Cache(strCacheKey), DataSet)
-            DbColNames = CType(HttpContext.Current.Cache(strCacheKey2), String)
+            Dim DS As DataSet = TryCast(CachedDS, DataSet)
+            DbColNames = CType(CachedNames, String)
             If Not DS Is Nothing AndAlso DS.Tables.Count > 0 Then
                 DT = DS.Tables(0)
             End If
@@ -110,8 +111,9 @@ Public Module modMainTblCols
         Dim CreatedBy As Integer = IGWebAppSecure.Main.GetCurrentLoginID()
         Dim strCacheKey As String = ModuleKey & "-" & CreatedBy
         Dim strCacheKey2 As String = "Col-" & ModuleKey & "-" & CreatedBy
+        Dim CachedDS As Object = HttpContext.Current.Cache(strCacheKey), CachedNames As Object = HttpContext.Current.Cache(strCacheKey2)
 
-        If HttpContext.Current.Cache(strCacheKey) Is Nothing OrElse HttpContext.Current.Cache(strCacheKey2) Is Nothing Then
+        If CachedDS Is Nothing OrElse CachedNames Is Nothing Then
             Dim sSQL As String = "EXEC dbo.spMain_GetModuleSlickGridCols " & SQLQuotes(ModuleKey) & "," & CreatedBy & ",0;"
             Dim _ExecSQLDR As Integer = ExecSQLDR(sSQL, DS)
             If _ExecSQLDR <= 0 Then
@@ -145,8 +147,8 @@ Public Module modMainTblCols
                 HttpContext.Current.Cache.Insert(strCacheKey2, DbColNames, GetCacheFileDependency("SG", ModuleKey), Cache.NoAbsoluteExpiration, TimeSpan.FromMinutes(CacheMins))
             End If
         Else
-            DS = TryCast(HttpContext.Current.Cache(strCacheKey), DataSet)
-            DbColNames = CType(HttpContext.Current.Cache(strCacheKey2), String)
+            DS = TryCast(CachedDS, DataSet)
+            DbColNames = CType(CachedNames, String)
         End If
 
         If Not DS Is Nothing AndAlso DS.Tables.Contains("SlickGridCols") Then Return DS.Tables("SlickGridCols").Rows.Count

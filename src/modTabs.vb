@@ -41,7 +41,7 @@ Public Module modTabs
         Dim strCacheKey As String
         Dim strFn As String, strSQL As String, strRet As String
 
-        strCacheKey = "TI|" & strSearch & "|" & IGWebAppSecure.Main.GetCurrentLoginID() & "|" & TabParam
+        strCacheKey = "TI|" & strSearch & "|" & IGWebAppSecure.Main.GetCurrentLoginID() & "|" & TabParam & "|" & AllQS
         If Not HttpContext.Current.Cache(strCacheKey) Is Nothing Then
             Return NZStr(HttpContext.Current.Cache(strCacheKey))
         End If

@@ -182,6 +182,9 @@ Public Class LibraryTests
         H = Ask(s, Q)
         Assert.DoesNotContain("<th", H)
         Assert.Contains("<pre>ColNames=" & vbLf & "Keys=" & vbLf, H)
+        ' Text the lists already hold stays in front of them.
+        H = Net.WebUtility.HtmlDecode(Ask(s, Q & "&Row=9&ColNames='Old'&Keys='0'"))
+        Assert.Contains("<pre>ColNames='Old', 'ID', 'Name', 'Price', 'Kind', 'Cat', 'Active', 'Due', 'Pick', 'Hidden'" & vbLf & "Keys='0', '9'" & vbLf, H)
     End Sub
 
     <Fact>
@@ -318,6 +321,7 @@ Public Class LibraryTests
         Assert.Equal("ONE THOUSAND TWO HUNDRED THIRTY FOUR  AND CENTS FIFTY SIX ", Body("Call=NumberToText&Number=1234.56"))
         Assert.Equal("TWO MILLION  FIVE HUNDRED   AND CENTS SEVEN ", Body("Call=NumberToText&Number=-2000500.07"))
         Assert.Equal("ONE MILLION    ", Body("Call=NumberToText&Number=1000000"))
+        Assert.Equal("TWO MILLION  FIVE   ", Body("Call=NumberToText&Number=2000005"))
         Assert.Equal(" ZERO AND CENTS NINETEEN ", Body("Call=NumberToText&Number=0.19"))
         Assert.Equal("""a\""b\'c\\\n\t\u20AC""", Body("Call=Js&Text=" & Uri.EscapeDataString("a""b'c\" & vbLf & vbTab & "€")))
         Assert.StartsWith("ERR: NullReferenceException", Body("Call=Js"))

@@ -84,6 +84,11 @@ Public Class WebPartTests
         Assert.Equal(Tabs, J(s, "BCMain/JSON.ashx?Action=GetTabs&ModulePrefix=WPT&TabType=Main&TabParam=7"))
         Assert.Equal("{""RetVal"":0,""RetMsg"":""Cache Cleared"",""RetData"":""""}", J(s, "BCMain/JSON.ashx?Action=ClearAllCache"))
         Assert.Contains("""TabTitle"":""Later""", J(s, "BCMain/JSON.ashx?Action=GetTabs&ModulePrefix=WPT&TabType=Main&TabParam=7"))
+        ' The tab data is cached apart for each AllQS.
+        App.Scalar("INSERT INTO tblMainTabData (ModulePrefix, FnType, TabType, Title, Subtitle) VALUES (N'WPT', N'TabData', N'Qs', N'Qs {{AllQS}}', N'')")
+        App.Scalar("INSERT INTO tblMainTabs (ModuleKey, TabTitle, TabURL) VALUES (N'WPT.Qs', N'Q', N'q.aspx')")
+        Assert.Contains("""title"":""Qs x1""", J(s, "BCMain/JSON.ashx?Action=GetTabs&ModulePrefix=WPT&TabType=Qs&AllQS=x1"))
+        Assert.Contains("""title"":""Qs x2""", J(s, "BCMain/JSON.ashx?Action=GetTabs&ModulePrefix=WPT&TabType=Qs&AllQS=x2"))
     End Sub
 
     <Fact>

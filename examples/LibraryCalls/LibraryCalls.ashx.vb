@@ -56,8 +56,8 @@ Public Class LibraryCalls
                         Case "base64" : R.Write(modBarcode.GetImage2PNG_Base64(Img))
                         Case Else : R.ContentType = "image/png" : R.BinaryWrite(modBarcode.GetImage2PNG_Byte(Img))
                     End Select
-                Case "Spread" ' modMainTblCol.PopulateSpread on a page: columns from GetModuleTableCols(Prefix, RecType), rows Row=v1|v2|… of the fields Fields=f1|f2|…
-                    Dim Cols As DataTable = Nothing, Items As New DataTable, Err As String = "", ColNames As String = Nothing, Keys As String = Nothing
+                Case "Spread" ' modMainTblCol.PopulateSpread on a page: columns from GetModuleTableCols(Prefix, RecType), rows Row=v1|v2|… of the fields Fields=f1|f2|…; ColNames, Keys: what they hold before the call
+                    Dim Cols As DataTable = Nothing, Items As New DataTable, Err As String = "", ColNames As String = Q("ColNames"), Keys As String = Q("Keys")
                     modMainTblCol.GetModuleTableCols(Cols, Q("Prefix"), Q("RecType"), Err)
                     For Each Fld As String In Split(Q("Fields"), "|") : Items.Columns.Add(Fld) : Next
                     For Each Row As String In If(Q.GetValues("Row"), {}) : Items.Rows.Add(Split(Row, "|")) : Next

@@ -4,6 +4,7 @@ Imports Microsoft.VisualBasic.FileIO
 
 Namespace GenericParsing
     Public Class GenericParserAdapter
+        Implements IDisposable
         Private ReadOnly _Path As String, _Encoding As Text.Encoding
         Public Property ColumnDelimiter As Char = ","c
         Public Property FirstRowHasHeader As Boolean
@@ -39,5 +40,9 @@ Namespace GenericParsing
             End Using
             Return T
         End Function
+
+        ' The library's parser holds its file open until disposed; GetDataTable here has closed it already.
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 End Namespace

@@ -60,7 +60,8 @@ Public Module Procedures
     End Function
 
     ' fn<Prefix>_GetTabData<Type>(TabParam, AllQS, LoginID) -> "Title•Subtitle"; fn<Prefix>_GetDynamicTab<Type>(DynamicTabParam, TabParam, LoginID)
-    ' -> "TabType•Title•Subtitle", empty when the login sees no tab of that type. Defined as rows of tblMainTabData, the stand-in's own table.
+    ' -> "TabType•Title•Subtitle", empty when the login sees no tab of that type. Defined as rows of tblMainTabData, the stand-in's own table
+    ' ({{TabParam}}, {{DynamicTabParam}} and, for tab data, {{AllQS}} in a title or subtitle are the arguments).
     Public Const TabDataTable As String = "CREATE TABLE tblMainTabData (ModulePrefix nvarchar(100) NOT NULL, FnType nvarchar(20) NOT NULL, TabType nvarchar(100) NOT NULL, " &
         "DynTabType nvarchar(100) DEFAULT N'', Title nvarchar(400) DEFAULT N'', Subtitle nvarchar(400) DEFAULT N'', PRIMARY KEY (ModulePrefix, FnType, TabType))"
     Private Function TabFunction(Db As SqliteConnection, Name As String, a As Object(), ByRef Result As Object) As Boolean
@@ -69,7 +70,7 @@ Public Module Procedures
         Dim Dyn As Boolean = m.Groups(2).Value.Length > 10
         Dim r As Object() = Rows(Db, "SELECT DynTabType, Title, Subtitle FROM tblMainTabData WHERE ModulePrefix=@p0 AND FnType=@p1 AND TabType=@p2", m.Groups(1).Value, If(Dyn, "DynamicTab", "TabData"), m.Groups(3).Value).FirstOrDefault()
         If r Is Nothing Then Return False
-        Dim Sub1 As Func(Of Object, String) = Function(x) Str(x).Replace("{{TabParam}}", S(a, If(Dyn, 1, 0))).Replace("{{DynamicTabParam}}", If(Dyn, S(a, 0), ""))
+        Dim Sub1 As Func(Of Object, String) = Function(x) Str(x).Replace("{{TabParam}}", S(a, If(Dyn, 1, 0))).Replace("{{DynamicTabParam}}", If(Dyn, S(a, 0), "")).Replace("{{AllQS}}", If(Dyn, "", S(a, 1)))
         If Not Dyn Then
             Result = Sub1(r(1)) & "•" & Sub1(r(2))
         ElseIf Tabs(Db, Replace(m.Groups(1).Value & ".", "..", ".") & Str(r(0)), N(a, 2), False, S(a, 1)).Rows.Count > 0 Then
