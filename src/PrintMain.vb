@@ -127,7 +127,7 @@ Public Module PrintMain
         Else : ErrMsg &= "Invalid JobID specified." : End If
     End Function
     Function InsertDataValue(ByVal KeyValue As String, ByVal DataValue As String, ByVal Createdby As Integer, Optional ByVal ExpiryAfter As Integer = 1) As Integer
-        Return NZInt(ExecSQLNonQuery("UPDATE tblMainTempStore SET DataValue=" & SQLQuotes(DataValue, DBType.DBStringN) & " WHERE KeyValue=" & SQLQuotes(KeyValue, DBType.DBStringN) & "; IF @@ROWCOUNT=0 INSERT INTO tblMainTempStore (KeyValue,DataValue,CreatedBy,ExpiryDate) VALUES (" & SQLQuotes(KeyValue, DBType.DBStringN) & "," & SQLQuotes(DataValue, DBType.DBStringN) & ",1,GETDATE()+" & NZInt(ExpiryAfter, 0) & ");", 240, False, ""), 0)
+        Return NZInt(ExecSQLNonQuery("UPDATE tblMainTempStore SET DataValue=" & SQLQuotes(DataValue, DBType.DBStringN) & " WHERE KeyValue=" & SQLQuotes(KeyValue, DBType.DBStringN) & "; IF @@ROWCOUNT=0 INSERT INTO tblMainTempStore (KeyValue,DataValue,CreatedBy,ExpiryDate) VALUES (" & SQLQuotes(KeyValue, DBType.DBStringN) & "," & SQLQuotes(DataValue, DBType.DBStringN) & "," & Createdby & ",GETDATE()+" & NZInt(ExpiryAfter, 0) & ");", 240, False, ""), 0)
     End Function
     Function GetDataValue(ByVal KeyValue As String) As String
         Dim SQL As String = "" : SQL = "SELECT DataValue FROM tblMainTempStore WHERE KeyValue=" & SQLQuotes(KeyValue, DBType.DBStringN)
@@ -257,8 +257,8 @@ L0:     ErrMsg &= "CrystalReport_Init_RptID (ReportID: " & ReportID & ") Err " &
             End If
         Next
         RetStr &= "{{OutputFormat||||||||select|pdf•xlsx•xlsx_r•docx•csv•html|pdf•xlsx•xlsx_r•docx•csv•html|pdf||Output Type}}"
-        Return RetStr
-L0:     ErrMsg &= "CrystalReport_GetParamDefinitions Err " & Err.Number & ": " & Err.Description : ModuleLog(ErrMsg)
+        ErrMsg = StoredErrMsg : Return RetStr
+L0:     ErrMsg = IIf(Len(StoredErrMsg) > 0, StoredErrMsg & "; ", "") & "CrystalReport_GetParamDefinitions Err " & Err.Number & ": " & Err.Description : ModuleLog(ErrMsg)
     End Function
     Friend Function CrystalReport_AssignParams_RptNSub(ByRef ObjRpt As CrystalDecisions.CrystalReports.Engine.ReportDocument, ByRef InputParams As Specialized.NameValueCollection, ByRef InputParamsJSON As Object, ByRef ErrMsg As String) As Boolean
         On Error GoTo L2
@@ -446,10 +446,9 @@ L0:     Dim ErrStr As String = "_setCrystalReport2 Err " & Err.Number & ": " & E
     Friend Function UpdateTemplate(ByVal TemplateID As String, ByVal TemplateName As String, ByRef TemplateCode As String) As Boolean
         Dim objConn As New SqlConnection : Dim cmd As New SqlCommand
         If Len(TemplateID) > 0 And Len(TemplateName) > 0 Then
-            ExecSQLNonQuerySvc("IF EXISTS (SELECT TemplateID FROM tblPrintTemplates WHERE TemplateID=" & SQLQuotes(TemplateID, DBType.DBStringN) & ") DELETE FROM tblPrintTemplates WHERE TemplateID=" & SQLQuotes(TemplateID, DBType.DBStringN), 240, False)
             Try
-                objConn = New SqlConnection(ConnStr) : cmd = New SqlCommand("INSERT INTO tblPrintTemplates (TemplateID, TemplateName, TemplateCode) VALUES (" & SQLQuotes(TemplateID, DBType.DBStringN) & ", " & SQLQuotes(TemplateName, DBType.DBStringN) & ", @TemplateCode)", objConn)
-                cmd.Parameters.Add("@TemplateCode", SqlDbType.NText) : cmd.Parameters("@TemplateCode").Value = TemplateCode : objConn.Open() : If cmd.ExecuteNonQuery > 0 Then : UpdateTemplate = True : End If
+                objConn = New SqlConnection(ConnStr) : cmd = New SqlCommand("IF EXISTS (SELECT TemplateID FROM tblPrintTemplates WHERE TemplateID=" & SQLQuotes(TemplateID, DBType.DBStringN) & ") DELETE FROM tblPrintTemplates WHERE TemplateID=" & SQLQuotes(TemplateID, DBType.DBStringN) & "; INSERT INTO tblPrintTemplates (TemplateID, TemplateName, TemplateCode) VALUES (" & SQLQuotes(TemplateID, DBType.DBStringN) & ", " & SQLQuotes(TemplateName, DBType.DBStringN) & ", @TemplateCode)", objConn)
+                cmd.Parameters.Add("@TemplateCode", SqlDbType.NText) : cmd.Parameters("@TemplateCode").Value = TemplateCode : objConn.Open() : cmd.Transaction = objConn.BeginTransaction : If cmd.ExecuteNonQuery > 0 Then : cmd.Transaction.Commit() : UpdateTemplate = True : End If
             Catch ex As Exception : ModuleLog("UpdTemplate Err: " & cmd.CommandText & vbTab & "ErNo/Msg: " & Err.Number & "/" & Err.Description, SeverityLvl.ErrorNotify, False, False)
             Finally : objConn.Close() : cmd = Nothing : objConn = Nothing : End Try
         End If
@@ -493,13 +492,13 @@ L0:     Dim ErrStr As String = "_setCrystalReport2 Err " & Err.Number & ": " & E
         If Len(ReportID) > 0 Then
             If Len(NZStr(ExecSQLScalar("SELECT ReportID FROM tblMainReports WHERE ReportID=" & SQLQuotes(ReportID, DBType.DBStringN), 240, False, ""), "")) > 0 Then
                 Try
-                    objConn = New SqlConnection(ConnStr) : cmd = New SqlCommand("UPDATE tblMainReports SET ReportName=" & SQLQuotes(ReportName, DBType.DBStringN) & ", Description=" & SQLQuotes(Description, DBType.DBStringN) & ", Target=" & SQLQuotes(Target, DBType.DBStringN) & ", DisplayCategory=" & SQLQuotes(DisplayCategory, DBType.DBStringN) & ", ReportSrc=@ReportSrc, PrintTemplateID=" & SQLQuotes(PrintTemplateID, DBType.DBStringN) & ", PrintPaperID=" & PrintPaperID & ", PrintLandscape=" & NZStr(IIf(PrintLandscape, 1, 0), "") & ", PrintScale=" & PrintScale & ", ParamData=" & SQLQuotes(ParamData, DBType.DBStringN) & ", DispOrder=" & DispOrder & ", PopupParams=" & SQLQuotes(PopupParams, DBType.DBStringN) & ", ReportType=" & SQLQuotes(ReportType, DBType.DBStringN) & " WHERE ReportID=" & SQLQuotes(ReportID, DBType.DBStringN), objConn)
+                    objConn = New SqlConnection(ConnStr) : cmd = New SqlCommand("UPDATE tblMainReports SET ReportName=" & SQLQuotes(ReportName, DBType.DBStringN) & ", Description=" & SQLQuotes(Description, DBType.DBStringN) & ", Target=" & SQLQuotes(Target, DBType.DBStringN) & ", DisplayCategory=" & SQLQuotes(DisplayCategory, DBType.DBStringN) & ", ReportSrc=@ReportSrc, PrintTemplateID=" & SQLQuotes(PrintTemplateID, DBType.DBStringN) & ", PrintPaperID=" & PrintPaperID & ", PrintLandscape=" & NZStr(IIf(PrintLandscape, 1, 0), "") & ", PrintScale=" & Str(PrintScale) & ", ParamData=" & SQLQuotes(ParamData, DBType.DBStringN) & ", DispOrder=" & DispOrder & ", PopupParams=" & SQLQuotes(PopupParams, DBType.DBStringN) & ", ReportType=" & SQLQuotes(ReportType, DBType.DBStringN) & " WHERE ReportID=" & SQLQuotes(ReportID, DBType.DBStringN), objConn)
                     cmd.Parameters.Add("@ReportSrc", SqlDbType.NText) : cmd.Parameters("@ReportSrc").Value = ReportSrc : objConn.Open() : If cmd.ExecuteNonQuery > 0 Then : UpdateReport = True : End If
                 Catch ex As Exception : ModuleLog("UpdateReport Err: " & cmd.CommandText & vbTab & "ErNo/Msg: " & Err.Number & "/" & Err.Description, SeverityLvl.ErrorNotify, False, False)
                 Finally : objConn.Close() : cmd = Nothing : objConn = Nothing : End Try
             Else
                 Try
-                    objConn = New SqlConnection(ConnStr) : cmd = New SqlCommand("INSERT INTO tblMainReports (ReportID, ReportName, Description, Target, DisplayCategory, ReportSrc, PrintTemplateID, PrintPaperID, PrintLandscape, PrintScale, ParamData, DispOrder, PopupParams, ReportType) VALUES (" & SQLQuotes(ReportID, DBType.DBStringN) & ", " & SQLQuotes(ReportName, DBType.DBStringN) & ", " & SQLQuotes(Description, DBType.DBStringN) & ", " & SQLQuotes(Target, DBType.DBStringN) & ", " & SQLQuotes(DisplayCategory, DBType.DBStringN) & ", @ReportSrc, " & SQLQuotes(PrintTemplateID, DBType.DBStringN) & ", " & PrintPaperID & ", " & NZStr(IIf(PrintLandscape, 1, 0), "") & ", " & PrintScale & ", " & SQLQuotes(ParamData, DBType.DBStringN) & ", " & DispOrder & ", " & SQLQuotes(PopupParams, DBType.DBStringN) & ", " & SQLQuotes(ReportType, DBType.DBStringN) & ")", objConn)
+                    objConn = New SqlConnection(ConnStr) : cmd = New SqlCommand("INSERT INTO tblMainReports (ReportID, ReportName, Description, Target, DisplayCategory, ReportSrc, PrintTemplateID, PrintPaperID, PrintLandscape, PrintScale, ParamData, DispOrder, PopupParams, ReportType) VALUES (" & SQLQuotes(ReportID, DBType.DBStringN) & ", " & SQLQuotes(ReportName, DBType.DBStringN) & ", " & SQLQuotes(Description, DBType.DBStringN) & ", " & SQLQuotes(Target, DBType.DBStringN) & ", " & SQLQuotes(DisplayCategory, DBType.DBStringN) & ", @ReportSrc, " & SQLQuotes(PrintTemplateID, DBType.DBStringN) & ", " & PrintPaperID & ", " & NZStr(IIf(PrintLandscape, 1, 0), "") & ", " & Str(PrintScale) & ", " & SQLQuotes(ParamData, DBType.DBStringN) & ", " & DispOrder & ", " & SQLQuotes(PopupParams, DBType.DBStringN) & ", " & SQLQuotes(ReportType, DBType.DBStringN) & ")", objConn)
                     cmd.Parameters.Add("@ReportSrc", SqlDbType.NText) : cmd.Parameters("@ReportSrc").Value = ReportSrc : objConn.Open() : If cmd.ExecuteNonQuery > 0 Then : UpdateReport = True : End If
                 Catch ex As Exception : ModuleLog("UpdateReport Err: " & cmd.CommandText & vbTab & "ErNo/Msg: " & Err.Number & "/" & Err.Description, SeverityLvl.ErrorNotify, False, False)
                 Finally : objConn.Close() : cmd = Nothing : objConn = Nothing : End Try

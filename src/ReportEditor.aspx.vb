@@ -101,7 +101,8 @@ Public Class ReportEditor
 
     Private Sub btnLoad_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnLoad.Click
         ' Any failing line, for example a stored template, paper or category ID missing from its
-        ' list, is skipped and the remaining fields are still filled.
+        ' list, is skipped and the remaining fields are still filled. ClearForm runs first, so a
+        ' skipped field shows its reset value and not the previously loaded report's.
         On Error Resume Next
         lblMsg.Text = ""
         ' An empty value is the "- New Report -" item, so choosing it clears the form instead of
@@ -109,6 +110,7 @@ Public Class ReportEditor
         If Len(iddlReports.SelectedValue) > 0 Then
             Dim dt As DataTable = Nothing
             If GetReportData(iddlReports.SelectedValue, dt, False) Then
+                ClearForm()
                 ' UpdateReport is later given this text box, so the loaded ID is what a save
                 ' applies to.
                 txtReportID.Text = iddlReports.SelectedValue

@@ -170,9 +170,9 @@ Public Class clsPDFSharpHelper
         Dim Embed As PdfSharp.Pdf.PdfFontEmbedding
         ' Any value not listed falls back to PdfFontEmbedding.Default.
         Select Case EmbedOption
-            Case PDFFontEmbed.Default_Embed : Embed = PdfSharp.Pdf.PdfFontEmbedding.Always
+            Case PDFFontEmbed.Default_Embed : Embed = PdfSharp.Pdf.PdfFontEmbedding.Default
             Case PDFFontEmbed.No_Embed : Embed = PdfSharp.Pdf.PdfFontEmbedding.None
-            Case PDFFontEmbed.Always_Embed : Embed = PdfSharp.Pdf.PdfFontEmbedding.Default
+            Case PDFFontEmbed.Always_Embed : Embed = PdfSharp.Pdf.PdfFontEmbedding.Always
             Case PDFFontEmbed.Automatic_Embed : Embed = PdfSharp.Pdf.PdfFontEmbedding.Automatic
             Case Else : Embed = PdfSharp.Pdf.PdfFontEmbedding.Default
         End Select
@@ -519,9 +519,11 @@ L2:     Return False
             Me.GFX.DrawImage(Img, XPos, YPos, DrawnWidth, DrawnHeight)
         End If
 
+        Img.Dispose()
         Return True
 
 L0:     ErrMsg = "Err in DrawImage " & Err.Number & ": " & Err.Description
+        If Img IsNot Nothing Then Img.Dispose()
         Return False
 
     End Function
@@ -535,10 +537,10 @@ L0:     ErrMsg = "Err in DrawImage " & Err.Number & ": " & Err.Description
 
         If ForceDownload Then
             HttpContext.Current.Response.ContentType = "application/octet-stream"
-            HttpContext.Current.Response.AddHeader("Content-Disposition", "attachment; filename*=UTF-8''" & HttpUtility.UrlEncode(Filename, System.Text.Encoding.UTF8))
+            HttpContext.Current.Response.AddHeader("Content-Disposition", "attachment; filename*=UTF-8''" & Uri.EscapeDataString(Filename))
         Else
             HttpContext.Current.Response.ContentType = "application/pdf"
-            HttpContext.Current.Response.AddHeader("Content-Disposition", "inline; filename*=UTF-8''" & HttpUtility.UrlEncode(Filename, System.Text.Encoding.UTF8))
+            HttpContext.Current.Response.AddHeader("Content-Disposition", "inline; filename*=UTF-8''" & Uri.EscapeDataString(Filename))
         End If
         HttpContext.Current.Response.AddHeader("Content-Transfer-Encoding", "binary")
         ' The length comes from the fully buffered document, which is why the PDF is saved to
@@ -553,9 +555,9 @@ L0:     ErrMsg = "Err in DrawImage " & Err.Number & ": " & Err.Description
     End Sub
     Public Sub SavePDF(ByVal Filepath As String)
         ' File.Create overwrites an existing file at this path.
-        Dim fs As FileStream = File.Create(Filepath)
-        Doc.Save(fs, False)
-        fs.Close()
+        Using fs As FileStream = File.Create(Filepath)
+            Doc.Save(fs, False)
+        End Using
     End Sub
 
     Private Sub EnsurePageContext()

@@ -80,7 +80,7 @@ Friend Class clsPrint
                 Dim sValues As String = _
                     SQLQuotes(System.Web.HttpContext.Current.Session.SessionID, DBType.DBStringN) & ", " & _
                     SQLQuotes(InputURL, DBType.DBStringN) & ", " & _
-                    PaperID & ", " & IIf(Landscape = True, 1, 0) & ", " & PrintScale & ", " & _
+                    PaperID & ", " & IIf(Landscape = True, 1, 0) & ", " & Str(PrintScale) & ", " & _
                     SQLQuotes(PrintTemplateID, DBType.DBStringN) & ", " & _
                     SQLQuotes(sImpKey, DBType.DBStringN) & ", " & _
                     SQLQuotes(sImpReqPage, DBType.DBStringN) & ", " & _

@@ -31,7 +31,7 @@ Public Class clsPrintLbl
         Next
 
         ' Removes the leading delimiter. Printers A and B with "," give ",A,B" and then "A,B".
-        Return PrinterList.Substring(Delimiter.Length)
+        Return Mid(PrinterList, Len(Delimiter) + 1)
     End Function
 
     Public PrintToPrinterName As String = "" 'as installed in the device
@@ -102,7 +102,9 @@ L0:
         ' is left unchanged.
         If BC39Txt.StartsWith("*") = False Then BC39Txt = "*" & BC39Txt
         If BC39Txt.EndsWith("*") = False Then BC39Txt = BC39Txt & "*"
-        PrintTextRotate90deg(BC39Txt, New Font("3 of 9 Barcode", CSng(Out(1)), FontStyle.Regular), CSng(Out(2)), CSng(Out(3)), e)
+        Using F As New Font("3 of 9 Barcode", CSng(Out(1)), FontStyle.Regular)
+            PrintTextRotate90deg(BC39Txt, F, CSng(Out(2)), CSng(Out(3)), e)
+        End Using
         Exit Sub
 L0:
         ModuleLog("clsPrintLbl.PrintBarcode2 Err " & Err.Number & ": " & Err.Description, SeverityLvl.ErrorNotify, False, False)
@@ -112,7 +114,9 @@ L0:
         On Error GoTo L0
 
         Dim Out() As String = Split(Text, "•")
-        PrintTextRotate90deg(Out(0), New Font("Arial", CSng(Out(1)), FontStyle.Regular), CSng(Out(2)), CSng(Out(3)), e)
+        Using F As New Font("Arial", CSng(Out(1)), FontStyle.Regular)
+            PrintTextRotate90deg(Out(0), F, CSng(Out(2)), CSng(Out(3)), e)
+        End Using
         Exit Sub
 L0:
         ModuleLog("clsPrintLbl.PrintText2 Err " & Err.Number & ": " & Err.Description, SeverityLvl.ErrorNotify, False, False)
@@ -149,7 +153,9 @@ L0:
         Dim BC39Txt As String = Out(0)
         If BC39Txt.StartsWith("*") = False Then BC39Txt = "*" & BC39Txt
         If BC39Txt.EndsWith("*") = False Then BC39Txt = BC39Txt & "*"
-        PrintText(BC39Txt, New Font("3 of 9 Barcode", CSng(Out(1)), FontStyle.Regular), CSng(Out(2)), CSng(Out(3)), e)
+        Using F As New Font("3 of 9 Barcode", CSng(Out(1)), FontStyle.Regular)
+            PrintText(BC39Txt, F, CSng(Out(2)), CSng(Out(3)), e)
+        End Using
         Exit Sub
 L0:
         ModuleLog("clsPrintLbl.PrintBarcode2 Err " & Err.Number & ": " & Err.Description, SeverityLvl.ErrorNotify, False, False)
@@ -159,7 +165,9 @@ L0:
         On Error GoTo L0
 
         Dim Out() As String = Split(Text, "•")
-        PrintText(Out(0), New Font("Arial", CSng(Out(1)), FontStyle.Regular), CSng(Out(2)), CSng(Out(3)), e)
+        Using F As New Font("Arial", CSng(Out(1)), FontStyle.Regular)
+            PrintText(Out(0), F, CSng(Out(2)), CSng(Out(3)), e)
+        End Using
         Exit Sub
 L0:
         ModuleLog("clsPrintLbl.PrintText2 Err " & Err.Number & ": " & Err.Description, SeverityLvl.ErrorNotify, False, False)

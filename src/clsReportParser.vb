@@ -43,7 +43,7 @@ Class clsReportParser
 
 
 	Public Function TransmorgifyText2(ByVal InputText As String, ByVal DataConnStr As String, Optional ByVal Param1 As String = "", Optional ByVal Param2 As String = "", Optional ByVal Param3 As String = "", Optional ByVal Param4 As String = "", Optional ByVal Param5 As String = "", Optional ByVal Param6 As String = "", Optional ByVal Param7 As String = "", Optional ByVal Param8 As String = "", Optional ByVal Param9 As String = "", Optional ByVal ParamHtmlEncode As Boolean = True, Optional ByVal ParamReplaceCRLF As Boolean = True, Optional ByVal ParamBlankAddSpc As Boolean = True, Optional ByVal DebugLog As Boolean = False) As String
-		On Error GoTo ExitPoint
+		On Error GoTo ErrHandler
 
 		HTData = New Hashtable
 		HTDataCurRow = New Hashtable
@@ -94,11 +94,15 @@ ExitPoint:
 			HTSQL.Clear()
 			HTSQL = Nothing
 		End If
+		Exit Function
 
+ErrHandler:
+		DBugLog("TransmorgifyText2 Err " & CStr(Err.Number) & " " & Err.Description, SeverityLvl.ErrorNotify, True)
+		GoTo ExitPoint
 	End Function
 
 	Public Function TransmorgifyText3(ByVal InputText As String, ByVal DataText As String, ByVal DataConnStr As String, Optional ByVal Param1 As String = "", Optional ByVal Param2 As String = "", Optional ByVal Param3 As String = "", Optional ByVal Param4 As String = "", Optional ByVal Param5 As String = "", Optional ByVal Param6 As String = "", Optional ByVal Param7 As String = "", Optional ByVal Param8 As String = "", Optional ByVal Param9 As String = "", Optional ByVal ParamHtmlEncode As Boolean = True, Optional ByVal ParamReplaceCRLF As Boolean = True, Optional ByVal ParamBlankAddSpc As Boolean = True, Optional ByVal DebugLog As Boolean = False) As String
-		On Error GoTo ExitPoint
+		On Error GoTo ErrHandler
 
 		HTData = New Hashtable
 		HTDataCurRow = New Hashtable
@@ -153,7 +157,11 @@ ExitPoint:
 			HTSQL.Clear()
 			HTSQL = Nothing
 		End If
+		Exit Function
 
+ErrHandler:
+		DBugLog("TransmorgifyText3 Err " & CStr(Err.Number) & " " & Err.Description, SeverityLvl.ErrorNotify, True)
+		GoTo ExitPoint
 	End Function
 
 	Public Function GetQueriesRun() As String

@@ -117,6 +117,8 @@ Public Class ReportTests
     Public Sub ReportEditorSavesLoadsUpdatesAndDeletesAReport()
         App.Scalar("INSERT INTO tblMainReportCategories (Category, CategoryName, CategoryOrder) VALUES (N'E8', N'Edit eight', 2)")
         App.Scalar("INSERT INTO tblPrintPapers (PaperID, PaperName) VALUES (88, N'Paper eight')")
+        App.Scalar("INSERT INTO tblPrintTemplates (TemplateID, TemplateName, TemplateCode) VALUES (N'E8T', N'Edit eight', N'')")
+        App.Scalar("INSERT INTO tblMainReports (ReportID, ReportName, ReportSrc, PrintTemplateID, PrintLandscape) VALUES (N'RN8', N'RN8', N'', NULL, NULL)")
         Dim s = App.SignedIn()
         s.Get("Reports/ReportEditor.aspx")
         Post(s, "txtReportID", "", "btnUpdate", "Save")
@@ -133,6 +135,9 @@ Public Class ReportTests
         Post(s, "iddlReports", "RE8", "txtReportHTML", "<p>changed</p>", "chkLandscape", "on", "btnUpdate", "Save")
         Assert.Equal("Report saved.", Msg(s))
         Assert.Equal("<p>changed</p>|88|True|URL", Row("SELECT ReportSrc, PrintPaperID, PrintLandscape, ReportType FROM tblMainReports WHERE ReportID=N'RE8'"))
+        ' A report without print settings, loaded while the form shows another's, shows none of them.
+        Post(s, "iddlReports", "RN8", "iddlTemplates", "E8T", "chkLandscape", "on", "btnLoad", "Load")
+        Assert.DoesNotMatch("selected=""selected"" value=""E8T""|checked=""checked""[^>]*name=""chkLandscape""|name=""chkLandscape""[^>]*checked", s.LastBody)
         Post(s, "iddlReports", "RE8", "btnDel", "Delete")
         Assert.Equal("Report RE8 deleted.", Msg(s))
         Assert.Null(App.Scalar("SELECT ReportID FROM tblMainReports WHERE ReportID=N'RE8'"))
