@@ -122,7 +122,7 @@ Public Class FetchExtCrystalRpt : Inherits System.Web.UI.Page
 			Else
 				Return BitTransmit(FilePath, ErrMsg)
 			End If
-		Catch ex As Exception
+		Catch ex As Exception When Not TypeOf ex Is Threading.ThreadAbortException
 			ErrMsg = ErrMsg & "<LI>Unable to download file. Please try again and contact your system administrator if this problem persists."
 			ModuleLog("Exception in DL file: " & ex.Message, SeverityLvl.ErrorNotify, False, False)
 		End Try
@@ -152,7 +152,7 @@ Public Class FetchExtCrystalRpt : Inherits System.Web.UI.Page
 			fs = Nothing
 			BitTransmit = True
 			HttpContext.Current.Response.End()
-		Catch ex As Exception
+		Catch ex As Exception When Not TypeOf ex Is Threading.ThreadAbortException
 			ErrMsg = ErrMsg & "<LI>Unable to download file. Please try again and contact your system administrator if this problem persists."
 			ModuleLog("Exception in DL file: " & ex.Message, SeverityLvl.ErrorNotify, False, False)
 		Finally

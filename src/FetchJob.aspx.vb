@@ -131,7 +131,7 @@ Public Class FetchJob : Inherits System.Web.UI.Page
             Else
                 Return BitTransmit(FilePath, ErrMsg)
             End If
-        Catch ex As Exception
+        Catch ex As Exception When Not TypeOf ex Is Threading.ThreadAbortException
             ErrMsg = ErrMsg & "<LI>Unable to download file. Please try again and contact your system administrator if this problem persists."
             ModuleLog("Exception in DL file: " & ex.Message, SeverityLvl.ErrorNotify, False, False)
         End Try
@@ -161,7 +161,7 @@ Public Class FetchJob : Inherits System.Web.UI.Page
             fs.Close()
             fs = Nothing
             BitTransmit = True
-        Catch ex As Exception
+        Catch ex As Exception When Not TypeOf ex Is Threading.ThreadAbortException
             ErrMsg = ErrMsg & "<LI>Unable to download file. Please try again and contact your system administrator if this problem persists."
             ModuleLog("Exception in DL file: " & ex.Message, SeverityLvl.ErrorNotify, False, False)
         Finally

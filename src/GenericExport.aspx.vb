@@ -22,7 +22,7 @@ Public Class GenericExport
     Private Sub CheckAndInitPage()
 
         Dim sTitle As String = NZStr(Request.QueryString("Title"), "")
-        lblExportTitle.Text = "Export Manager" & (IIf(Len(sTitle) > 0, " (" & sTitle & ")", ""))
+        lblExportTitle.Text = "Export Manager" & (IIf(Len(sTitle) > 0, " (" & Server.HtmlEncode(sTitle) & ")", ""))
 
         ExportMods = NZStr(Request.QueryString("Mods"), "")
         ExportModules_IN = ""
@@ -85,7 +85,7 @@ Public Class GenericExport
         If Len(sFileName) <= 0 Then
             sFileName = ExpID
         Else
-            sFileName = Replace(sFileName, "{{DateTime}}", Format(Now(), "yyyyMMdd HH:mm:ss"))
+            sFileName = Replace(sFileName, "{{DateTime}}", Format(Now(), "yyyyMMdd HHmmss"))
         End If
         sFileName = System.IO.Path.GetFileName(sFileName)
         Dim sFmt As String = NZStr(dtTbl.Rows(0)("ExportFormat"), "")

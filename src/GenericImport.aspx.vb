@@ -40,7 +40,7 @@ Public Class GenericImport
             If ruItems.UploadedFiles.Count > 0 Then
                 sExtension = System.IO.Path.GetExtension(ruItems.UploadedFiles(0).FileName)
                 sOriginalName = System.IO.Path.GetFileName(ruItems.UploadedFiles(0).FileName)
-                sFileName = LogDir & "\" & ImportMods & "•" & sOriginalName & "•" & Format(Today, "yyyyMMdd") & sExtension
+                sFileName = LogDir & "\" & Replace(ImportMods, "|", ",") & "•" & sOriginalName & "•" & Format(Today, "yyyyMMdd") & sExtension
                 Dim sBaseDir As String = System.IO.Path.GetFullPath(LogDir & "\")
                 If Not sBaseDir.EndsWith(IO.Path.DirectorySeparatorChar) Then sBaseDir &= IO.Path.DirectorySeparatorChar
                 If Not System.IO.Path.GetFullPath(sFileName).StartsWith(sBaseDir, StringComparison.OrdinalIgnoreCase) Then
@@ -76,7 +76,7 @@ Public Class GenericImport
 
         If IsUserInGroup(GetCurrentLoginID(), "Security Admin") Then IsAdmin = True
         Dim sTitle As String = NZStr(Request.QueryString("Title"), "")
-        lblImportTitle.Text = "Import Manager" & (IIf(Len(sTitle) > 0, " (" & sTitle & ")", ""))
+        lblImportTitle.Text = "Import Manager" & (IIf(Len(sTitle) > 0, " (" & Server.HtmlEncode(sTitle) & ")", ""))
 
         ImportMods = NZStr(Request.QueryString("Mods"), "")
         ImportModules_IN = ""

@@ -78,12 +78,12 @@ L0:
                 sqlQuery = NZStr(HandlerURLParams("Action"), "")
             End If
             WebPartXML = WebPartXMLStart & vbCrLf &
-                "<WebPart WPType=""Exec SQL"" AllowedExternalDomains=""" & NZStr(dr("AllowedExternalDomains"), "") &
+                "<WebPart WPType=""Exec SQL"" AllowedExternalDomains=""" & System.Security.SecurityElement.Escape(NZStr(dr("AllowedExternalDomains"), "")) &
                              """ ReqSecret=""" & NZStr(dr("ReqSecret"), "") &
-                             """ LogType=""" & NZStr(dr("LogType"), "") &
+                             """ LogType=""" & System.Security.SecurityElement.Escape(NZStr(dr("LogType"), "")) &
                              """ CacheDurationS=""" & NZStr(dr("CacheDurationS"), "") &
-                             """ CacheOnParams=""" & NZStr(dr("CacheOnParams"), "") &
-                             """ SecGroupNames=""" & NZStr(dr("SecGroupNames"), "") & """>" & vbCrLf &
+                             """ CacheOnParams=""" & System.Security.SecurityElement.Escape(NZStr(dr("CacheOnParams"), "")) &
+                             """ SecGroupNames=""" & System.Security.SecurityElement.Escape(NZStr(dr("SecGroupNames"), "")) & """>" & vbCrLf &
                 "	<HandlerURL><![CDATA[]]></HandlerURL>" & vbCrLf &
                 "	<SGAction></SGAction>" & vbCrLf &
                 "	<SQL><![CDATA[" & sqlQuery & "]]></SQL>" & vbCrLf &
@@ -92,12 +92,12 @@ L0:
                 "</WebPart>"
         ElseIf (InStr(HandlerURL, "/BCMain/JSON_SlickGridDataProvider.ashx?", CompareMethod.Text) = 1) Then
             WebPartXML = WebPartXMLStart & vbCrLf &
-                "<WebPart WPType=""SlickGrid"" AllowedExternalDomains=""" & NZStr(dr("AllowedExternalDomains"), "") &
+                "<WebPart WPType=""SlickGrid"" AllowedExternalDomains=""" & System.Security.SecurityElement.Escape(NZStr(dr("AllowedExternalDomains"), "")) &
                              """ ReqSecret=""" & NZStr(dr("ReqSecret"), "") &
-                             """ LogType=""" & NZStr(dr("LogType"), "") &
+                             """ LogType=""" & System.Security.SecurityElement.Escape(NZStr(dr("LogType"), "")) &
                              """ CacheDurationS=""" & NZStr(dr("CacheDurationS"), "") &
-                             """ CacheOnParams=""" & NZStr(dr("CacheOnParams"), "") &
-                             """ SecGroupNames=""" & NZStr(dr("SecGroupNames"), "") & """>" & vbCrLf &
+                             """ CacheOnParams=""" & System.Security.SecurityElement.Escape(NZStr(dr("CacheOnParams"), "")) &
+                             """ SecGroupNames=""" & System.Security.SecurityElement.Escape(NZStr(dr("SecGroupNames"), "")) & """>" & vbCrLf &
                 "	<HandlerURL><![CDATA[]]></HandlerURL>" & vbCrLf &
                 "	<SGAction>" & NZStr(HandlerURLParams("Action"), "") & "</SGAction>" & vbCrLf &
                 "	<SQL><![CDATA[" & NZStr(HandlerURLParams("PartSQL"), "") & "]]></SQL>" & vbCrLf &
@@ -125,18 +125,18 @@ L0:
             Dim ExportReportDispOrder As String = ""
             GetExportReportDetails(WebPartID, ExportReportCategory, ExportReportName, ExportReportDescription, ExportReportDispOrder)
             WebPartXML = WebPartXMLStart & vbCrLf &
-                "<WebPart WPType=""Export SQL"" AllowedExternalDomains=""" & NZStr(dr("AllowedExternalDomains"), "") &
+                "<WebPart WPType=""Export SQL"" AllowedExternalDomains=""" & System.Security.SecurityElement.Escape(NZStr(dr("AllowedExternalDomains"), "")) &
                              """ ReqSecret=""" & NZStr(dr("ReqSecret"), "") &
-                             """ LogType=""" & NZStr(dr("LogType"), "") &
+                             """ LogType=""" & System.Security.SecurityElement.Escape(NZStr(dr("LogType"), "")) &
                              """ CacheDurationS=""" & NZStr(dr("CacheDurationS"), "") &
-                             """ CacheOnParams=""" & NZStr(dr("CacheOnParams"), "") &
-                             """ ExportFilename=""" & NZStr(HandlerURLParams("Filename"), "") &
-                             """ ExportSheetnames=""" & ExportSheetnames &
-                             """ ExportReportCategory=""" & ExportReportCategory &
-                             """ ExportReportName=""" & ExportReportName &
-                             """ ExportReportDescription=""" & ExportReportDescription &
+                             """ CacheOnParams=""" & System.Security.SecurityElement.Escape(NZStr(dr("CacheOnParams"), "")) &
+                             """ ExportFilename=""" & System.Security.SecurityElement.Escape(NZStr(HandlerURLParams("Filename"), "")) &
+                             """ ExportSheetnames=""" & System.Security.SecurityElement.Escape(ExportSheetnames) &
+                             """ ExportReportCategory=""" & System.Security.SecurityElement.Escape(ExportReportCategory) &
+                             """ ExportReportName=""" & System.Security.SecurityElement.Escape(ExportReportName) &
+                             """ ExportReportDescription=""" & System.Security.SecurityElement.Escape(ExportReportDescription) &
                              """ ExportReportDispOrder=""" & ExportReportDispOrder &
-                             """ SecGroupNames=""" & NZStr(dr("SecGroupNames"), "") & """>" & vbCrLf &
+                             """ SecGroupNames=""" & System.Security.SecurityElement.Escape(NZStr(dr("SecGroupNames"), "")) & """>" & vbCrLf &
                 "	<HandlerURL><![CDATA[]]></HandlerURL>" & vbCrLf &
                 "	<SGAction></SGAction>" & vbCrLf &
                 "	<SQL><![CDATA[" & sqlQuery & "]]></SQL>" & vbCrLf &
@@ -164,18 +164,18 @@ L0:
             Dim ExportReportDispOrder As String = ""
             GetExportReportDetails(WebPartID, ExportReportCategory, ExportReportName, ExportReportDescription, ExportReportDispOrder)
             WebPartXML = WebPartXMLStart & vbCrLf &
-                "<WebPart WPType=""SlickGrid"" AllowedExternalDomains=""" & NZStr(dr("AllowedExternalDomains"), "") &
+                "<WebPart WPType=""SlickGrid"" AllowedExternalDomains=""" & System.Security.SecurityElement.Escape(NZStr(dr("AllowedExternalDomains"), "")) &
                              """ ReqSecret=""" & NZStr(dr("ReqSecret"), "") &
-                             """ LogType=""" & NZStr(dr("LogType"), "") &
+                             """ LogType=""" & System.Security.SecurityElement.Escape(NZStr(dr("LogType"), "")) &
                              """ CacheDurationS=""" & NZStr(dr("CacheDurationS"), "") &
-                             """ CacheOnParams=""" & NZStr(dr("CacheOnParams"), "") &
-                             """ ExportFilename=""" & NZStr(HandlerURLParams("Filename"), "") &
-                             """ ExportSheetnames=""" & SheetnamesCSV &
-                             """ ExportReportCategory=""" & ExportReportCategory &
-                             """ ExportReportName=""" & ExportReportName &
-                             """ ExportReportDescription=""" & ExportReportDescription &
+                             """ CacheOnParams=""" & System.Security.SecurityElement.Escape(NZStr(dr("CacheOnParams"), "")) &
+                             """ ExportFilename=""" & System.Security.SecurityElement.Escape(NZStr(HandlerURLParams("Filename"), "")) &
+                             """ ExportSheetnames=""" & System.Security.SecurityElement.Escape(SheetnamesCSV) &
+                             """ ExportReportCategory=""" & System.Security.SecurityElement.Escape(ExportReportCategory) &
+                             """ ExportReportName=""" & System.Security.SecurityElement.Escape(ExportReportName) &
+                             """ ExportReportDescription=""" & System.Security.SecurityElement.Escape(ExportReportDescription) &
                              """ ExportReportDispOrder=""" & ExportReportDispOrder &
-                             """ SecGroupNames=""" & NZStr(dr("SecGroupNames"), "") & """>" & vbCrLf &
+                             """ SecGroupNames=""" & System.Security.SecurityElement.Escape(NZStr(dr("SecGroupNames"), "")) & """>" & vbCrLf &
                 "	<HandlerURL><![CDATA[]]></HandlerURL>" & vbCrLf &
                 "	<SGAction>Export</SGAction>" & vbCrLf &
                 "	<SQL><![CDATA[" & sqlQuery & "]]></SQL>" & vbCrLf &
@@ -184,12 +184,12 @@ L0:
                 "</WebPart>"
         Else
             WebPartXML = WebPartXMLStart & vbCrLf &
-                "<WebPart WPType=""Handler URL"" AllowedExternalDomains=""" & NZStr(dr("AllowedExternalDomains"), "") &
+                "<WebPart WPType=""Handler URL"" AllowedExternalDomains=""" & System.Security.SecurityElement.Escape(NZStr(dr("AllowedExternalDomains"), "")) &
                              """ ReqSecret=""" & NZStr(dr("ReqSecret"), "") &
-                             """ LogType=""" & NZStr(dr("LogType"), "") &
+                             """ LogType=""" & System.Security.SecurityElement.Escape(NZStr(dr("LogType"), "")) &
                              """ CacheDurationS=""" & NZStr(dr("CacheDurationS"), "") &
-                             """ CacheOnParams=""" & NZStr(dr("CacheOnParams"), "") &
-                             """ SecGroupNames=""" & NZStr(dr("SecGroupNames"), "") & """>" & vbCrLf &
+                             """ CacheOnParams=""" & System.Security.SecurityElement.Escape(NZStr(dr("CacheOnParams"), "")) &
+                             """ SecGroupNames=""" & System.Security.SecurityElement.Escape(NZStr(dr("SecGroupNames"), "")) & """>" & vbCrLf &
                 "	<HandlerURL><![CDATA[" & HandlerURL & "]]></HandlerURL>" & vbCrLf &
                 "	<SGAction></SGAction>" & vbCrLf &
                 "	<SQL><![CDATA[]]></SQL>" & vbCrLf &

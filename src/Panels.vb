@@ -34,21 +34,21 @@ Public Module Panels
                 " WHERE LEN(ISNULL(R.Organisation,''))=0" &
                 " AND P.LoginID=" & SQLQuotes(GetCurrentLoginID(), DBType.DBNumeric) & " AND PS.ProjectID='Sec:SnPAdmin'"
 
-            ' A missing row gives 0. Only a result of 1 adds the fnPJT_IsMyProject filter for the
-            ' current role; otherwise every project in the matching stages is counted.
+            ' A missing row gives 0. A result of 1 (a sales and projects admin) counts every project in
+            ' the matching stages; otherwise the fnPJT_IsMyProject filter keeps the current role's own.
             iRes = NZInt(ExecSQLScalar(sAdminSQL, 240, False, ""), 0)
 
             If SalesCnt And iRole > 0 Then
                 sSQL = "SELECT PS.[Description],COUNT(DISTINCT VSP.ProjectID) AS PjtCnt" &
                     " FROM vwPJTSales_Projects VSP" &
                     " INNER JOIN tblPJTProjectStages PS ON PS.ItemKey=VSP.Sts" &
-                    " WHERE PS.DispOrder<=0" & IIf(iRes = 1, " AND dbo.fnPJT_IsMyProject(VSP.ProjectID," & iRole & ",'')=1", "") &
+                    " WHERE PS.DispOrder<=0" & IIf(iRes <> 1, " AND dbo.fnPJT_IsMyProject(VSP.ProjectID," & iRole & ",'')=1", "") &
                     " GROUP BY PS.Description"
             ElseIf Not SalesCnt And iRole > 0 Then
                 sSQL = "SELECT PS.[Description],COUNT(DISTINCT VSP.ProjectID) AS PjtCnt" &
                     " FROM vwPJTSales_Projects VSP" &
                     " INNER JOIN tblPJTProjectStages PS ON PS.ItemKey=VSP.Sts" &
-                    " WHERE PS.DispOrder>0 AND PS.DispOrder<100" & IIf(iRes = 1, " AND dbo.fnPJT_IsMyProject(VSP.ProjectID," & iRole & ",'')=1", "") &
+                    " WHERE PS.DispOrder>0 AND PS.DispOrder<100" & IIf(iRes <> 1, " AND dbo.fnPJT_IsMyProject(VSP.ProjectID," & iRole & ",'')=1", "") &
                     " GROUP BY PS.Description"
             End If
 

@@ -41,15 +41,25 @@ Public Class PrintRequest
             ByVal e As System.EventArgs) Handles Button1.Click
 
         Dim intJobID As Integer
+        Dim sURL As String = txtURL.Text, uURL As Uri = Nothing
 
         lblMsg.Text = "" ' clear error messages
+        ' Only addresses of this application are printed: one relative to it (a leading slash included) or one under it.
+        If Len(sURL) > 0 Then
+            If Uri.TryCreate(New Uri(GetServerAppURL() & "/"), sURL.TrimStart("/"c), uURL) AndAlso uURL.AbsoluteUri.StartsWith(GetServerAppURL() & "/", StringComparison.OrdinalIgnoreCase) Then
+                sURL = uURL.AbsoluteUri
+            Else
+                lblMsg.Text = "Only addresses of this application can be printed."
+                Exit Sub
+            End If
+        End If
         If Len(iddlTemplates.SelectedValue) > 0 Then
-            intJobID = PrintMain.RequestPrintHTML(txtURL.Text, iddlTemplates.SelectedValue, _
+            intJobID = PrintMain.RequestPrintHTML(sURL, iddlTemplates.SelectedValue, _
             modData.NZInt(iddlPaper.SelectedValue, 7), _
             chkLand.Checked, 100, txtIncHTML.Text, txtIncCSS.Text, _
             chkImp.Checked, lblMsg.Text)
         Else ' raw HTML from text box
-            intJobID = PrintMain.RequestPrintHTML(txtURL.Text, _
+            intJobID = PrintMain.RequestPrintHTML(sURL, _
             modData.NZInt(iddlPaper.SelectedValue, 7), _
             chkLand.Checked, 100, chkImp.Checked, lblMsg.Text)
         End If

@@ -142,22 +142,22 @@ Public Class ReportHome
 
             Case "crystal"
 
-                strURL = HttpContext.Current.Request.ApplicationPath & "/Reports/ReportCrystal.aspx?RID=" & Uri.EscapeDataString(ReportID)
+                strURL = HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c) & "/Reports/ReportCrystal.aspx?RID=" & Uri.EscapeDataString(ReportID)
 
             Case "crystal2"
 
-                strURL = HttpContext.Current.Request.ApplicationPath & "/BCMain/basepg.htm?widgets=Widgets/ExportParamInput.bcw.htm&DefineURL=" & Uri.EscapeDataString("../Reports/ReportCrystal.aspx?RID=" & ReportID & "&OutputFormat=define") & "&GenURL=" & Uri.EscapeDataString("../Reports/ReportCrystal.aspx?RID=" & ReportID) & "&title=" & Uri.EscapeDataString(ReportName) & "&subtitle=" & Uri.EscapeDataString(Description)
+                strURL = HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c) & "/BCMain/basepg.htm?widgets=Widgets/ExportParamInput.bcw.htm&DefineURL=" & Uri.EscapeDataString("../Reports/ReportCrystal.aspx?RID=" & ReportID & "&OutputFormat=define") & "&GenURL=" & Uri.EscapeDataString("../Reports/ReportCrystal.aspx?RID=" & ReportID) & "&title=" & Uri.EscapeDataString(ReportName) & "&subtitle=" & Uri.EscapeDataString(Description)
 
             Case "exportwebpartid"
 
                 strSQL = "SELECT ReportSrc FROM tblMainReports WHERE ReportID=" & SQLQuotes(ReportID, DBType.DBStringN)
                 strErrMsg = ""
                 strExportPart = NZStr(ExecSQLScalar(strSQL, , False, strErrMsg), "")
-                strURL = HttpContext.Current.Request.ApplicationPath & "/BCMain/basepg.htm?widgets=Widgets/ExportParamInput.bcw.htm&ExportWebPartID=" & Uri.EscapeDataString(strExportPart) & "&title=" & Uri.EscapeDataString(ReportName) & "&subtitle=" & Uri.EscapeDataString(Description)
+                strURL = HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c) & "/BCMain/basepg.htm?widgets=Widgets/ExportParamInput.bcw.htm&ExportWebPartID=" & Uri.EscapeDataString(strExportPart) & "&title=" & Uri.EscapeDataString(ReportName) & "&subtitle=" & Uri.EscapeDataString(Description)
 
             Case Else
 
-                strURL = HttpContext.Current.Request.ApplicationPath & "/Reports/ReportMain.aspx?RID=" & Uri.EscapeDataString(ReportID)
+                strURL = HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c) & "/Reports/ReportMain.aspx?RID=" & Uri.EscapeDataString(ReportID)
 
         End Select
 

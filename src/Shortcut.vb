@@ -199,11 +199,11 @@ Public Module Shortcut
         ' other action keeps the stored URL unchanged.
         Select Case LCase(ShortcutAction)
             Case "prefixapppath"
-                URL = System.Web.HttpContext.Current.Request.ApplicationPath & URL
+                URL = System.Web.HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c) & URL
             Case "kbcreate"
-                URL = System.Web.HttpContext.Current.Request.ApplicationPath & "/ShortcutMgr/ParseAction.aspx?Shortcut=" & ShortcutID
+                URL = System.Web.HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c) & "/ShortcutMgr/ParseAction.aspx?Shortcut=" & ShortcutID
             Case "brcreate"
-                URL = System.Web.HttpContext.Current.Request.ApplicationPath & "/ShortcutMgr/ParseAction.aspx?Shortcut=" & ShortcutID
+                URL = System.Web.HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c) & "/ShortcutMgr/ParseAction.aspx?Shortcut=" & ShortcutID
         End Select
 
         ' An empty URL gives plain text with no link. A non-empty PopupParams opens the link in a
@@ -241,7 +241,7 @@ Public Module Shortcut
                     If TemplateID > 0 Then
                         NewNuggetID = iKnowledgeBase.KBAPI.CreateNuggetFromTemplate(TemplateID, ErrMsg)
                         If NewNuggetID > 0 Then
-                            URL = System.Web.HttpContext.Current.Request.ApplicationPath & "/iKB/InfoNugget/NuggetEdit.aspx?tid=" & NewNuggetID
+                            URL = System.Web.HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c) & "/iKB/InfoNugget/NuggetEdit.aspx?tid=" & NewNuggetID
                             ParseAction = True
                         Else
                             ErrMsg &= "ShortcutID " & ShortcutID & " was accessed in an unexpected manner - if this error happens again, please contact support."

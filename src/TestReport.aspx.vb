@@ -44,8 +44,8 @@ Public Class TestReport
             "", _
             "")
 
-        ' Default database connection
-        txtCnn.Text = modData.ConnStr
+        ' Reports run on the application's own database connection, which is not sent to the browser
+        txtCnn.Enabled = False
 
     End Sub
 
@@ -82,7 +82,7 @@ Public Class TestReport
             Dim strDebugLogMsg As String = String.Empty
             strOutput = PrintMain.RequestGenReport( _
                 iddlReports.SelectedValue, _
-                txtCnn.Text, _
+                modData.ConnStr, _
                 txtP1.Text, _
                 txtP2.Text, _
                 txtP3.Text, False, False, False, strErrMsg, True, strDebugLogMsg)
@@ -132,7 +132,7 @@ Public Class TestReport
             intJobID = PrintMain.RequestPrintReport( _
                 iddlReports.SelectedValue, _
                 iddlPageTmpls.SelectedValue, _
-                txtCnn.Text, _
+                modData.ConnStr, _
                 txtP1.Text, _
                 txtP2.Text, _
                 txtP3.Text, _

@@ -28,7 +28,9 @@ Public Class DesktopTests
         Dim Role = CInt(App.Scalar("SELECT R.RoleID FROM tblCtcRoles R INNER JOIN tblCtcPersons P ON P.PersonID=R.PersonID WHERE P.LoginID=@l", "@l", ID))
         App.Scalar("INSERT INTO tblSecSessions (LoginID, SessionID, LogInDate, LogOutDate) VALUES (@l, N'old', @d, @d)", "@l", ID, "@d", Now.AddDays(-3).AddMinutes(-1))
         App.Scalar("INSERT INTO tblPJTProjectStages (ItemKey, Description, DispOrder) VALUES (N'Q1', N'Quoting', 0), (N'B1', N'Building', 5)")
-        App.Scalar("INSERT INTO tblPJTProjects (ProjectName, Sts) VALUES (N'a', N'Q1'), (N'b', N'Q1'), (N'c', N'B1')")
+        App.Scalar("INSERT INTO tblPJTProjects (ProjectName, Sts) VALUES (N'a', N'Q1'), (N'b', N'Q1'), (N'c', N'B1'), (N'd', N'Q1')")
+        ' The login is no sales and projects admin: only its own projects count, not d.
+        App.Scalar("INSERT INTO tblPJTProjectMembers (ProjectID, RoleID) SELECT ProjectID, @r FROM tblPJTProjects WHERE ProjectName IN (N'a', N'b', N'c')", "@r", Role)
         Dim SC = CInt(App.Scalar("INSERT INTO tblMainShortcuts (ShortcutTitle, Category, ShortcutAction, URL, Target) VALUES (N'Open Docs', N'Documents', N'prefixapppath', N'/Docs/Index.aspx', N'|desk1|'); SELECT SCOPE_IDENTITY()"))
         App.Scalar("INSERT INTO tblMainShortcutGroupings (ShortcutGroup, ShortcutID) VALUES (N'Desktop', @i)", "@i", SC)
         App.Scalar("INSERT INTO tblMainRandomShard (RandomShard, Target) VALUES (N'Measure twice, cut once.', N'|desk1|')")

@@ -72,6 +72,8 @@ Public Class ImportTests
         Assert.DoesNotContain("Import Other1", s.LastBody)
         Assert.Contains("ImportSample.aspx?ImpID=List1&amp;AdminFormat=1", s.LastBody)
         Assert.Contains("display:none", Regex.Match(s.LastBody, "id=""spnMsg""[^>]*").Value)
+        s.Get(Page & "ListMod&Title=" & Q("Nuts & Bolts"))
+        Assert.Contains("Import Manager (Nuts &amp; Bolts)", s.LastBody)
         s = App.SignedIn("importclerk")
         s.Get(Page & "ListMod")
         Assert.Contains("<td>Import List1</td>", s.LastBody)

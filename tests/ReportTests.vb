@@ -95,6 +95,8 @@ Public Class ReportTests
         Dim s = App.SignedIn()
         s.Get("Reports/TestReport.aspx")
         Dim Cnn = Net.WebUtility.HtmlDecode(Regex.Match(s.LastBody, "<input[^>]*value=""([^""]*)""[^>]*name=""txtCnn""").Groups(1).Value)
+        ' The page carries no connection string, and the report runs on the application's database all the same.
+        Assert.Equal("", Cnn)
         ' As it stands: no HTML encoding, no blank filler.
         Post(s, "iddlReports", "TR8", "txtCnn", Cnn, "txtP1", "1", "txtP2", "Red gadget & co", "btnHTML", "HTML")
         Assert.StartsWith("<b>admin</b>Red gadget & co[]<!DOCTYPE", s.LastBody)
@@ -201,11 +203,18 @@ Public Class ReportTests
         s.Get("Print/PrintRequest.aspx")
         Post(s, "Button2", "Print HTML")
         Assert.Equal("Please specify URL/HTMLText to print!", Msg(s))
+        ' An address outside the application is not printed.
+        Dim Count = App.Scalar("SELECT COUNT(*) FROM tblPrintQueue")
+        s.Get("Print/PrintRequest.aspx")
+        Post(s, "txtURL", App.BaseUrl.Replace("/SyveVex/", "/Other/") & "Page.aspx", "Button1", "Print URL")
+        Assert.Equal("Only addresses of this application can be printed.", Msg(s))
+        Assert.Equal(Count, App.Scalar("SELECT COUNT(*) FROM tblPrintQueue"))
     End Sub
 
     <Fact>
     Public Sub FetchJobWaitsWithTheQueuePositionThenSendsThePdfAndDropsTheImpersonationKey()
         App.Scalar("UPDATE tblPrintQueue SET ProcessedDate=GETDATE() WHERE ProcessedDate IS NULL")
+        Dim Logged = CInt(App.Scalar("SELECT COUNT(*) FROM tblMainLogs WHERE Details LIKE N'Exception in DL file%'"))
         App.Scalar("INSERT INTO tblSecImpersonationKeys (ImpKey, LoginID, ExpiresOn) VALUES (N'imp8', 1, GETDATE()+1)")
         Dim A = CInt(App.Scalar("INSERT INTO tblPrintQueue (SessionID, InputHTMLText, PaperID) VALUES (N'x', N'<p>A</p>', 7); SELECT SCOPE_IDENTITY()"))
         Dim B = CInt(App.Scalar("INSERT INTO tblPrintQueue (SessionID, InputHTMLText, PaperID, ImpKey) VALUES (N'x', N'<p>B</p>', 7, N'imp8'); SELECT SCOPE_IDENTITY()"))
@@ -224,11 +233,14 @@ Public Class ReportTests
             s.Get("Print/FetchJob/" & c(0) & "/x.pdf")
             Assert.Equal(c(1) & " - Invalid print job number or print job has expired.", s.LastBody)
         Next
+        ' The good download logged no error.
+        Assert.Equal(Logged, CInt(App.Scalar("SELECT COUNT(*) FROM tblMainLogs WHERE Details LIKE N'Exception in DL file%'")))
     End Sub
 
     <Fact>
     Public Sub FetchExtCrystalRptWaitsThenSendsTheCrystalServicesPdf()
         App.Scalar("UPDATE tblCRJobQueue SET ProcessedDate=GETDATE() WHERE ProcessedDate IS NULL")
+        Dim Logged = CInt(App.Scalar("SELECT COUNT(*) FROM tblMainLogs WHERE Details LIKE N'Exception in DL file%'"))
         Dim A = CInt(App.Scalar("INSERT INTO tblCRJobQueue (ReportURL, SessionID, OutputFile) VALUES (@u, N'x', N''); SELECT SCOPE_IDENTITY()", "@u", App.BaseUrl & "AnnoucePanel.aspx"))
         Dim B = CInt(App.Scalar("INSERT INTO tblCRJobQueue (ReportURL, SessionID, OutputFile) VALUES (@u, N'x', N''); SELECT SCOPE_IDENTITY()", "@u", App.BaseUrl & "NoSuchPage8.aspx"))
         Dim s = App.NewClient()
@@ -243,6 +255,8 @@ Public Class ReportTests
             Fetch(s, "Print/FetchExtCrystalRpt/" & c(0) & "/x.pdf")
             Assert.Equal(c(1) & " - Invalid Crystal Report job number or Crystal Report job has expired.", s.LastBody)
         Next
+        ' The good download logged no error.
+        Assert.Equal(Logged, CInt(App.Scalar("SELECT COUNT(*) FROM tblMainLogs WHERE Details LIKE N'Exception in DL file%'")))
     End Sub
 
     <Fact>
