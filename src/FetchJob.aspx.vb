@@ -115,9 +115,9 @@ Public Class FetchJob : Inherits System.Web.UI.Page
             End Select
             HttpContext.Current.Response.ContentType = sContentType
             If mbView Then
-                HttpContext.Current.Response.AddHeader("Content-Disposition", "inline; filename*=UTF-8''" & System.Web.HttpUtility.UrlEncode(FileName, System.Text.Encoding.UTF8))
+                HttpContext.Current.Response.AddHeader("Content-Disposition", "inline; filename*=UTF-8''" & Uri.EscapeDataString(FileName))
             Else 'Attach
-                HttpContext.Current.Response.AddHeader("Content-Disposition", "attachment; filename*=UTF-8''" & System.Web.HttpUtility.UrlEncode(FileName, System.Text.Encoding.UTF8))
+                HttpContext.Current.Response.AddHeader("Content-Disposition", "attachment; filename*=UTF-8''" & Uri.EscapeDataString(FileName))
             End If
 
             Dim mFileinfo As New FileInfo(FilePath)

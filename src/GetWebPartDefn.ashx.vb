@@ -42,7 +42,7 @@ Public Class GetWebPartDefn
             Dim binResponse() As Byte
 
             Dim downloadFilename As String = WebPartID & ".webpart.xml"
-            context.Response.AddHeader("Content-Disposition", "attachment;filename*=UTF-8''" & System.Web.HttpUtility.UrlEncode(downloadFilename, System.Text.Encoding.UTF8))
+            context.Response.AddHeader("Content-Disposition", "attachment;filename*=UTF-8''" & Uri.EscapeDataString(downloadFilename))
             Dim UTFEnc As New System.Text.UTF8Encoding
             binResponse = UTFEnc.GetBytes(WPDefnXML)
             context.Response.BinaryWrite(binResponse)

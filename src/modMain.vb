@@ -444,14 +444,14 @@ ErrorHandler:
       GetServerAppURL = Left(GetServerAppURL, Len(GetServerAppURL) - 1)
     Loop
     If Len(GetServerAppURL) = 0 Then
-      GetServerAppURL = HttpContext.Current.Request.Url.GetLeftPart(UriPartial.Authority) & HttpContext.Current.Request.ApplicationPath
+      GetServerAppURL = HttpContext.Current.Request.Url.GetLeftPart(UriPartial.Authority) & HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c)
     End If
   End Function
 
   Friend Function GetFetchPrintURL() As String
     On Error Resume Next
     If Len(FetchPrintURL) = 0 Then
-      GetFetchPrintURL = HttpContext.Current.Request.Url.GetLeftPart(UriPartial.Authority) & HttpContext.Current.Request.ApplicationPath & "/Print/FetchJob"
+      GetFetchPrintURL = HttpContext.Current.Request.Url.GetLeftPart(UriPartial.Authority) & HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c) & "/Print/FetchJob"
     Else
       GetFetchPrintURL = FetchPrintURL
     End If
@@ -460,7 +460,7 @@ ErrorHandler:
   Friend Function GetFetchExtAppURL() As String
     On Error Resume Next
     If Len(FetchExtAppURL) = 0 Then
-      GetFetchExtAppURL = HttpContext.Current.Request.Url.GetLeftPart(UriPartial.Authority) & HttpContext.Current.Request.ApplicationPath & "/Print/FetchExtCrystalRpt"
+      GetFetchExtAppURL = HttpContext.Current.Request.Url.GetLeftPart(UriPartial.Authority) & HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c) & "/Print/FetchExtCrystalRpt"
     Else
       GetFetchExtAppURL = FetchExtAppURL
     End If
