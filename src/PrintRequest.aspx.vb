@@ -41,12 +41,12 @@ Public Class PrintRequest
             ByVal e As System.EventArgs) Handles Button1.Click
 
         Dim intJobID As Integer
-        Dim sURL As String = txtURL.Text, uURL As Uri = Nothing
+        Dim sURL As String = txtURL.Text, uURL As Uri = Nothing, sAppURL As String = GetServerAppURL() & "/"
 
         lblMsg.Text = "" ' clear error messages
         ' Only addresses of this application are printed: one relative to it (a leading slash included) or one under it.
         If Len(sURL) > 0 Then
-            If Uri.TryCreate(New Uri(GetServerAppURL() & "/"), sURL.TrimStart("/"c), uURL) AndAlso uURL.AbsoluteUri.StartsWith(GetServerAppURL() & "/", StringComparison.OrdinalIgnoreCase) Then
+            If Uri.TryCreate(New Uri(sAppURL), sURL.TrimStart("/"c), uURL) AndAlso uURL.AbsoluteUri.StartsWith(sAppURL, StringComparison.OrdinalIgnoreCase) Then
                 sURL = uURL.AbsoluteUri
             Else
                 lblMsg.Text = "Only addresses of this application can be printed."

@@ -35,6 +35,11 @@ Public Class ReportTests
         End Using
     End Function
 
+    ' The download errors logged so far.
+    Private Function DownloadErrors() As Integer
+        Return CInt(App.Scalar("SELECT COUNT(*) FROM tblMainLogs WHERE Details LIKE N'Exception in DL file%'"))
+    End Function
+
     Private Function Msg(s As WebClientSession) As String
         Return Net.WebUtility.HtmlDecode(Regex.Match(s.LastBody, "id=""lblMsg""[^>]*>([^<]*)<").Groups(1).Value)
     End Function
@@ -219,7 +224,7 @@ Public Class ReportTests
     <Fact>
     Public Sub FetchJobWaitsWithTheQueuePositionThenSendsThePdfAndDropsTheImpersonationKey()
         App.Scalar("UPDATE tblPrintQueue SET ProcessedDate=GETDATE() WHERE ProcessedDate IS NULL")
-        Dim Logged = CInt(App.Scalar("SELECT COUNT(*) FROM tblMainLogs WHERE Details LIKE N'Exception in DL file%'"))
+        Dim Logged = DownloadErrors()
         App.Scalar("INSERT INTO tblSecImpersonationKeys (ImpKey, LoginID, ExpiresOn) VALUES (N'imp8', 1, GETDATE()+1)")
         Dim A = CInt(App.Scalar("INSERT INTO tblPrintQueue (SessionID, InputHTMLText, PaperID) VALUES (N'x', N'<p>A</p>', 7); SELECT SCOPE_IDENTITY()"))
         Dim B = CInt(App.Scalar("INSERT INTO tblPrintQueue (SessionID, InputHTMLText, PaperID, ImpKey) VALUES (N'x', N'<p>B</p>', 7, N'imp8'); SELECT SCOPE_IDENTITY()"))
@@ -239,13 +244,13 @@ Public Class ReportTests
             Assert.Equal(c(1) & " - Invalid print job number or print job has expired.", s.LastBody)
         Next
         ' The good download logged no error.
-        Assert.Equal(Logged, CInt(App.Scalar("SELECT COUNT(*) FROM tblMainLogs WHERE Details LIKE N'Exception in DL file%'")))
+        Assert.Equal(Logged, DownloadErrors())
     End Sub
 
     <Fact>
     Public Sub FetchExtCrystalRptWaitsThenSendsTheCrystalServicesPdf()
         App.Scalar("UPDATE tblCRJobQueue SET ProcessedDate=GETDATE() WHERE ProcessedDate IS NULL")
-        Dim Logged = CInt(App.Scalar("SELECT COUNT(*) FROM tblMainLogs WHERE Details LIKE N'Exception in DL file%'"))
+        Dim Logged = DownloadErrors()
         Dim A = CInt(App.Scalar("INSERT INTO tblCRJobQueue (ReportURL, SessionID, OutputFile) VALUES (@u, N'x', N''); SELECT SCOPE_IDENTITY()", "@u", App.BaseUrl & "AnnoucePanel.aspx"))
         Dim B = CInt(App.Scalar("INSERT INTO tblCRJobQueue (ReportURL, SessionID, OutputFile) VALUES (@u, N'x', N''); SELECT SCOPE_IDENTITY()", "@u", App.BaseUrl & "NoSuchPage8.aspx"))
         Dim s = App.NewClient()
@@ -261,7 +266,7 @@ Public Class ReportTests
             Assert.Equal(c(1) & " - Invalid Crystal Report job number or Crystal Report job has expired.", s.LastBody)
         Next
         ' The good download logged no error.
-        Assert.Equal(Logged, CInt(App.Scalar("SELECT COUNT(*) FROM tblMainLogs WHERE Details LIKE N'Exception in DL file%'")))
+        Assert.Equal(Logged, DownloadErrors())
     End Sub
 
     <Fact>
