@@ -1,4 +1,4 @@
-''' <summary>Issue 3: the data layer and modMain through TabDAV.ashx and Redirect1.aspx, and the rules they rest on.</summary>
+''' <summary>The data layer and modMain through TabDAV.ashx and Redirect1.aspx, and the rules they rest on.</summary>
 <Collection("App")>
 Public Class DataLayerTests
     Private ReadOnly App As AppFixture

@@ -1,4 +1,4 @@
-''' <summary>Issue 4: Desktop.aspx and ShortcutMgr/ParseAction.aspx with the suite stand-ins.</summary>
+''' <summary>Desktop.aspx and ShortcutMgr/ParseAction.aspx with the suite stand-ins.</summary>
 <Collection("App")>
 Public Class DesktopTests
     Private ReadOnly App As AppFixture

@@ -1,7 +1,7 @@
 Imports System.IO.Compression
 Imports System.Text.RegularExpressions
 
-''' <summary>Issue 6: the export handlers and pages (ImportExport/, BCMain/), modExport, DGPaging2 and the rules they rest on.</summary>
+''' <summary>The export handlers and pages (ImportExport/, BCMain/), modExport, DGPaging2 and the rules they rest on.</summary>
 <Collection("App")>
 Public Class ExportTests
     Private ReadOnly App As AppFixture

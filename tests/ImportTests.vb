@@ -2,7 +2,7 @@ Imports System.Net.Http.Headers
 Imports System.Text
 Imports System.Text.RegularExpressions
 
-''' <summary>Issue 7: ImportExport/GenericImport.aspx, modImport and the import service, and the rules they rest on.</summary>
+''' <summary>ImportExport/GenericImport.aspx, modImport and the import service, and the rules they rest on.</summary>
 <Collection("App")>
 Public Class ImportTests
     Private ReadOnly App As AppFixture

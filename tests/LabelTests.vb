@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-''' <summary>Issue 9: label printing (JSON.ashx GetPrinterList and PrintLabel, clsPrintLbl) to the CUPS queue SyveVexLabel that
+''' <summary>Label printing (JSON.ashx GetPrinterList and PrintLabel, clsPrintLbl) to the CUPS queue SyveVexLabel that
 ''' start.sh sets up; cups-pdf writes each job as a PDF to /tmp/SyveVex/Labels, read back with poppler and ZXing.</summary>
 <Collection("App")>
 Public Class LabelTests

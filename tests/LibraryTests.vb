@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-''' <summary>Issue 9: the library calls no page reaches (clsPDFSharpHelper, modBarcode, spreads and column set-up, print and Crystal
+''' <summary>The library calls no page reaches (clsPDFSharpHelper, modBarcode, spreads and column set-up, print and Crystal
 ''' requests, text helpers), through the example Examples/LibraryCalls.ashx.
 ''' PDFs are read back with poppler (pdfinfo, pdftotext), bar codes with ZXing.</summary>
 <Collection("App")>

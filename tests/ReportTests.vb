@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-''' <summary>Issue 8: the report pages, the print and Crystal fetch routes (through the services stand-in) and ReportCrystal.</summary>
+''' <summary>The report pages, the print and Crystal fetch routes (through the services stand-in) and ReportCrystal.</summary>
 <Collection("App")>
 Public Class ReportTests
     Private ReadOnly App As AppFixture

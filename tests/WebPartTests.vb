@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-''' <summary>Issue 5: the web parts and JSON handlers under BCMain/, with modJSON, modWebPart, modCacheHelper and the event service.</summary>
+''' <summary>The web parts and JSON handlers under BCMain/, with modJSON, modWebPart, modCacheHelper and the event service.</summary>
 <Collection("App")>
 Public Class WebPartTests
     Private ReadOnly App As AppFixture
