@@ -6,8 +6,8 @@ Partial Public Class Redirect1
         Dim strForcingURL As String = ""
 
         If Len(RGUID) > 0 Then
-            Dim _ExecSQLScalar As String = "DECLARE @RedirectURL nvarchar(max), @ErrMsg nvarchar(max); EXEC dbo.spMain_Redirect_GetURL " & SQLQuotes(RGUID) & ", " & IGWebAppSecure.Main.GetCurrentLoginID() & ", @RedirectURL OUTPUT, @ErrMsg OUTPUT; IF LEN(@RedirectURL)>0 BEGIN SELECT @RedirectURL AS RetVal; END ELSE BEGIN SELECT N'ERR:'+ISNULL(@ErrMsg,N'') AS RetVal END"
-            strForcingURL = NZStr(ExecSQLScalar(_ExecSQLScalar))
+            Dim sSQL As String = "DECLARE @RedirectURL nvarchar(max), @ErrMsg nvarchar(max); EXEC dbo.spMain_Redirect_GetURL " & SQLQuotes(RGUID) & ", " & IGWebAppSecure.Main.GetCurrentLoginID() & ", @RedirectURL OUTPUT, @ErrMsg OUTPUT; IF LEN(@RedirectURL)>0 BEGIN SELECT @RedirectURL AS RetVal; END ELSE BEGIN SELECT N'ERR:'+ISNULL(@ErrMsg,N'') AS RetVal END"
+            strForcingURL = NZStr(ExecSQLScalar(sSQL))
         End If
 
         If Len(strForcingURL) > 0 Then

@@ -5,10 +5,10 @@ Public Module modMainTblCols
     Const CacheMins As Integer = 360
 
     Public Function CheckModuleTableColAccess(ModuleKey As String, ColKey As Integer, Permission As Integer) As Boolean
-        Dim _ExecSQLScalar As String
+        Dim sSQL As String
 
-        _ExecSQLScalar = "SELECT dbo.fnMain_CheckModuleTableColAccessControl(" & SQLQuotes(ModuleKey) & "," & ColKey & "," & SQLQuotes(Permission, DBType.DBNumeric) & "," & IGWebAppSecure.Main.GetCurrentLoginID() & ")"
-        Return NZInt(ExecSQLScalar(_ExecSQLScalar)) <> 0
+        sSQL = "SELECT dbo.fnMain_CheckModuleTableColAccessControl(" & SQLQuotes(ModuleKey) & "," & ColKey & "," & SQLQuotes(Permission, DBType.DBNumeric) & "," & IGWebAppSecure.Main.GetCurrentLoginID() & ")"
+        Return NZInt(ExecSQLScalar(sSQL)) <> 0
     End Function
     '------------------------------------------------
     'Get Module Table Definitions
@@ -78,16 +78,16 @@ Public Module modMainTblCols
     End Sub
 
     Public Function CheckModuleSlickGridColAccess(ModuleKey As String, ColKey As Integer, Permission As Integer) As Boolean
-        Dim _ExecSQLScalar As String
+        Dim sSQL As String
 
-        _ExecSQLScalar = "SELECT dbo.fnMain_CheckModuleSlickGridColAccessControl(" & SQLQuotes(ModuleKey) & "," & ColKey & "," & SQLQuotes(Permission, DBType.DBNumeric) & "," & IGWebAppSecure.Main.GetCurrentLoginID() & ")"
-        Return NZInt(ExecSQLScalar(_ExecSQLScalar)) <> 0
+        sSQL = "SELECT dbo.fnMain_CheckModuleSlickGridColAccessControl(" & SQLQuotes(ModuleKey) & "," & ColKey & "," & SQLQuotes(Permission, DBType.DBNumeric) & "," & IGWebAppSecure.Main.GetCurrentLoginID() & ")"
+        Return NZInt(ExecSQLScalar(sSQL)) <> 0
     End Function
     Public Function CheckModuleSlickGridColAccess_DBColName(ModuleKey As String, ColKey As Integer, Permission As Integer) As String
-        Dim _ExecSQLScalar As String
+        Dim sSQL As String
 
-        _ExecSQLScalar = "SELECT dbo.fnMain_CheckModuleSlickGridColAC_DBColName(" & SQLQuotes(ModuleKey) & "," & ColKey & "," & SQLQuotes(Permission, DBType.DBNumeric) & "," & IGWebAppSecure.Main.GetCurrentLoginID() & ")"
-        Return NZStr(ExecSQLScalar(_ExecSQLScalar))
+        sSQL = "SELECT dbo.fnMain_CheckModuleSlickGridColAC_DBColName(" & SQLQuotes(ModuleKey) & "," & ColKey & "," & SQLQuotes(Permission, DBType.DBNumeric) & "," & IGWebAppSecure.Main.GetCurrentLoginID() & ")"
+        Return NZStr(ExecSQLScalar(sSQL))
     End Function
 
     Public Function GetModuleSlickGridColNames(ModuleKey As String, ByRef RetMsg As String) As String
@@ -115,8 +115,7 @@ Public Module modMainTblCols
 
         If CachedDS Is Nothing OrElse CachedNames Is Nothing Then
             Dim sSQL As String = "EXEC dbo.spMain_GetModuleSlickGridCols " & SQLQuotes(ModuleKey) & "," & CreatedBy & ",0;"
-            Dim _ExecSQLDR As Integer = ExecSQLDR(sSQL, DS)
-            If _ExecSQLDR <= 0 Then
+            If ExecSQLDR(sSQL, DS) <= 0 Then
                 RetMsg &= "You do not have sufficient permission to view any slickgrid table columns."
             Else
                 'dbcolnames
@@ -156,10 +155,10 @@ Public Module modMainTblCols
     End Function
 
     Public Function GetModuleSlickGridFieldDBType(ModuleKey As String, FieldName As String) As String
-        Dim _ExecSQLScalar As String
+        Dim sSQL As String
 
-        _ExecSQLScalar = "SELECT TOP 1 DBColType FROM tblMainSlickGridCols WHERE Module=" & SQLQuotes(ModuleKey) & " AND DBColName=" & SQLQuotes(FieldName)
-        Return NZStr(ExecSQLScalar(_ExecSQLScalar), "")
+        sSQL = "SELECT TOP 1 DBColType FROM tblMainSlickGridCols WHERE Module=" & SQLQuotes(ModuleKey) & " AND DBColName=" & SQLQuotes(FieldName)
+        Return NZStr(ExecSQLScalar(sSQL), "")
     End Function
 
     'copy form modNavigationColDefs

@@ -9,12 +9,12 @@ Public Module modTabs
         Return CheckTabAccessControl(ModulePrefix, TabType, TabKey, "")
     End Function
     Public Function CheckTabAccessControl(ModulePrefix As String, TabType As String, TabKey As Integer, TabParam As String) As Boolean
-        Dim _ExecSQLScalar As String
+        Dim strSQL As String
 
         'wrapped in dealing dup ModulePrefix - Tabtype names
-        _ExecSQLScalar = "DECLARE @CanAccess bit; EXEC dbo.spMain_CheckTabAccessControl " & SQLQuotes(Replace(ModulePrefix & ".", "..", ".") & TabType) & "," & TabKey & "," & SQLQuotes(TabParam) & "," & IGWebAppSecure.Main.GetCurrentLoginID() & ",@CanAccess OUTPUT; SELECT @CanAccess;"
+        strSQL = "DECLARE @CanAccess bit; EXEC dbo.spMain_CheckTabAccessControl " & SQLQuotes(Replace(ModulePrefix & ".", "..", ".") & TabType) & "," & TabKey & "," & SQLQuotes(TabParam) & "," & IGWebAppSecure.Main.GetCurrentLoginID() & ",@CanAccess OUTPUT; SELECT @CanAccess;"
 
-        Return NZInt(ExecSQLScalar(_ExecSQLScalar)) <> 0
+        Return NZInt(ExecSQLScalar(strSQL)) <> 0
     End Function
 
     '------------------------------------------
@@ -78,26 +78,26 @@ Public Module modTabs
         Dim strCacheKey As String
         Dim strSQL As String
         Dim rVal As Integer
-        Dim Temp_ZC As String
+        Dim LogMsg As String
 
         strCacheKey = "TB|" & strSearch & "|" & IGWebAppSecure.Main.GetCurrentLoginID() & "|" & TabParam & "|" & IIf(ReturnDisabledItems, "1", "0")
-        Temp_ZC = "zzzz Main GetTabs ModuleKey:" & strSearch & vbCrLf & "CacheKey:" & strCacheKey
+        LogMsg = "zzzz Main GetTabs ModuleKey:" & strSearch & vbCrLf & "CacheKey:" & strCacheKey
         If Not HttpContext.Current.Cache(strCacheKey) Is Nothing Then
             Dim DS As DataSet = TryCast(HttpContext.Current.Cache(strCacheKey), DataSet)
             If Not DS Is Nothing AndAlso DS.Tables.Count > 0 Then
-                Temp_ZC += vbCrLf & "IN CACHE CacheKey:" & strCacheKey
+                LogMsg += vbCrLf & "IN CACHE CacheKey:" & strCacheKey
                 DT = DS.Tables(0)
                 Return DT.Rows.Count
             End If
         End If
 
         strSQL = "EXEC dbo.spMain_GetTabs " & SQLQuotes(strSearch) & "," & IGWebAppSecure.Main.GetCurrentLoginID() & "," & IIf(ReturnDisabledItems, "1", "0") & "," & SQLQuotes(TabParam) & ";"
-        Temp_ZC += vbCrLf & "zzzz Main GetTabs NOT IN CACHE CacheKey:" & strCacheKey & vbCrLf & "SQL: " & strSQL
+        LogMsg += vbCrLf & "zzzz Main GetTabs NOT IN CACHE CacheKey:" & strCacheKey & vbCrLf & "SQL: " & strSQL
 
         rVal = ExecSQLDR(strSQL, DT)
         If rVal = 0 Then
-            Temp_ZC = "You do not have sufficient permission to view any tabs::" & vbCrLf & Temp_ZC
-            ModuleLog(Temp_ZC, SeverityLvl.ErrorNotify, False)
+            LogMsg = "You do not have sufficient permission to view any tabs::" & vbCrLf & LogMsg
+            ModuleLog(LogMsg, SeverityLvl.ErrorNotify, False)
             strError &= "You do not have sufficient permission to view any tabs."
         Else
             Dim DSC As New DataSet
