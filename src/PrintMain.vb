@@ -114,7 +114,6 @@ Public Module PrintMain
     End Function
     Function FetchPrintJob(ByVal JobID As Integer, Optional ByVal Popup As Boolean = True, Optional ByVal PopWidth As Integer = 500, Optional ByVal PopHeight As Integer = 500, Optional ByRef ErrMsg As String = "", Optional ByVal Filename As String = "") As Boolean
         On Error Resume Next
-        On Error Resume Next
         Dim HTML As String = FetchPrintJobHTML(JobID, Popup, PopWidth, PopHeight, ErrMsg, Filename)
         If Len(ErrMsg) = 0 Then : If Popup Then : System.Web.HttpContext.Current.Response.Write(HTML) : Else : System.Web.HttpContext.Current.Response.Redirect(HTML, False) : End If : FetchPrintJob = True : End If
     End Function

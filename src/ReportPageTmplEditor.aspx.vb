@@ -114,7 +114,7 @@ Public Class ReportPageTmplEditor
 
         lblMsg.Text = ""
 
-        strPageTemplateID = CStr(iddlPageTmpls.SelectedValue)
+        strPageTemplateID = iddlPageTmpls.SelectedValue
         If PrintMain.DelPageTmpl(strPageTemplateID) = True Then
 
             ResetPage()

@@ -37,8 +37,7 @@ Class clsReportParser
 	Dim LogStr As String = ""
 
 	Public Function TransmorgifyText(ByVal InputText As String, ByVal DataConnStr As String, Optional ByVal Param1 As String = "", Optional ByVal Param2 As String = "", Optional ByVal Param3 As String = "", Optional ByVal ParamHtmlEncode As Boolean = True, Optional ByVal ParamReplaceCRLF As Boolean = True, Optional ByVal ParamBlankAddSpc As Boolean = True, Optional ByVal DebugLog As Boolean = False) As String
-		Dim strMerged As String = TransmorgifyText2(InputText, DataConnStr, Param1, Param2, Param3, "", "", "", "", "", "", ParamHtmlEncode, ParamReplaceCRLF, ParamBlankAddSpc, DebugLog)
-		Return strMerged
+		Return TransmorgifyText2(InputText, DataConnStr, Param1, Param2, Param3, "", "", "", "", "", "", ParamHtmlEncode, ParamReplaceCRLF, ParamBlankAddSpc, DebugLog)
 	End Function
 
 
@@ -219,7 +218,6 @@ ErrHandler:
 		Dim strReps As String = Nothing
 		Dim sChunk As String = Nothing
 		Dim sRepCtlName As String = Nothing
-		Dim strMerged As String
 
 		intRep1 = ExtractChunkVar(Text, "<!--<Repeater|{{", "}}>-->", "<!--</Repeater>-->", strTopPartR, sRepCtlName, sChunk, strBottomPartR, -1)
 		If bDebugLog Then DBugLog("ParseTextMain (recursive for repeaters):" & vbCrLf & Text & vbCrLf & vbCrLf & vbCrLf, SeverityLvl.DebugInfo, True)
@@ -250,8 +248,7 @@ ErrHandler:
 			intRep1 = ExtractChunkVar(Text, "<!--<Repeater|{{", "}}>-->", "<!--</Repeater>-->", strTopPartR, sRepCtlName, sChunk, strBottomPartR, intRep1)
 		End While
 
-		strMerged = ParseDataTags(ParseVisibilityTags(Text), True)
-		ParseTextMain = strMerged
+		ParseTextMain = ParseDataTags(ParseVisibilityTags(Text), True)
 	End Function
 
 	Private Function ParseDataTags(ByVal Text As String, Optional ByVal PostProcessing As Boolean = True) As String

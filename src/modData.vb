@@ -57,7 +57,7 @@ Module modData
         If Trim(str) = "NULL" Then
           str = ""
         End If
-        str = Replace(CStr(str), "'", "''")
+        str = Replace(str, "'", "''")
         str = "'" & Replace(str, ";", "") & "'"
         If Not dbtyp = DBType.DBStringN Then
           If InStr(str, "N'") = 1 Then
@@ -74,7 +74,7 @@ Module modData
           Else : Return "NULL"
           End If
     End Select
-    Return CStr(str)
+    Return str
 
   End Function
 

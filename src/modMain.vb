@@ -113,7 +113,6 @@ ErrorHandler:
     On Error GoTo ErrorHandler
     Dim Content As String = String.Empty
     Dim _StreamReader As StreamReader = Nothing
-    Dim RetDT As DataTable = Nothing
 
     If InStr(Filename, ":\") <= 0 Then
       Dim AppPhysPath As String
@@ -317,9 +316,9 @@ ErrorHandler:
     If ExecSQLDR(SelStr, dt, 240, False, "") > 0 Then
       Dim rshard As String = NZStr(dt.Rows.Item(0).Item("RandomShard"), "")
       If Len(rshard) > 0 Then
-        Dim razCss As String = NZStr(dt.Rows.Item(0).Item("ShardCSS"), "")
-        If Len(razCss) = 0 Then razCss = "QuoteSize2"
-        Content = "<DIV class=""" & razCss & """>" & HttpUtility.HtmlEncode(rshard) & "</DIV>"
+        Dim ShardCss As String = NZStr(dt.Rows.Item(0).Item("ShardCSS"), "")
+        If Len(ShardCss) = 0 Then ShardCss = "QuoteSize2"
+        Content = "<DIV class=""" & ShardCss & """>" & HttpUtility.HtmlEncode(rshard) & "</DIV>"
       End If
     End If
     dt = Nothing
@@ -578,13 +577,13 @@ ErrorHandler:
   Public Sub Log(ByVal LogModuleCategory As String, ByVal LogData As String, ByVal NotifySeverityLevel As Integer)
     modLogging.Log("Deprecated-" & LogModuleCategory, "Please update to use modLogging.vb in Shared folder instead of SyveVex.Log", _
       modLogging.SeverityLvl.ErrorNotifyUrgent, True, False)
-    If NotifySeverityLevel >= 20 Then
+    If NotifySeverityLevel >= modLogging.SeverityLvl.ErrorNotifyUrgent Then
       modLogging.Log("Deprecated-" & LogModuleCategory, LogData, modLogging.SeverityLvl.ErrorNotifyUrgent, False, False)
-    ElseIf NotifySeverityLevel >= 15 Then
+    ElseIf NotifySeverityLevel >= modLogging.SeverityLvl.ErrorNotify Then
       modLogging.Log("Deprecated-" & LogModuleCategory, LogData, modLogging.SeverityLvl.ErrorNotify, False, False)
-    ElseIf NotifySeverityLevel >= 10 Then
+    ElseIf NotifySeverityLevel >= modLogging.SeverityLvl.ErrorLogOnly Then
       modLogging.Log("Deprecated-" & LogModuleCategory, LogData, modLogging.SeverityLvl.ErrorLogOnly, False, False)
-    ElseIf NotifySeverityLevel >= 5 Then
+    ElseIf NotifySeverityLevel >= modLogging.SeverityLvl.DebugInfo Then
       modLogging.Log("Deprecated-" & LogModuleCategory, LogData, modLogging.SeverityLvl.DebugInfo, False, False)
     Else
       modLogging.Log("Deprecated-" & LogModuleCategory, LogData, modLogging.SeverityLvl.InfoOnly, False, False)
