@@ -32,7 +32,7 @@ Public Class ExportXLSX
             End If
         End If
 
-        Dim strRetVal As String
+        Dim strRetData As String
         Dim strRetMsg As String
         Dim strSQLBase As String = WebPartParam(context, "PartSQL")
         If Len(strSQLBase) = 0 Then
@@ -102,9 +102,9 @@ Public Class ExportXLSX
                             End If
                         ElseIf dt0.Columns.Count = 3 AndAlso dt0.Columns.Contains("RetVal") AndAlso dt0.Columns.Contains("RetMsg") AndAlso dt0.Columns.Contains("RetData") Then
                             strRetMsg = NZStr(dt0.Rows(0)("RetMsg"), "")
-                            strRetVal = NZStr(dt0.Rows(0)("RetData"), "")
-                            If Len(strRetVal) > 0 Then
-                                strRetMsg = IIf(Len(strRetMsg) > 0, strRetMsg & "<br/>" & vbCrLf, "") & "Data: " & strRetVal
+                            strRetData = NZStr(dt0.Rows(0)("RetData"), "")
+                            If Len(strRetData) > 0 Then
+                                strRetMsg = IIf(Len(strRetMsg) > 0, strRetMsg & "<br/>" & vbCrLf, "") & "Data: " & strRetData
                             End If
                             If Len(strRetMsg) > 0 Then
                                 SendText(strRetMsg)

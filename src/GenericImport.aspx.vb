@@ -49,18 +49,18 @@ Public Class GenericImport
                 ruItems.UploadedFiles(0).SaveAs(sFileName, True)
             End If
             If Len(sFileName) > 0 Then
-                Dim nRows As Integer = 0
-                Dim sErrMsg As String = ""
+                Dim nSheetMatchCnt As Integer = 0
+                Dim sSheetMatchDetails As String = ""
                 Dim sImportParam1 As String = NZStr(Request.Params("ImportParam1"), "")
                 Dim sImportParam2 As String = NZStr(Request.Params("ImportParam2"), "")
                 Dim sImportParam3 As String = NZStr(Request.Params("ImportParam3"), "")
                 If NZInt(Request.Params("NoSvc"), 0) <> 0 Then
-                    If DoImport(sFileName, ImportMods, lblError.Text, nRows, sErrMsg, False, sImportParam1, sImportParam2, sImportParam3) Then
+                    If DoImport(sFileName, ImportMods, lblError.Text, nSheetMatchCnt, sSheetMatchDetails, False, sImportParam1, sImportParam2, sImportParam3) Then
                         ExecSQLNonQuery("EXEC [dbo].[spMain_ExecuteImportSP]")
                         ClientScript.RegisterClientScriptBlock(Me.Page.GetType(), "refresh", "<script type='text/javascript'>document.location=document.location;</script>")
                     End If
                 Else
-                    If DoImport(sFileName, ImportMods, lblError.Text, nRows, sErrMsg, True, sImportParam1, sImportParam2, sImportParam3) Then
+                    If DoImport(sFileName, ImportMods, lblError.Text, nSheetMatchCnt, sSheetMatchDetails, True, sImportParam1, sImportParam2, sImportParam3) Then
                         ClientScript.RegisterClientScriptBlock(Me.Page.GetType(), "refresh", "<script type='text/javascript'>document.location=document.location;</script>")
                     End If
                 End If
@@ -113,7 +113,7 @@ Public Class GenericImport
 
     Private Sub GridView1_RowCreated(sender As Object, e As System.Web.UI.WebControls.GridViewRowEventArgs) Handles GridView1.RowCreated
         If (e.Row.RowType = DataControlRowType.DataRow) OrElse (e.Row.RowType = DataControlRowType.Header) Then
-            Dim iCol As Integer = CInt(Me.GridView1.Columns.Count - 1)
+            Dim iCol As Integer = Me.GridView1.Columns.Count - 1
             Me.GridView1.Columns(iCol).Visible = IsAdmin
         End If
     End Sub

@@ -28,10 +28,10 @@ Public Class JSON
                     If Len(DynamicTabType) <= 0 Then SendJSON(ResultCodes.ErrInvalidData, "Invalid Tab Request (Missing TabType/DynamicTabType)", "", False, True) : Exit Sub
 
                     'Dynamic tab
-                    Dim DynamicTabTypeUpper As String = GetDynamicTabType(ModulePrefix, DynamicTabType, GetProperty(qsDS, "DynamicTabParam", True), TabParam)
+                    Dim DynamicTabDefn As String = GetDynamicTabType(ModulePrefix, DynamicTabType, GetProperty(qsDS, "DynamicTabParam", True), TabParam)
 
-                    If Len(DynamicTabTypeUpper) = 0 Then SendJSON(ResultCodes.ErrAccessDenied, "No tab access permission (DT)", "", False, True) : Exit Sub
-                    Dim DynTabs() = Split(DynamicTabTypeUpper, "•") : If UBound(DynTabs) >= 0 Then TabType = DynTabs(0)
+                    If Len(DynamicTabDefn) = 0 Then SendJSON(ResultCodes.ErrAccessDenied, "No tab access permission (DT)", "", False, True) : Exit Sub
+                    Dim DynTabs() = Split(DynamicTabDefn, "•") : If UBound(DynTabs) >= 0 Then TabType = DynTabs(0)
                     If UBound(DynTabs) >= 1 Then TabTitle = DynTabs(1)
                     If UBound(DynTabs) >= 2 Then TabSubtitle = DynTabs(2)
                     If Len(TabType) <= 0 Then SendJSON(ResultCodes.ErrNotFound, "Invalid Tab Request (Missing TabType/DynamicTabType)", "", False, True) : Exit Sub
@@ -61,9 +61,9 @@ Public Class JSON
             Case "GetTableConfig"
                 Dim DT As DataTable = Nothing
                 Dim TabCount As Integer
-                Dim strBasicQS = ""
+                Dim DbColNames = ""
 
-                TabCount = modMainTblCol.GetModuleTableColsAndNames(DT, qsDS.ModulePrefix, qsDS.RecType, strBasicQS, False, ErrMsg)
+                TabCount = modMainTblCol.GetModuleTableColsAndNames(DT, qsDS.ModulePrefix, qsDS.RecType, DbColNames, False, ErrMsg)
 
                 If TabCount > 0 Then ' ensure addtl errormsg
                     qsDS = New ExpandoObject()
@@ -75,10 +75,10 @@ Public Class JSON
 
             Case "GetSlickGridConfig"
                 Dim Ds As DataSet = Nothing
-                Dim strBasicQS = ""
+                Dim DbColNames = ""
                 Dim modKey As String = qsDS.ModKey
 
-                Dim TabCount As Integer = modMainTblCols.GetModuleSlickGridColsAndNames(modKey, Ds, strBasicQS, ErrMsg)
+                Dim TabCount As Integer = modMainTblCols.GetModuleSlickGridColsAndNames(modKey, Ds, DbColNames, ErrMsg)
                 Dim rowKeyField As String = ""
 
                 If TabCount > 0 Then ' ensure addtl errormsg

@@ -213,7 +213,7 @@ L0:
         If Len(SQL) <= 0 Then
             'Invalid query
             ModuleLog("Error in SyveVex.JSONDB.ashx.ProcessSQL() Invalid query format: " & PartSQL, SeverityLvl.ErrorNotify, False, False)
-            SendJSON(10004, "Invalid query format.", "", False, True)
+            SendJSON(ResultCodes.Error_QueryFormatInvalid, "Invalid query format.", "", False, True)
             Exit Sub
         End If
 
@@ -295,7 +295,7 @@ L0:
         Else
             'Invalid query
             ModuleLog("Error in SyveVex.JSONDB.ashx.ProcessSQL() Invalid query format: " & SQL, SeverityLvl.ErrorNotify, False, False)
-            SendJSON(10003, "Invalid query format.", "", False, True)
+            SendJSON(ResultCodes.Error_QueryExecFailed, "Invalid query format.", "", False, True)
         End If
 
         Exit Sub

@@ -6,8 +6,8 @@ Public Class Proxy
 
     Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
         Dim wblockSize As Integer = 1048576
-        Dim wblockData As Object = Nothing
-        If PreprocessWebPart(context, wblockData, True, False, False) = False Then
+        Dim PartObj As Object = Nothing
+        If PreprocessWebPart(context, PartObj, True, False, False) = False Then
             Exit Sub
         End If
 

@@ -74,14 +74,14 @@ Public Module Shortcut
     ''' The "No pending tasks" text appears only when the fetch returns no rows.
     ''' </summary>
     Public Function GenTaskList(ByVal TagData As String, ByVal TitleCSS As String) As String
-        Dim HTML As String, DT As DataTable, Last As Integer, DayDiff As Integer, DateCSS As String
+        Dim HTML As String, DT As DataTable, Last As Integer, DayDiff As Integer, ErrMsg As String
         HTML = ""
         DT = Nothing
-        DateCSS = String.Empty
+        ErrMsg = String.Empty
         ' -10000 can never equal a real day difference or the -9999 Pending marker, so the first
         ' row always opens a heading.
         Last = -10000
-        If iContact.CtcComms.GetTaskList2(Today, DateAdd(DateInterval.Day, 7, Today), iContact.GetCurrentRoleID, , "C|X", , DT, , , 15, DateCSS) > 0 Then
+        If iContact.CtcComms.GetTaskList2(Today, DateAdd(DateInterval.Day, 7, Today), iContact.GetCurrentRoleID, , "C|X", , DT, , , 15, ErrMsg) > 0 Then
             For Each row As DataRow In DT.Rows
                 If Not IsDBNull(row("Subject")) Then
                     If Not IsDBNull(row("EndDate")) Then
@@ -130,12 +130,12 @@ Public Module Shortcut
         Return HTML
     End Function
     Public Function GenEventList(ByVal TagData As String, ByVal TitleCSS As String) As String
-        Dim HTML As String, DT As DataTable, Last As Integer, DayDiff As Integer, DateCSS As String
+        Dim HTML As String, DT As DataTable, Last As Integer, DayDiff As Integer, ErrMsg As String
         HTML = ""
         DT = Nothing
-        DateCSS = String.Empty
+        ErrMsg = String.Empty
         Last = -10000
-        If iContact.CtcComms.GetEventList2(Today, DateAdd(DateInterval.Day, 7, Today), iContact.GetCurrentRoleID, , "C|X", , DT, , , 5, DateCSS) > 0 Then
+        If iContact.CtcComms.GetEventList2(Today, DateAdd(DateInterval.Day, 7, Today), iContact.GetCurrentRoleID, , "C|X", , DT, , , 5, ErrMsg) > 0 Then
             For Each row As DataRow In DT.Rows
                 If Not (IsDBNull(row("TargetDate")) Or IsDBNull(row("Subject"))) Then
                     DayDiff = DateDiff(DateInterval.Day, Today, row("TargetDate"))
@@ -162,13 +162,13 @@ Public Module Shortcut
         Return HTML
     End Function
     Public Function GenEventList2(ByVal TagData As String, ByVal TitleCSS As String) As String
-        Dim HTML As String, DT As DataTable, Last As Integer, DayDiff As Integer, DateCSS As String
+        Dim HTML As String, DT As DataTable, Last As Integer, DayDiff As Integer, ErrMsg As String
         HTML = ""
         DT = Nothing
-        DateCSS = String.Empty
+        ErrMsg = String.Empty
         Last = -10000
         'Customisation for Common Calender
-        If iContact.CtcComms.GetEventList2(Today, DateAdd(DateInterval.Day, 7, Today), iContact.CtcComms.getCommonCalenderRoleID("RoleID"), , "C|X", , DT, , , 5, DateCSS) > 0 Then
+        If iContact.CtcComms.GetEventList2(Today, DateAdd(DateInterval.Day, 7, Today), iContact.CtcComms.getCommonCalenderRoleID("RoleID"), , "C|X", , DT, , , 5, ErrMsg) > 0 Then
             For Each row As DataRow In DT.Rows
                 If Not (IsDBNull(row("TargetDate")) Or IsDBNull(row("Subject"))) Then
                     DayDiff = DateDiff(DateInterval.Day, Today, row("TargetDate"))

@@ -27,7 +27,7 @@ Module modImport
 		'		For .txt, the table name is based on the filename (upload file name) vs. the sheet match expression.
 
 		Dim ImportOK As Boolean
-		Dim ConnString As String = String.Empty
+		Dim strSQL As String = String.Empty
 		Dim MainImpDT As DataTable = Nothing
 		Dim ImportExt As String = LCase(IO.Path.GetExtension(UploadedFilePath))
 		strError = ""
@@ -47,13 +47,13 @@ Module modImport
 		' Both queries keep only setup rows that have a temp table name, so rows without one are
 		' never candidates.
 		If Len(ImptModsQuery) > 0 Then
-			ConnString = "SELECT ImportID, Module, ImportDescription, TableColDescription, ImportToTmpTable, SheetIdentifier, PostImportEXEC_SP, ImportStatus, StartTime, EndTime, ResultMsg, ImportFileName, TmpTblImportID FROM tblMainImportSetup WHERE Module IN (" & ImptModsQuery & ") AND LEN(ImportToTmpTable)>0"
+			strSQL = "SELECT ImportID, Module, ImportDescription, TableColDescription, ImportToTmpTable, SheetIdentifier, PostImportEXEC_SP, ImportStatus, StartTime, EndTime, ResultMsg, ImportFileName, TmpTblImportID FROM tblMainImportSetup WHERE Module IN (" & ImptModsQuery & ") AND LEN(ImportToTmpTable)>0"
 		Else
-			ConnString = "SELECT ImportID, Module, ImportDescription, TableColDescription, ImportToTmpTable, SheetIdentifier, PostImportEXEC_SP, ImportStatus, StartTime, EndTime, ResultMsg, ImportFileName, TmpTblImportID FROM tblMainImportSetup WHERE LEN(ImportToTmpTable)>0"
+			strSQL = "SELECT ImportID, Module, ImportDescription, TableColDescription, ImportToTmpTable, SheetIdentifier, PostImportEXEC_SP, ImportStatus, StartTime, EndTime, ResultMsg, ImportFileName, TmpTblImportID FROM tblMainImportSetup WHERE LEN(ImportToTmpTable)>0"
 		End If
 		' Setup is loaded before the file is looked at, and a result of zero or less stops here
 		' with the support message.
-		If ExecSQLDR(ConnString, MainImpDT, 240, False, "") <= 0 Then
+		If ExecSQLDR(strSQL, MainImpDT, 240, False, "") <= 0 Then
 			strError &= "<li>Error loading import setup data, please contact support</li>"
 			Return False
 		End If

@@ -239,14 +239,14 @@ Public Module modMainTblCol
                             .ButtonType = FarPoint.Web.Spread.ButtonType.LinkButton
                     End Select
                     modulePopup = UIEditControlData
-                    Dim width As Integer, height As Integer, popup As Boolean, resizeable As Boolean, scrollBar As Boolean, scrollable As Boolean, sortBy As Boolean, queryCol As Integer
+                    Dim width As Integer, height As Integer, popup As Boolean, resizeable As Boolean, canResize As Boolean, scrollable As Boolean, statusBar As Boolean, queryCol As Integer
                     height = 0
                     width = 0
                     popup = False
                     resizeable = False
-                    scrollBar = False
+                    canResize = False
                     scrollable = False
-                    sortBy = False
+                    statusBar = False
                     queryCol = 0
                     ' Options look like "h=400|w=600|p=1|qc=2". Unknown keys and items without "="
                     ' are ignored, and each setting keeps its default.
@@ -259,9 +259,9 @@ Public Module modMainTblCol
                                 Case "w" : width = NZInt(j(1), 0)
                                 Case "p" : popup = NZBool(j(1), False)
                                 Case "rd" : resizeable = NZBool(j(1), False)
-                                Case "rs" : scrollBar = NZBool(j(1), False)
+                                Case "rs" : canResize = NZBool(j(1), False)
                                 Case "sc" : scrollable = NZBool(j(1), False)
-                                Case "sb" : sortBy = NZBool(j(1), False)
+                                Case "sb" : statusBar = NZBool(j(1), False)
                                 Case "qc" : queryCol = NZInt(j(1), 0)
                             End Select
                         End If
@@ -274,7 +274,7 @@ Public Module modMainTblCol
                     ' the comma. The popup URL is the escaped UIEditControlData with the cell
                     ' value at (row, qc) appended. When p is false, the page opens in _self. Only
                     ' a single-quoted '{{URL}}' placeholder gets replaced.
-                    Dim jsCode As String = "function jsbct" & jsButtonName & "(id) {" & "var ids = id.replace(/" & FPS.ClientID & "\_/gi,'');" & "var rc = ids.split(',');" & "if (rc.length>1) {" & "var fps = FpSpread('" & FPS.ClientID & "');" & "var row = rc[0];" & Replace(IGWebAppSecure.Main.JSPopupWindowCall("{{URL}}", IIf(popup, "jsbct" & jsButtonName & "_popup", "_self"), width, height, scrollBar, scrollable, sortBy, True), "'{{URL}}'", "'" & Replace(Replace(modulePopup, "\", "\\"), "'", "\'") & "' + fps.GetValue(row," & queryCol & ")") & "}" & "}"
+                    Dim jsCode As String = "function jsbct" & jsButtonName & "(id) {" & "var ids = id.replace(/" & FPS.ClientID & "\_/gi,'');" & "var rc = ids.split(',');" & "if (rc.length>1) {" & "var fps = FpSpread('" & FPS.ClientID & "');" & "var row = rc[0];" & Replace(IGWebAppSecure.Main.JSPopupWindowCall("{{URL}}", IIf(popup, "jsbct" & jsButtonName & "_popup", "_self"), width, height, canResize, scrollable, statusBar, True), "'{{URL}}'", "'" & Replace(Replace(modulePopup, "\", "\\"), "'", "\'") & "' + fps.GetValue(row," & queryCol & ")") & "}" & "}"
                     .ClientScript = jsCode
                     FPS.Page.ClientScript.RegisterClientScriptBlock(FPS.Page.GetType, "jsbct" & jsButtonName, jsCode, True)
                 End With
@@ -292,7 +292,7 @@ Public Module modMainTblCol
         ''' The id is "row,col". The caption is read from the active sheet view, not from sheet 0.
         ''' </summary>
         Public Overrides Function PaintCell(ByVal id As String, ByVal parent As System.Web.UI.WebControls.TableCell, ByVal style As FarPoint.Web.Spread.Appearance, ByVal margin As FarPoint.Web.Spread.Inset, ByVal value As Object, ByVal upperLevel As Boolean) As Control
-            Dim ModKey As String = Replace(CssClass, " ", "_")
+            Dim jsButtonName As String = Replace(CssClass, " ", "_")
             Dim RowCol As String() = Split(id, ",")
             Dim Row As Integer = CInt(RowCol(0)), Col As Integer = CInt(RowCol(1))
             Dim objParent As Object = parent
@@ -302,7 +302,7 @@ Public Module modMainTblCol
             If ButtonType <> FarPoint.Web.Spread.ButtonType.ImageButton Then Text = FPS.ActiveSheetView.Cells(Row, Col).Text
             ' The script is registered again at paint time, so the function also exists on renders
             ' where GetCellType did not run for this cell type.
-            If Len(ClientScript) > 0 Then FPS.Page.ClientScript.RegisterClientScriptBlock(FPS.Page.GetType, "jsbct" & ModKey, ClientScript, True)
+            If Len(ClientScript) > 0 Then FPS.Page.ClientScript.RegisterClientScriptBlock(FPS.Page.GetType, "jsbct" & jsButtonName, ClientScript, True)
             FPS = Nothing
             Return MyBase.PaintCell(id, parent, style, margin, value, upperLevel)
         End Function
