@@ -77,7 +77,7 @@ Public Class LibraryTests
         Assert.Contains("Second page", Page1)
         Assert.Contains("Library calls", Page1)
         r = Fetch("Call=PDF&Template=missing-" & Name)
-        Assert.Equal(500, CInt(r.StatusCode))
+        Assert.Equal(Net.HttpStatusCode.InternalServerError, r.StatusCode)
         Assert.StartsWith("ERR: FileNotFoundException", r.Content.ReadAsStringAsync().Result)
     End Sub
 
@@ -140,8 +140,8 @@ Public Class LibraryTests
     End Function
 
     ' A tblMainTableCols row of Module: DBColName;DBColType;UIColName;UIColWidth;UIEditControl;Data;Data2;Data3;Data4;OtherData1;ReadOnly;Disabled
-    Private Function Col(Module9 As String, Spec As String) As Integer
-        Dim v = Spec.Split(";"c), a As New List(Of Object) From {"@m", Module9}
+    Private Function Col(Module_ As String, Spec As String) As Integer
+        Dim v = Spec.Split(";"c), a As New List(Of Object) From {"@m", Module_}
         For i As Integer = 0 To 11 : a.Add("@p" & i) : a.Add(v(i)) : Next
         Return CInt(App.Scalar("INSERT INTO tblMainTableCols (Module, DBColName, DBColType, UIColName, UIColWidth, UIEditControl, UIEditControlData, UIEditControlData2, UIEditControlData3, UIEditControlData4, OtherData1, ReadOnly, Disabled)" &
                                " VALUES (@m, @p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11); SELECT SCOPE_IDENTITY()", a.ToArray()))
@@ -234,7 +234,7 @@ Public Class LibraryTests
         App.Scalar("INSERT INTO tblMainReports (ReportID, ReportName, Description, Target, ReportSrc, ReportType, DispOrder) VALUES (N'CX9', N'CX9', N'', N'', N'LoginList.rpt', N'Crystal', 0)")
         Dim s = App.SignedIn(), Url = App.BaseUrl & "Reports/ReportCrystal.aspx?RID=CX9&FromID=1&AsOf=2024-02-29&AsOf_DT=dt&OutputFormat=html"
         Dim r = s.Get("Examples/LibraryCalls.ashx?Call=ExtFile&Popup=0&URL=" & Uri.EscapeDataString(Url))
-        Assert.Equal(302, CInt(r.StatusCode))
+        Assert.Equal(Net.HttpStatusCode.Found, r.StatusCode)
         Dim Loc = r.Headers.Location.ToString(), m = Regex.Match(Loc, "^" & Regex.Escape(App.BaseUrl) & "Print/FetchExtCrystalRpt/(\d+)/\1$")
         Assert.True(m.Success, Loc)
         Assert.Equal(Url, App.Scalar("SELECT ReportURL FROM tblCRJobQueue WHERE CRJobID=@j", "@j", CInt(m.Groups(1).Value)))

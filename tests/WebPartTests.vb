@@ -276,7 +276,7 @@ Public Class WebPartTests
         Try
             Dim s = App.SignedIn()
             Dim r = s.Get(Part(App, "BCMain/Proxy.ashx?ResourceURL=" & Q("http://127.0.0.1:" & Port & "/res?a=1")) & "&q=2")
-            Assert.Equal(CType(202, Net.HttpStatusCode), r.StatusCode)
+            Assert.Equal(Net.HttpStatusCode.Accepted, r.StatusCode)
             Assert.Equal("text/x-echo", r.Content.Headers.ContentType.MediaType)
             Assert.Equal("GET /res?a=1&q=2  ", s.LastBody)
             r = s.Client.PostAsync(Part(App, "BCMain/Proxy.ashx?ResourceURL=" & Q("http://127.0.0.1:" & Port & "/post")), New StringContent("{""k"":1}", Text.Encoding.UTF8, "application/json")).Result

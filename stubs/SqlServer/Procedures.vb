@@ -70,11 +70,11 @@ Public Module Procedures
         Dim Dyn As Boolean = m.Groups(2).Value.Length > 10
         Dim r As Object() = Rows(Db, "SELECT DynTabType, Title, Subtitle FROM tblMainTabData WHERE ModulePrefix=@p0 AND FnType=@p1 AND TabType=@p2", m.Groups(1).Value, If(Dyn, "DynamicTab", "TabData"), m.Groups(3).Value).FirstOrDefault()
         If r Is Nothing Then Return False
-        Dim Sub1 As Func(Of Object, String) = Function(x) Str(x).Replace("{{TabParam}}", S(a, If(Dyn, 1, 0))).Replace("{{DynamicTabParam}}", If(Dyn, S(a, 0), "")).Replace("{{AllQS}}", If(Dyn, "", S(a, 1)))
+        Dim FillTokens As Func(Of Object, String) = Function(x) Str(x).Replace("{{TabParam}}", S(a, If(Dyn, 1, 0))).Replace("{{DynamicTabParam}}", If(Dyn, S(a, 0), "")).Replace("{{AllQS}}", If(Dyn, "", S(a, 1)))
         If Not Dyn Then
-            Result = Sub1(r(1)) & "•" & Sub1(r(2))
+            Result = FillTokens(r(1)) & "•" & FillTokens(r(2))
         ElseIf Tabs(Db, Replace(m.Groups(1).Value & ".", "..", ".") & Str(r(0)), N(a, 2), False, S(a, 1)).Rows.Count > 0 Then
-            Result = Str(r(0)) & "•" & Sub1(r(1)) & "•" & Sub1(r(2))
+            Result = Str(r(0)) & "•" & FillTokens(r(1)) & "•" & FillTokens(r(2))
         Else
             Result = ""
         End If
